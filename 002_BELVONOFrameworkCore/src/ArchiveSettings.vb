@@ -1,0 +1,73 @@
+Imports System.Configuration
+
+Public Module ArchiveSettings
+    Private mblnAccessArchive As Boolean
+    Private mstrConnectionString As String = String.Empty
+
+    Public Property AccessArchive() As Boolean
+        Get
+            Return mblnAccessArchive
+        End Get
+        Set(ByVal value As Boolean)
+            mblnAccessArchive = value
+
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Builds the archive connection string from the ConnectionString app setting by adding
+    ''' "_ARCHIVE" to the database name. If any step throws, the setting is used as it is.
+    ''' </summary>
+    Private Sub SetArchiveConnectionString()
+
+        Dim strConnectionString As String = String.Empty
+        Dim strConn() As String
+        Dim strCon As String
+        Dim strDBName As String = String.Empty
+        Dim intStartPos As Integer
+
+        Try
+
+            strConnectionString = ConfigurationManager.AppSettings.Item("ConnectionString")
+
+
+            strConn = strConnectionString.Split(";")
+
+            For Each strCon In strConn
+                If strCon.Trim().ToLower.StartsWith("initial catalog") Then
+                    ' 16 is the length of "initial catalog=", so "Initial Catalog=School" gives
+                    ' "School".
+                    strDBName = strCon.Substring(16)
+                End If
+            Next
+
+            If strDBName = String.Empty Then
+                strDBName = "SOSSCHOOL2013"
+            End If
+
+            intStartPos = strConnectionString.IndexOf(strDBName)
+
+            ' -1 means the name was not found, and the string is left unchanged.
+            If intStartPos > 0 Then
+                ' Replace changes every place the name occurs, not only the catalog value.
+                mstrConnectionString = strConnectionString.Replace(strDBName, strDBName & "_ARCHIVE")
+            Else
+                mstrConnectionString = strConnectionString
+            End If
+
+        Catch ex As Exception
+            mstrConnectionString = strConnectionString
+        End Try
+
+    End Sub
+
+    Public Function GetArchiveConnectionString() As String
+        ' An empty string means "not yet built", so an empty result is rebuilt on every call.
+        If mstrConnectionString.Equals(String.Empty) Then
+            SetArchiveConnectionString()
+        End If
+
+        Return mstrConnectionString
+    End Function
+
+End Module
