@@ -36,7 +36,7 @@ Namespace Utility
                 Dim retval As New FileSystemObjects
                 For Each cj As CopyJob In Me
                     If cj.Source IsNot Nothing Then
-                        retval.Add(cj.Source)
+                        retval.Add(CType(cj.Source, FileSystemObject))
                     End If
                 Next
                 Return retval

@@ -4,6 +4,7 @@ Namespace Utility
 
 Public Module ArrayListExtensions
 
+	<System.Runtime.CompilerServices.Extension()> _
 	Function Add(ByVal al As ArrayList, ByVal e As Object, ByVal addOnlyIfUnique As Boolean) As Int32
 		If al.Contains(e) Then
 			Return 0
@@ -27,7 +28,7 @@ Public Module StringExtensions
 	Function ToLines(ByVal s As String) As ArrayList
 		Dim line As String
 		Dim result As New ArrayList
-		Using sr As New IO.StringReader(s)
+		Using sr As New System.IO.StringReader(s)
 			While True
 				line = sr.ReadLine
 				If line Is Nothing Then
@@ -41,7 +42,7 @@ Public Module StringExtensions
 	End Function
 
 	<System.Runtime.CompilerServices.Extension()> _
-	Function IsIn(ByVal s As String, ByVal ss As String()) As Boolean
+	Function IsIn(ByVal s As String, ByVal ParamArray ss As String()) As Boolean
 		For Each s2 As String In ss
 			If s = s2 Then
 				Return True
@@ -72,7 +73,7 @@ Public Module StringExtensions
 
 		Dim buf(3) As Byte
 		Dim len As Int32
-		Dim ms As New IO.MemoryStream(System.Convert.FromBase64String(s))
+		Dim ms As New System.IO.MemoryStream(System.Convert.FromBase64String(s))
 		Dim sm As New GZipStream(ms, CompressionMode.Decompress)
 		' Last 4 bytes hold the length of the uncompressed data
 		ms.Position = ms.Length - 4
@@ -110,7 +111,7 @@ Public Module StringExtensions
 	Function Encrypt(ByVal s As String) As String
 		Dim cl As New System.Security.Cryptography.DESCryptoServiceProvider
 		Dim ba() As Byte = System.Text.Encoding.UTF8.GetBytes(s)
-		Dim ms As New IO.MemoryStream
+		Dim ms As New System.IO.MemoryStream
 		Dim sb As New System.Text.StringBuilder
 		cl.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 		cl.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
@@ -143,7 +144,7 @@ Public Module StringExtensions
 			b = Convert.ToInt32(s.Substring(i * 2, 2), 16)
 			ba(i) = CType(b, Byte)
 		Next i
-		Dim ms As New IO.MemoryStream
+		Dim ms As New System.IO.MemoryStream
 		Dim sb As New System.Text.StringBuilder
 		cl.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 		cl.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
@@ -178,7 +179,7 @@ Public Module ByteArrayExtensions
 
 	<System.Runtime.CompilerServices.Extension()> _
 	Function GzipToString(ByVal bs() As Byte) As String
-		Dim ms As New IO.MemoryStream
+		Dim ms As New System.IO.MemoryStream
 		Dim sm As New GZipStream(ms, CompressionMode.Compress)
 		sm.Write(bs, 0, bs.Length)
 		sm.Close() : bs = ms.ToArray() : ms.Close()
@@ -199,7 +200,7 @@ End Module
 Public Module CharArrayExtensions
 
 	<System.Runtime.CompilerServices.Extension()> _
-	Sub Add(ByRef original() As Char, ByVal cs() As Char)
+	Sub Add(ByRef original() As Char, ByVal ParamArray cs() As Char)
 		Dim ix = original.Length
 		ReDim Preserve original(ix + cs.Length - 1)
 		Array.Copy(cs, 0, original, ix, cs.Length)

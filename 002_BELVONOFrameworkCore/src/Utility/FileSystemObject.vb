@@ -68,7 +68,7 @@ Namespace Utility
         Public Shared Function IsFullyQualified(ByVal path As String) As Boolean
             ' A relative path resolves against the current directory, so "a.txt" compares unequal
             ' and gives False.
-            Return path.ToLower() = IO.Path.GetFullPath(path).ToLower()
+            Return path.ToLower() = System.IO.Path.GetFullPath(path).ToLower()
         End Function
 
 #Region "ToFileSystemObjects"
@@ -367,10 +367,10 @@ Namespace Utility
 
             Select Case ToStringCase
 
-                Case StringCase.LowerCase
+                Case StringCase.Lower
                     result = result.ToLower()
 
-                Case StringCase.UpperCase
+                Case StringCase.Upper
                     result = result.ToUpper()
 
             End Select

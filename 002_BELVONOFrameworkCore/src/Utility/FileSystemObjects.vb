@@ -134,10 +134,10 @@ Namespace Utility
 
         Public Function Add(ByVal fsi As System.IO.FileSystemInfo) As FileSystemObject
             ' Anything that is not a FileInfo goes down the DirectoryInfo path.
-            If TypeOf fsi Is IO.FileInfo Then
-                Return Me.Add(DirectCast(fsi, IO.FileInfo))
+            If TypeOf fsi Is System.IO.FileInfo Then
+                Return Me.Add(DirectCast(fsi, System.IO.FileInfo))
             Else
-                Return Me.Add(DirectCast(fsi, IO.DirectoryInfo))
+                Return Me.Add(DirectCast(fsi, System.IO.DirectoryInfo))
             End If
         End Function
 

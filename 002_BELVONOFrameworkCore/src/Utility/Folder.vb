@@ -36,7 +36,7 @@ Namespace Utility
 #End Region
 
 #Region "Delete"
-		Public Sub Delete(ByVal recursive As Boolean)
+		Public Overloads Sub Delete(ByVal recursive As Boolean)
 			Dim attempts As Integer = 0
 			Do While attempts <= 2
 				Try

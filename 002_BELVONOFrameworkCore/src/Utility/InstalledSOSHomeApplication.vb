@@ -13,7 +13,7 @@ Public Class InstalledSOSHomeApplication
             Catch ex As Exception
                 ' The original failure is kept as the inner exception, and the folder is added to
                 ' the message.
-                Throw New IO.IOException(" Problem accessing SOSHStudentApp.exe.config at " & InstallLocation.FullName, ex)
+                Throw New System.IO.IOException(" Problem accessing SOSHStudentApp.exe.config at " & InstallLocation.FullName, ex)
             End Try
         End Get
     End Property

@@ -402,7 +402,7 @@ Exit_fro:
             Return GetCatalog(cat)
 
         End Function
-        Public Function CreateDatabaseForAttach(ByVal cat As String, ByVal MDF As IO.FileInfo) As Catalog
+        Public Function CreateDatabaseForAttach(ByVal cat As String, ByVal MDF As System.IO.FileInfo) As Catalog
             Throw New NotImplementedException("CreateDatabaseForAttach is imcomplete")
         End Function
 

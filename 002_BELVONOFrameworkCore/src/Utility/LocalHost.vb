@@ -7,8 +7,8 @@ Imports System.Net.Sockets
 
 Imports Microsoft.Win32
 Imports BELVONO.Framework.Core.Utility
-Imports BELVONO.Framework.Core.Logging
-Imports BELVONO.Framework.Core.Logging.LogEntries
+Imports BELVONO.Framework.Core.Utility.LogEntries
+Imports BELVONO.Framework.Core.Utility.IO
 Imports System.Web.Services
 
 

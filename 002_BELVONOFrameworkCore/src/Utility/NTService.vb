@@ -163,6 +163,13 @@ Partial Public Class NTService
             Delete(service)
         Next
     End Sub
+    ''' <summary>
+    ''' Stops the service, then removes its key under HKLM\SYSTEM\CurrentControlSet\Services.
+    ''' </summary>
+    Public Shared Sub Delete(ByVal name As String)
+        Terminate(name)
+        RegistryPath.Delete("hkey_local_machine\system\currentcontrolset\services\" & name)
+    End Sub
     
     Public Shared Function GetService(ByVal name As String) As ServiceController
         If Exists(name) Then

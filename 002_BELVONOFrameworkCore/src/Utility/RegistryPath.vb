@@ -1,5 +1,5 @@
 Imports BELVONO.Framework.Core.Utility
-Imports BELVONO.Framework.Core.Logging.LogEntries
+Imports BELVONO.Framework.Core.Utility.IO
 Imports Microsoft.Win32
 Namespace Utility
 Partial Public Class RegistryPath
@@ -96,6 +96,20 @@ Partial Public Class RegistryPath
     Public Shared Sub Delete(ByVal regPath As String)
         Dim key As New RegistryPath(regPath)
         key.Delete()
+    End Sub
+    ''' <summary>
+    ''' Deletes the key with its subkeys; where the path names a value instead, deletes that value.
+    ''' </summary>
+    Public Sub Delete()
+        If Exists Then
+            Dim regPathParts() As String = Me.ToString.Split(New Char() {"\"c}, 2)
+            GetBaseKey(regPathParts(0)).DeleteSubKeyTree(regPathParts(1))
+        Else
+            Dim dirParts() As String = DirName.TrimEnd("\"c).Split(New Char() {"\"c}, 2)
+            Using key As RegistryKey = GetBaseKey(dirParts(0)).OpenSubKey(dirParts(1), True)
+                If key IsNot Nothing Then key.DeleteValue(BaseName, False)
+            End Using
+        End If
     End Sub
     Public Property Value() As String
         Get

@@ -1,5 +1,5 @@
 Imports BELVONO.Framework.Core.Utility
-Imports BELVONO.Framework.Core.Logging.LogEntries
+Imports BELVONO.Framework.Core.Utility.IO
 Imports Microsoft.Win32
 Namespace Utility
 ''' <summary>

@@ -218,7 +218,7 @@ Public Class Shell
 
         mSTDERR &= e.Data & vbNewLine
 
-        LogEntries.GetInstance.Add("stderr: " & e.Data, LogEntry.Level.Debug, LogEntries.GetInstance.GetCallingType)
+        LogEntries.GetInstance.Add("stderr: " & e.Data, LogEntry.Verbosity.Debug, LogEntries.GetInstance.GetCallingType)
     End Sub
 
     Private Sub STDOUTHandler(ByVal proc As System.Diagnostics.Process, ByVal e As System.Diagnostics.DataReceivedEventArgs)
@@ -228,7 +228,7 @@ Public Class Shell
 
         mSTDOUT &= e.Data & vbNewLine
 
-        LogEntries.GetInstance.Add("stdout: " & e.Data, LogEntry.Level.Debug, LogEntries.GetInstance.GetCallingType)
+        LogEntries.GetInstance.Add("stdout: " & e.Data, LogEntry.Verbosity.Debug, LogEntries.GetInstance.GetCallingType)
     End Sub
 
     Private Sub ExitHandler(ByVal proc As System.Diagnostics.Process, ByVal e As System.EventArgs) Handles mProc.Exited
@@ -293,7 +293,7 @@ Public Class Shell
     Public ReadOnly Property CommandLineFileExtention() As String
         Get
             If Me.IsCommandAFullyQualifiedFile Then
-                Return New IO.FileInfo(Me.CommandLineSansQuotes).Extension
+                Return New System.IO.FileInfo(Me.CommandLineSansQuotes).Extension
             Else
                 Return ""
             End If
@@ -308,7 +308,7 @@ Public Class Shell
             ' shorter than 3 characters, and FileInfo throws on invalid path characters; both end
             ' in the Catch as False.
             If f.StartsWith("\\") Or f.Substring(1, 2) = ":\" Then
-                Dim fi As New IO.FileInfo(f)
+                Dim fi As New System.IO.FileInfo(f)
                 Return True
             Else
                 Return False
@@ -409,7 +409,7 @@ Public Class Shell
 
 
     Private mResxFile As System.IO.FileInfo
-    Private ReadOnly Property ResourceFile() As IO.FileInfo
+    Private ReadOnly Property ResourceFile() As System.IO.FileInfo
         Get
             If mResxFile Is Nothing Then
                 LogEntries.GetInstance.AddVerbose("Resx reference is nothing")
