@@ -168,7 +168,7 @@ Partial Public Class RegistryPath
         ' Matching ignores case and surrounding spaces; only these aliases are accepted, anything
         ' else throws.
         Select Case key.Trim.ToUpper
-            Case "HKEY_CLASS_ROOT", "HKCR", "CLASSESROOT"
+            Case "HKEY_CLASSES_ROOT", "HKCR", "CLASSESROOT"
                 Return Registry.ClassesRoot
             Case "HKEY_CURRENT_USER", "HKCU", "CURRENTUSER"
                 Return Registry.CurrentUser
