@@ -23,7 +23,7 @@ Public Class InstalledSOSHomeApplication
         ' This requires the add element with key ConnectionString and a value attribute; without
         ' them this fails.
         Dim add As XmlNode = StudentConfig.ToXML.SelectSingleNode(xpl)
-        Dim sconstring As String = add.Attributes.Item("value").Value
+        Dim sconstring As String = add.Attributes.ItemOf("value").Value
         ' A connection string that names a local SQL instance ("(local)\...") means this machine
         ' hosts the data, so the installation is not a client.
         Return Not sconstring.Contains("(local)\")
