@@ -154,12 +154,12 @@ Public Class LocalHost
     Public ReadOnly Property CPUSpeed() As Integer
         Get
             ' Reads the first processor only; gives 0 when the key or value is missing.
-            Return CInt(Microsoft.Win32.Registry.GetValue("hkey_local_machine\hardware\description\system\centralprocessor\0\", "~mhz", 0))
+            Return CInt(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\hardware\description\system\centralprocessor\0\", "~mhz", 0))
         End Get
     End Property
     Public ReadOnly Property CPUName() As String
         Get
-            Return CStr(Microsoft.Win32.Registry.GetValue("hkey_local_machine\hardware\description\system\centralprocessor\0\", "processornamestring", ""))
+            Return CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\hardware\description\system\centralprocessor\0\", "processornamestring", ""))
         End Get
     End Property
     Public ReadOnly Property IsXP() As Boolean
@@ -250,10 +250,10 @@ Public Class LocalHost
     End Property
     Public Property ForceGuest() As Boolean
         Get
-            Return "1" = Registry.GetValue("hkey_local_machine\system\currentcontrolset\control\lsa\", "forceguest", "")
+            Return "1" = Registry.GetValue("HKEY_LOCAL_MACHINE\system\currentcontrolset\control\lsa\", "forceguest", "")
         End Get
         Set(ByVal Value As Boolean)
-            Registry.SetValue("hkey_local_machine\system\currentcontrolset\control\lsa", "forceguest", IIf(Value, "1", "0"), RegistryValueKind.DWord)
+            Registry.SetValue("HKEY_LOCAL_MACHINE\system\currentcontrolset\control\lsa", "forceguest", IIf(Value, "1", "0"), RegistryValueKind.DWord)
         End Set
     End Property
     Public ReadOnly Property FreestHDD() As Drive
@@ -422,10 +422,19 @@ Public Class LocalHost
         End Get
     End Property
     Private Function [GetDirectory](ByVal specialFolder As System.Environment.SpecialFolder) As DirectoryInfo
-        Return New DirectoryInfo(System.Environment.GetFolderPath(specialFolder))
+        Return New DirectoryInfo(GetFolderPath(specialFolder))
     End Function
     Private Function [GetFolder](ByVal specialFolder As System.Environment.SpecialFolder) As Folder
-        Return New Folder(System.Environment.GetFolderPath(specialFolder))
+        Return New Folder(GetFolderPath(specialFolder))
+    End Function
+    ''' <summary>
+    ''' Off Windows, Mono gives no path for ProgramFiles or System; the environment variable of the
+    ''' same name (%ProgramFiles% on Windows) names the folder there.
+    ''' </summary>
+    Private Shared Function GetFolderPath(ByVal specialFolder As System.Environment.SpecialFolder) As String
+        Dim path As String = System.Environment.GetFolderPath(specialFolder)
+        If path = "" Then path = System.Environment.GetEnvironmentVariable(specialFolder.ToString)
+        Return path
     End Function
     Public Function NetBiosName() As String
         Return System.Environment.MachineName
