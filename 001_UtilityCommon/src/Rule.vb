@@ -83,11 +83,11 @@ Public MustInherit Class Rule : Implements IBreakable
         End Set
     End Property
 
-    Public ReadOnly Property ApplicationFile() As IO.FileInfo
+    Public ReadOnly Property ApplicationFile() As System.IO.FileInfo
         Get
             ' Built from the normalized name, so a relative name resolves against the current
             ' directory; Nothing when no name is set.
-            If Not String.IsNullOrEmpty(ApplicationName) Then Return New IO.FileInfo(ApplicationName)
+            If Not String.IsNullOrEmpty(ApplicationName) Then Return New System.IO.FileInfo(ApplicationName)
             Return Nothing
         End Get
     End Property

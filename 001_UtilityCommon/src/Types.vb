@@ -221,7 +221,7 @@ Public Class RuleV6
         BrokenRuleException.DemandValid("Saved failed", Me)
 
         ' Rules made with the parameterless constructor get a fresh firewall rule object here.
-        If Me.mrule Is Nothing Then Me.mrule = DirectCast(Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwRule")), NetFwTypeLib.INetFwRule)
+        If Me.mrule Is Nothing Then Me.mrule = DirectCast(CreateObject("HNetCfg.FwRule"), NetFwTypeLib.INetFwRule)
         With mrule
             ' Protocol goes first because the rule object accepts port values only for TCP and
             ' UDP.
