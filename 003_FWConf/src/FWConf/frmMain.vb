@@ -8,7 +8,7 @@ Public Class frmMain
         Try
             ' Done in the Finally block always restores the cursor, even when loading fails.
             Wait()
-            ExceptionUI.GetInstance.Text = IO.Path.GetFileName(Application.ExecutablePath).ToLower
+            ExceptionUI.GetInstance.Text = System.IO.Path.GetFileName(Application.ExecutablePath).ToLower
 
             CheckThatSQLIsInstalled()
 
