@@ -76,8 +76,8 @@ Namespace Utility
         '''<summary> Gets/Sets if the sizes of Source and Destination will be tested before the copy begins. If not explitly set, it retrieves the value from CopyJobs. </summary>
         Public Property TestSize() As Boolean
             Get
-                ' While unset, CopyJobs must be assigned or reading this property fails.
-                If mtestSize = -1 Then Return CopyJobs.TestSize
+                ' While unset, a job on its own (no CopyJobs) does not test sizes.
+                If mtestSize = -1 Then Return CopyJobs IsNot Nothing AndAlso CopyJobs.TestSize
                 Return mtestSize = 1
             End Get
             Set(ByVal value As Boolean)
@@ -96,9 +96,8 @@ Namespace Utility
         ''' <summary> Gets/Sets whether destination files are able to be overwriten. If not explicitly set, it retrieves the value from the CopyJobs above it. </summary>
         Public Property Overwrite() As Boolean
             Get
-                ' IIf evaluates both arguments, so CopyJobs.Overwrite is read even when Overwrite
-                ' was set here. A CopyJobs must therefore always be assigned.
-                Return CBool(IIf(moverwrite = -1, CopyJobs.Overwrite, moverwrite = 1))
+                ' While unset, a job on its own (no CopyJobs) does not overwrite.
+                Return CBool(IIf(moverwrite = -1, CopyJobs IsNot Nothing AndAlso CopyJobs.Overwrite, moverwrite = 1))
             End Get
             Set(ByVal value As Boolean)
                 moverwrite = Math.Abs(CInt(value))

@@ -320,7 +320,7 @@ Namespace Utility
                 If IsUNC = True Then
                     Return Nothing
                 Else
-                    Return New Drive(DirectCast(Me, Folder))
+                    Return New Drive(Me.Root)
                 End If
             End Get
         End Property
@@ -456,9 +456,9 @@ Namespace Utility
         Public Property FullName() As String
             Get
                 Dim name As String = mfsi.FullName
-                ' The trailing "\" on folders is what makes Equals, IsUnder and Remove treat C:\a
-                ' and C:\a\ alike.
-                If Me.IsFolder AndAlso Not name.EndsWith("\") Then name &= "\"
+                ' The trailing separator ("\" on Windows) on folders is what makes Equals, IsUnder
+                ' and Remove treat C:\a and C:\a\ alike.
+                If Me.IsFolder AndAlso Not name.EndsWith(System.IO.Path.DirectorySeparatorChar) Then name &= System.IO.Path.DirectorySeparatorChar
                 Return name
             End Get
             Set(ByVal value As String)

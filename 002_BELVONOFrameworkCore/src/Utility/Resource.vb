@@ -115,6 +115,7 @@ Namespace Utility
 
             Using tarExe As FileStream = fso.ToFile.OpenWrite
                 tarExe.Write(data, 0, data.Length)
+                tarExe.SetLength(data.Length)
             End Using
 
             ' Raised only after the Using block has closed the stream, so handlers see the whole
