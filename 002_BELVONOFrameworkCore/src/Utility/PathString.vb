@@ -32,7 +32,8 @@ Public Class PathString
 
     Public ReadOnly Property IsNT() As Boolean
         Get
-            Return IsDOS OrElse IsUNC
+            ' A path rooted at "/" is this machine's own local form under Mono.
+            Return IsDOS OrElse IsUNC OrElse mpath.StartsWith("/")
         End Get
     End Property
 

@@ -25,14 +25,14 @@ Namespace SourceControl.Subversion
     End Sub
 
     ''' <summary>
-    ''' Returns Nothing for any change item whose path is not IsFile. Revision.Changed adds that
-    ''' result unchecked.
+    ''' A change item that is a folder (its path ends in "/") gives an SvnFolder, which keeps no
+    ''' ChangeAction.
     ''' </summary>
     Public Shared Function Create(chg As SharpSvn.SvnChangeItem) As Subversion.SvnFileSystemObject
-      If chg.RepositoryPath.IsFile Then
+      If Not chg.RepositoryPath.AbsolutePath.EndsWith("/") Then
         Return New Subversion.SvnFile(chg)
       End If
-
+      Return New Subversion.SvnFolder(chg.RepositoryPath)
     End Function
 
     Public Shared Function Create(st As SharpSvn.SvnStatusEventArgs) As Subversion.SvnFileSystemObject
@@ -57,9 +57,8 @@ Namespace SourceControl.Subversion
     End Function
 
     Public Shared Function Create(uri As Uri) As Subversion.SvnFileSystemObject
-      ' Uri.IsFile is true for any file: scheme URI. This choice follows the scheme of the URI,
-      ' not the kind of the item.
-      If uri.IsFile Then
+      ' A folder's URI ends in "/", as svn lists folders; any other URI is taken for a file.
+      If Not uri.AbsolutePath.EndsWith("/") Then
         Return New Subversion.SvnFile(uri)
       Else
         Return New Subversion.SvnFolder(uri)
@@ -118,9 +117,9 @@ Namespace SourceControl.Subversion
         End If
 
         Dim path As String
-        Dim strpath As String = URI.AbsolutePath
+        Dim strpath As String = URI.AbsoluteUri.TrimEnd("/"c)
         Dim strpos = InStrRev(strpath, "/")
-        path = strpath.Substring(0, Len(strpath) - strpos)
+        path = strpath.Substring(0, strpos - 1)
 
         Return New Subversion.SvnFolder(path)
       End Get
@@ -391,7 +390,7 @@ Namespace SourceControl.Subversion
     Public ReadOnly Property IsFile As Boolean
       Get
         If WorkingCopy Is Nothing Then
-          Return URI.IsFile
+          Return TypeOf Me Is SvnFile
         End If
         Return WorkingCopy.IsFile
       End Get
@@ -409,7 +408,7 @@ Namespace SourceControl.Subversion
       CopyTo(fso)
     End Sub
 
-    Public Sub CopyTo(fso As BELVONO.Framework.Core.Utility.FileSystemObject)
+    Public Sub CopyTo(fso As BELVONO.Framework.Core.Utility.FileSystemObject) Implements BELVONO.Framework.Core.Utility.ICopyable.CopyTo
       CopyTo(fso, False)
     End Sub
 
@@ -417,7 +416,7 @@ Namespace SourceControl.Subversion
     ''' Exports from the repository URI, so local uncommitted edits are not included. When overwrite
     ''' is False, an existing target is not replaced.
     ''' </summary>
-    Public Sub CopyTo(fso As BELVONO.Framework.Core.Utility.FileSystemObject, overwrite As Boolean)
+    Public Sub CopyTo(fso As BELVONO.Framework.Core.Utility.FileSystemObject, overwrite As Boolean) Implements BELVONO.Framework.Core.Utility.ICopyable.CopyTo
       Dim args As New SvnExportArgs
 
       args.Overwrite = overwrite
@@ -425,7 +424,32 @@ Namespace SourceControl.Subversion
       Using svnclient As New SvnClient()
         svnclient.Export(URI, fso.FullName, args)
       End Using
+      RaiseEvent AfterCopy(Me, fso)
     End Sub
+
+    ''' <summary>
+    ''' The size of the working copy, counted as Core's FileSystemObject counts it.
+    ''' </summary>
+    Public Function Length(Optional ByVal refresh As Boolean = False) As Long Implements BELVONO.Framework.Core.Utility.ISizable.Length
+      DemandWorkingCopy()
+      Return WorkingCopy.Length(refresh)
+    End Function
+
+    Public Function Kilobytes(Optional ByVal refresh As Boolean = False) As Double Implements BELVONO.Framework.Core.Utility.ISizable.Kilobytes
+      Return BELVONO.Framework.Core.Utility.ByteConverter.GetInstance(Length(refresh)).Kilobytes
+    End Function
+
+    Public Function Megabytes(Optional ByVal refresh As Boolean = False) As Double Implements BELVONO.Framework.Core.Utility.ISizable.Megabytes
+      Return BELVONO.Framework.Core.Utility.ByteConverter.GetInstance(Length(refresh)).Megabytes
+    End Function
+
+    Public Function Gigabytes(Optional ByVal refresh As Boolean = False) As Double Implements BELVONO.Framework.Core.Utility.ISizable.Gigabytes
+      Return BELVONO.Framework.Core.Utility.ByteConverter.GetInstance(Length(refresh)).Gigabytes
+    End Function
+
+    Public Function Terabytes(Optional ByVal refresh As Boolean = False) As Double Implements BELVONO.Framework.Core.Utility.ISizable.Terabytes
+      Return BELVONO.Framework.Core.Utility.ByteConverter.GetInstance(Length(refresh)).Terabytes
+    End Function
 
     Public Function Exists(Optional ByVal refresh As Boolean = False) As Boolean Implements BELVONO.Framework.Core.Utility.ICopyable.Exists
       Using svnclient As New SvnClient()
