@@ -10,7 +10,8 @@ Public Class SwfFile
 
     Public ReadOnly Property DlaFile() As DlaFile
         Get
-            Return Parent.GetFile(Me.NameWithoutExtension & ".dla")
+            Dim f As Utility.File = Parent.GetFile(Me.NameWithoutExtension & ".dla")
+            Return If(f Is Nothing, Nothing, New DlaFile(f))
         End Get
     End Property
 
@@ -69,9 +70,10 @@ Public Class DlaFile
         Return Nothing
     End Function
 
-    Public ReadOnly Property SwfFile() As DlaFile
+    Public ReadOnly Property SwfFile() As SwfFile
         Get
-            Return Parent.GetFile(Me.NameWithoutExtension & ".swf")
+            Dim f As Utility.File = Parent.GetFile(Me.NameWithoutExtension & ".swf")
+            Return If(f Is Nothing, Nothing, New SwfFile(f))
         End Get
     End Property
 

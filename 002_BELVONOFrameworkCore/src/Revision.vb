@@ -544,9 +544,7 @@ Public Class Revision
     End Operator
 
     Public Shared Operator <(ByVal lhs As Revision, ByVal rhs As Revision) As Boolean
-        ' Defined as the negation of >, so equal versions also count as less, and <= is true
-        ' whenever > is false.
-        Return Not lhs > rhs
+        Return lhs.Version < rhs.Version
     End Operator
 
     Public Shared Operator <=(ByVal lhs As Revision, ByVal rhs As Revision) As Boolean

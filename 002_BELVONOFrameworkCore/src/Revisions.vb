@@ -932,7 +932,6 @@ Public Class Revisions
         Dim dlas As New FileSystemObjects
         Dim copyMtg As New CopyJobs
         Dim job As CopyJob
-        stagingpath.MakeLowercase()
         copyMtg.TestSize = True
         copyMtg.Overwrite = True
         ' Collects all dla files in the assignment folder, whether they changed or not.
