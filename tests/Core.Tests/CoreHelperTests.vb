@@ -28,6 +28,29 @@ Public Class CoreHelperTests
     End Sub
 
     <Fact>
+    Public Sub UtilitiesEncryptAndConvertDecimals()
+        Dim secret As String = "sospwd ü"
+        Dim hex As String = Utilities.EncryptString(secret)
+        Assert.Matches("^([0-9A-F]{2})+$", hex)
+        Assert.Equal(secret, Utilities.DecryptString(hex))
+        ' Decrypt(bytes) reads UTF-16 text under the same key.
+        Dim utf16 As String = Utilities.EncryptString("S" & vbNullChar & "O" & vbNullChar & "S" & vbNullChar)
+        Assert.Equal("SOS", Utilities.Decrypt(Enumerable.Range(0, utf16.Length \ 2).Select(Function(i) Convert.ToByte(utf16.Substring(i * 2, 2), 16)).ToArray))
+
+        Dim plain As String = System.IO.Path.Combine(TestEnv.NewTempFolder("crypt"), "notes.txt")
+        System.IO.File.WriteAllText(plain, "Unit 1 notes", System.Text.Encoding.Unicode)
+        Utilities.Encrypt(plain, "enc", "key12345", "iv123456")
+        Dim encrypted As String = System.IO.Path.ChangeExtension(plain, "enc")
+        Assert.NotEqual(System.IO.File.ReadAllBytes(plain), System.IO.File.ReadAllBytes(encrypted))
+        Assert.Equal("Unit 1 notes", Utilities.Decrypt(encrypted, "key12345", "iv123456"))
+        Assert.Null(Utilities.Decrypt(encrypted, "wrongkey", "iv123456"))
+        Assert.ThrowsAny(Of Exception)(Sub() Utilities.Encrypt(encrypted, "enc", "key12345", "iv123456"))
+
+        Assert.Equal(1234.5D, Utilities.GetDecimalFromString("1234.5"))
+        Assert.Equal("1234.57", Utilities.GetStringFromDecimal(1234.567D))
+    End Sub
+
+    <Fact>
     Public Sub ArchiveConnectionStringNamesTheArchiveCatalog()
         Dim settings As String = "<add key=""ConnectionString"" value=""Data Source=(local)\SOSHOME;Initial Catalog=SOSHOME2012;Integrated Security=SSPI""/>"
         Assert.Equal("Data Source=(local)\SOSHOME;Initial Catalog=SOSHOME2012_ARCHIVE;Integrated Security=SSPI", AppSettingsDomain.Run(settings, AddressOf ReadArchiveConnectionString))

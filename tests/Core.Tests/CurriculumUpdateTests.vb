@@ -11,17 +11,38 @@ Friend Module AppSettingsDomain
         Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = config}
         Dim domain As AppDomain = AppDomain.CreateDomain("settings", Nothing, setup)
         Try
-            domain.DoCallBack(callback)
+            domain.SetData("callback", callback)
+            domain.DoCallBack(AddressOf RunCallback)
             Return domain.GetData("result")
         Finally
             AppDomain.Unload(domain)
         End Try
     End Function
+
+    ''' <summary>
+    ''' Assertion exceptions cannot cross domains, so a failure comes back as its text.
+    ''' </summary>
+    Private Sub RunCallback()
+        Try
+            CType(AppDomain.CurrentDomain.GetData("callback"), CrossAppDomainDelegate)()
+        Catch ex As Exception
+            Throw New Exception(ex.ToString)
+        End Try
+    End Sub
 End Module
 
 Public Class CurriculumUpdateTests
+    ''' <summary>
+    ''' Runs in a domain of its own: under Mono the web service client puts System.Web's
+    ''' configuration system in place of the domain's, after which appSettings and other sections
+    ''' of the test configuration read empty.
+    ''' </summary>
     <Fact>
     Public Sub AnswersTheSixOperationsFromTheStandIn()
+        AppSettingsDomain.Run("", AddressOf CallEachOperation)
+    End Sub
+
+    Private Shared Sub CallEachOperation()
         Dim server As String = TestEnv.NewTempFolder("ws")
         Put(server, "math2012\unit1\intro\1\file.swf", "swf one")
         Put(server, "math2012\unit1\intro\2\file.swf", "swf two")
