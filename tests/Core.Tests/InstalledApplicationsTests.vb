@@ -29,7 +29,7 @@ Public Class InstalledApplicationsTests
 
         Dim all As InstalledApplications = InstalledApplications.GetApplications()
         Dim other As InstalledApplication = all.Cast(Of InstalledApplication).Single(Function(a) a.Name = "{other}")
-        Assert.Equal(dir & "/other\", other.InstallLocation.FullName)
+        Assert.Equal(dir & "/other/", other.InstallLocation.FullName)
         Assert.Equal(New Version(1, 0), other.Version)
 
         Dim sos As InstalledSOSApplications = InstalledApplications.GetSOSApplications()
@@ -46,7 +46,7 @@ Public Class InstalledApplicationsTests
         Assert.Empty(sos.HomeDbApplications)
 
         Dim db As InstalledSOSDatabaseApplication = InstalledApplications.GetSOSDatabaseInstallations().Cast(Of InstalledSOSDatabaseApplication).Single()
-        Assert.Equal(dir & "/db2012/Data\", db.DataFolder.FullName)
+        Assert.Equal(dir & "/db2012/Data/", db.DataFolder.FullName)
         Assert.Equal(dir & "/db2012/Data/sosHOME2012.mdf", db.MDF.FullName)
         Assert.Equal(dir & "/db2012/Data/sosHOME2012_log.ldf", db.LDF.FullName)
 

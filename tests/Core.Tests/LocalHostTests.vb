@@ -32,14 +32,14 @@ Public Class LocalHostTests
         Environment.SetEnvironmentVariable("TEMP", temp)
         Try
             Assert.Equal(programFiles, host.ProgramFilesDirectory.FullName)
-            Assert.Equal(programFiles & "\", host.ProgramFilesFolder.FullName)
+            Assert.Equal(programFiles & "/", host.ProgramFilesFolder.FullName)
             Assert.Equal(programFiles & "/Microsoft SQL Server", host.SQLServerDirectory.FullName)
-            Assert.Equal(temp & "\", host.TempFolder.FullName)
+            Assert.Equal(temp & "/", host.TempFolder.FullName)
             Dim common As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-            Assert.Equal(common & "\", host.CommonApplicationDataFolder.FullName)
-            Assert.Equal(common & "/BELVONO\", host.BELVONODataFolder.FullName)
-            Assert.Equal(common & "/BELVONO/Switched-On Schoolhouse\", host.GeneralSOSDataFolder.FullName)
-            Assert.Equal(common & "/BELVONO/Switched-On Schoolhouse/mm-revisions\", host.DefaultMMRevisionsFolder.FullName)
+            Assert.Equal(common & "/", host.CommonApplicationDataFolder.FullName)
+            Assert.Equal(common & "/BELVONO/", host.BELVONODataFolder.FullName)
+            Assert.Equal(common & "/BELVONO/Switched-On Schoolhouse/", host.GeneralSOSDataFolder.FullName)
+            Assert.Equal(common & "/BELVONO/Switched-On Schoolhouse/mm-revisions/", host.DefaultMMRevisionsFolder.FullName)
 
             For Each d As String In {"belvono/Switched-On Schoolhouse 2012", "belvono (x86)/Switched-On Schoolhouse 2011", "belvono/Other"}
                 System.IO.Directory.CreateDirectory(System.IO.Path.Combine(programFiles, d))

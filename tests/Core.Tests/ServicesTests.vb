@@ -69,9 +69,9 @@ Public Class ServicesTests
             Dim inst As Instance = Instance.GetCurrentSOSInstance()
             Assert.Equal("MSSQL$SOSHOME", inst.ServiceName)
             Dim sql As SqlNTService = inst.NTService
-            Assert.Equal(mssql & "\", sql.MSSQLFolder.FullName)
-            Assert.Equal(mssql & "/data\", sql.DataFolder.FullName)
-            Assert.Equal(mssql & "/template data\", sql.TemplateDataFolder.FullName)
+            Assert.Equal(mssql & "/", sql.MSSQLFolder.FullName)
+            Assert.Equal(mssql & "/data/", sql.DataFolder.FullName)
+            Assert.Equal(mssql & "/template data/", sql.TemplateDataFolder.FullName)
 
             inst.StartService()
             Assert.True(sql.IsRunning)
