@@ -620,10 +620,9 @@ Namespace Utility
 		Public Function ExecuteNonQuery(ByVal sql As String, ByVal ut As UserType, Optional ByVal log As Boolean = True) As Integer
 			Dim ret As Integer = 0, sql_batch As String = "", batch_count As Integer = 0, pct_complete As Integer = 0
 			' Batches are split on lines holding only GO in any case, padded by spaces, tabs or
-			' the pipe character, and ended by CRLF. A GO line ended by a bare LF is not split and
-			' goes to the server as part of its batch. Example: "select 1\r\nGO\r\nselect 2" gives
-			' two batches.
-			Dim strBatches() As String = System.Text.RegularExpressions.Regex.Split(sql, "^[ |\t]*[gG][oO][ |\t]*\r\n", RegexOptions.Multiline)
+			' the pipe character, and ended by CRLF or by the LF that AppendLine writes under Mono.
+			' Example: "select 1\r\nGO\r\nselect 2" gives two batches.
+			Dim strBatches() As String = System.Text.RegularExpressions.Regex.Split(sql, "^[ |\t]*[gG][oO][ |\t]*\r?\n", RegexOptions.Multiline)
 			If strBatches.Length > 0 Then
 				Try
 					OpenConnection(ut)

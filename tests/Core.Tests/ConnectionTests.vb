@@ -1,0 +1,48 @@
+Imports System.Data.SqlClient
+
+<Collection("SqlServer")>
+Public Class ConnectionTests
+    <Fact>
+    Public Sub ConnectsAsSaAndAsTheSOSUser()
+        Dim cat As Catalog = SqlServerFixture.NewCatalog("SOSHOME2011")
+        cat.TestConnection(UserType.sa)
+
+        cat.Instance.EnsureLogin(cat.SOSUserName, cat.SOSUserPassword)
+        cat.SOSUser.Create(cat.SOSLogin, cat.SOSSchema)
+        cat.TestConnection(UserType.SOS)
+        Using cn As SqlConnection = cat.NewConnection(UserType.SOS)
+            cn.Open()
+            Assert.Equal("SOSHOME2011", cn.Database)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AWrongPasswordFailsAtOnce()
+        Dim inst As New Instance("(local)\SOSHOME")
+        inst.SAPassword = "not-the-password"
+        Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
+        Dim ex As SqlException = Assert.Throws(Of SqlException)(Sub() inst.Master.OpenConnection(UserType.sa))
+        Assert.Equal(18456, ex.Number)
+        Assert.True(watch.Elapsed.TotalSeconds < 5, "a failed login is not retried")
+    End Sub
+
+    <Fact>
+    Public Sub RetriesUntilTheDatabaseIsThere()
+        Dim inst As New Instance("(local)\SOSHOME")
+        Dim late As New Catalog("LATECOMER", inst)
+        If late.Exists Then late.Drop()
+        late.RetryFailedConnections = False
+        Assert.Equal(4060, Assert.Throws(Of SqlException)(Sub() late.OpenConnection(UserType.sa)).Number)
+
+        late.RetryFailedConnections = True
+        Dim creator As New Threading.Thread(Sub()
+                                                Threading.Thread.Sleep(1000)
+                                                Call New Catalog("LATECOMER", inst).Create()
+                                            End Sub)
+        creator.Start()
+        late.OpenConnection(UserType.sa)
+        Assert.Equal(1, late.ExecuteScaler("select count(*) from sys.database_files where type = 0", UserType.sa))
+        creator.Join()
+        late.Drop()
+    End Sub
+End Class

@@ -1,0 +1,104 @@
+Imports System.Data.SqlClient
+
+<Collection("SqlServer")>
+Public Class DatabaseLifecycleTests
+    Private mInstance As New Instance("(local)\SOSHOME")
+
+    <Fact>
+    Public Sub CreatesListsAndDropsDatabases()
+        Dim cat As Catalog = mInstance.CreateDatabase("Lifecycle")
+        Assert.Equal("LIFECYCLE", cat.Name)
+        Assert.True(cat.IsAttached)
+        Assert.EndsWith("Lifecycle.mdf", cat.MDF.FullName)
+        Assert.True(cat.MDF.Exists AndAlso cat.LDF.Exists)
+        Assert.Equal(SqlServerFixture.NewCatalog("SOSHOME2012").Name, mInstance.SOSCatalogs.Cast(Of Catalog).Single(Function(c) c.Name = "SOSHOME2012").Name)
+        Assert.DoesNotContain("LIFECYCLE", mInstance.SOSCatalogs.Cast(Of Catalog).Select(Function(c) c.Name))
+        Assert.Contains("MASTER", mInstance.Catalogs.Cast(Of Catalog).Select(Function(c) c.Name))
+        Assert.Equal(1801, Assert.Throws(Of SqlException)(Sub() mInstance.CreateDatabase("LIFECYCLE")).Number)
+
+        Dim mdf As File = cat.MDF
+        cat.Drop()
+        Assert.False(cat.Exists)
+        Assert.Null(mInstance.GetCatalog("Lifecycle"))
+        Assert.False(New File(mdf.FullName).Exists)
+    End Sub
+
+    <Fact>
+    Public Sub DetachesAndAttachesTheFiles()
+        Dim cat As Catalog = SqlServerFixture.NewCatalog("ATTACHING")
+        cat.ExecuteNonQuery("create table kept(v int)" & vbCrLf & "insert into kept values (7)", UserType.sa)
+        Dim mdf As File = cat.MDF, ldf As File = cat.LDF
+
+        cat.Detach()
+        Assert.False(cat.IsAttached)
+        Assert.True(mdf.Exists)
+        cat.Attach(mdf, ldf)
+        Assert.Equal(7, cat.ExecuteScaler("select v from kept", UserType.sa))
+
+        sp_detach_db.Exec(cat)
+        ldf.Delete()
+        Dim singleFile As New sp_attach_single_file_db(cat.Name, mdf)
+        singleFile.Execute(cat.Master)
+        Assert.True(New File(ldf.FullName).Exists, "the log is rebuilt")
+
+        sp_detach_db.Exec(cat)
+        Call New sp_attach_db(cat.Name, mdf, ldf).Execute(cat.Master)
+        Assert.Equal(7, cat.ExecuteScaler("select v from kept", UserType.sa))
+        Assert.Equal(1801, Assert.Throws(Of SqlException)(Sub() cat.Attach(mdf)).Number)
+    End Sub
+
+    <Fact>
+    Public Sub RestoresWhatItBackedUp()
+        Dim cat As Catalog = SqlServerFixture.NewCatalog("RESTORING")
+        cat.ExecuteNonQuery("create table t(v varchar(10))" & vbCrLf & "insert into t values ('before')", UserType.sa)
+        Dim bak As New File(System.IO.Path.Combine(TestEnv.NewTempFolder("backup"), "restoring.bak"))
+        cat.Backup(bak)
+        Assert.True(New File(bak.FullName).Exists)
+
+        cat.ExecuteNonQuery("update t set v = 'after'", UserType.sa)
+        cat.Restore(bak)
+        Assert.Equal("before", cat.ExecuteScaler("select v from t", UserType.sa))
+
+        cat.ExecuteNonQuery("update t set v = 'after'", UserType.sa)
+        cat.Restore(bak, True)
+        Assert.Equal("before", cat.ExecuteScaler("select v from t", UserType.sa))
+        Assert.Equal("MULTI_USER", New Catalog("RESTORING", mInstance).SysDatabase.UserAccessDesc)
+    End Sub
+
+    <Fact>
+    Public Sub ReportsFilesRecoveryModelAndSizeLimit()
+        Dim cat As Catalog = SqlServerFixture.NewCatalog("SETTINGS")
+        Assert.Equal("SETTINGS", cat.MDFLogicalName)
+        Assert.Equal("SETTINGS_log", cat.LDFLogicalName)
+        Assert.Equal("2097152", cat.MDFSize)
+        Assert.Equal("1048576", cat.LDFSize)
+        Assert.EndsWith("SETTINGS_log.ldf", cat.LDF.FullName)
+
+        Assert.Equal(RecoveryModel.Simple, cat.RecoveryModel)
+        cat.RecoveryModel = RecoveryModel.Full
+        Dim again As New Catalog("SETTINGS", mInstance)
+        Assert.Equal(RecoveryModel.Full, again.RecoveryModel)
+        Assert.Equal("ONLINE", again.SysDatabase.StateDesc)
+
+        Assert.Equal(New ByteConverter("10 GB").Bytes, mInstance.MDFSizeLimit)
+    End Sub
+
+    <Fact>
+    Public Sub RunsShellCommandsAndChecks()
+        Dim master As Catalog = mInstance.Master
+        Dim shell As New xp_cmdshell("echo 1 file copied")
+        shell.AllowSubstringInOutput("copied")
+        shell.Execute(master)
+        Assert.Equal("1 file copied" & vbCrLf, shell.Output)
+        Assert.Throws(Of DbCommandException)(Sub() xp_cmdshell.Exec(master, "echo Access is denied"))
+        ' Execute turns xp_cmdshell off again.
+        Assert.Equal(15281, Assert.Throws(Of SqlException)(Sub() master.ExecuteNonQuery("exec xp_cmdshell 'echo x'", UserType.sa)).Number)
+
+        Dim cat As Catalog = SqlServerFixture.NewCatalog("CHECKED")
+        Dim check As New DBCC With {.Catalog = cat}
+        check.Execute(master)
+        Assert.True(check.DoesOutputContain("8989"))
+        Assert.Equal("MULTI_USER", cat.SysDatabase.UserAccessDesc)
+        DBCC.Exec(master, cat)
+    End Sub
+End Class
