@@ -40,7 +40,7 @@ Public Class RevisionCatalog
         End If
 
         'Check to see if the RevisionCatalog has the proper table created
-        tbl = candidate.Tables(CONTENTS_TABLE_NAME)
+        tbl = candidate.Tables.Item(CONTENTS_TABLE_NAME)
         ' The table is created only when absent; an existing table's columns are not checked.
         If tbl Is Nothing Then
             tbl = New Table(CONTENTS_TABLE_NAME)

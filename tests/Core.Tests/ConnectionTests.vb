@@ -18,7 +18,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub AWrongPasswordFailsAtOnce()
-        Dim inst As New Instance("(local)\SOSHOME")
+        Dim inst As Instance = SqlServerFixture.SOSHome
         inst.SAPassword = "not-the-password"
         Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
         Dim ex As SqlException = Assert.Throws(Of SqlException)(Sub() inst.Master.OpenConnection(UserType.sa))
@@ -28,7 +28,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub RetriesUntilTheDatabaseIsThere()
-        Dim inst As New Instance("(local)\SOSHOME")
+        Dim inst As Instance = SqlServerFixture.SOSHome
         Dim late As New Catalog("LATECOMER", inst)
         If late.Exists Then late.Drop()
         late.RetryFailedConnections = False

@@ -2,24 +2,25 @@ Imports System.Data.SqlClient
 
 <Collection("SqlServer")>
 Public Class DatabaseLifecycleTests
-    Private mInstance As New Instance("(local)\SOSHOME")
-
     <Fact>
     Public Sub CreatesListsAndDropsDatabases()
-        Dim cat As Catalog = mInstance.CreateDatabase("Lifecycle")
+        Dim inst As Instance = SqlServerFixture.SOSHome
+        Dim cat As Catalog = inst.CreateDatabase("Lifecycle")
         Assert.Equal("LIFECYCLE", cat.Name)
         Assert.True(cat.IsAttached)
         Assert.EndsWith("Lifecycle.mdf", cat.MDF.FullName)
         Assert.True(cat.MDF.Exists AndAlso cat.LDF.Exists)
-        Assert.Equal(SqlServerFixture.NewCatalog("SOSHOME2012").Name, mInstance.SOSCatalogs.Cast(Of Catalog).Single(Function(c) c.Name = "SOSHOME2012").Name)
-        Assert.DoesNotContain("LIFECYCLE", mInstance.SOSCatalogs.Cast(Of Catalog).Select(Function(c) c.Name))
-        Assert.Contains("MASTER", mInstance.Catalogs.Cast(Of Catalog).Select(Function(c) c.Name))
-        Assert.Equal(1801, Assert.Throws(Of SqlException)(Sub() mInstance.CreateDatabase("LIFECYCLE")).Number)
+        SqlServerFixture.NewCatalog("SOSHOME2012")
+        Dim sos As IEnumerable(Of String) = inst.SOSCatalogs.Cast(Of Catalog).Select(Function(c) c.Name)
+        Assert.Contains("SOSHOME2012", sos)
+        Assert.DoesNotContain("LIFECYCLE", sos)
+        Assert.Contains("MASTER", inst.Catalogs.Cast(Of Catalog).Select(Function(c) c.Name))
+        Assert.Equal(1801, Assert.Throws(Of SqlException)(Sub() inst.CreateDatabase("LIFECYCLE")).Number)
 
         Dim mdf As File = cat.MDF
         cat.Drop()
         Assert.False(cat.Exists)
-        Assert.Null(mInstance.GetCatalog("Lifecycle"))
+        Assert.Null(inst.GetCatalog("Lifecycle"))
         Assert.False(New File(mdf.FullName).Exists)
     End Sub
 
@@ -62,7 +63,7 @@ Public Class DatabaseLifecycleTests
         cat.ExecuteNonQuery("update t set v = 'after'", UserType.sa)
         cat.Restore(bak, True)
         Assert.Equal("before", cat.ExecuteScaler("select v from t", UserType.sa))
-        Assert.Equal("MULTI_USER", New Catalog("RESTORING", mInstance).SysDatabase.UserAccessDesc)
+        Assert.Equal("MULTI_USER", New Catalog("RESTORING", SqlServerFixture.SOSHome).SysDatabase.UserAccessDesc)
     End Sub
 
     <Fact>
@@ -76,16 +77,16 @@ Public Class DatabaseLifecycleTests
 
         Assert.Equal(RecoveryModel.Simple, cat.RecoveryModel)
         cat.RecoveryModel = RecoveryModel.Full
-        Dim again As New Catalog("SETTINGS", mInstance)
+        Dim again As New Catalog("SETTINGS", SqlServerFixture.SOSHome)
         Assert.Equal(RecoveryModel.Full, again.RecoveryModel)
         Assert.Equal("ONLINE", again.SysDatabase.StateDesc)
 
-        Assert.Equal(New ByteConverter("10 GB").Bytes, mInstance.MDFSizeLimit)
+        Assert.Equal(New ByteConverter("10 GB").Bytes, SqlServerFixture.SOSHome.MDFSizeLimit)
     End Sub
 
     <Fact>
     Public Sub RunsShellCommandsAndChecks()
-        Dim master As Catalog = mInstance.Master
+        Dim master As Catalog = SqlServerFixture.SOSHome.Master
         Dim shell As New xp_cmdshell("echo 1 file copied")
         shell.AllowSubstringInOutput("copied")
         shell.Execute(master)

@@ -13,13 +13,30 @@ Public Class SqlServerFixture
         mserver.Start()
     End Sub
 
+    Public Shared Function SOSHome() As Instance
+        Return New Instance("(local)\SOSHOME")
+    End Function
+
     ''' <summary>
     ''' A catalog of the configured instance, created anew on the server.
     ''' </summary>
     Public Shared Function NewCatalog(name As String) As Catalog
-        Dim cat As New Catalog(name, New Instance("(local)\SOSHOME"))
+        Dim cat As New Catalog(name, SOSHome)
         If cat.Exists Then cat.Drop()
         cat.Create(True)
+        Return cat
+    End Function
+
+    ''' <summary>
+    ''' A new SOS catalog holding the application tables 002 reads and writes, at dbVersion.
+    ''' </summary>
+    Public Shared Function NewSOSCatalog(name As String, dbVersion As String) As Catalog
+        Dim cat As Catalog = NewCatalog(name)
+        cat.ExecuteNonQuery("create table application_settings(db_version varchar(20), app_version varchar(10), show_registration_ind int, registration_completed_ind int, app_enabled_ind int)" & vbCrLf &
+            "insert into application_settings values ('" & dbVersion & "', '', 1, 0, 0)" & vbCrLf &
+            "create table [user](user_id varchar(20), password varchar(32), user_type char(1))" & vbCrLf &
+            "create table term(id int)" & vbCrLf & "create table student_subject(id int)" & vbCrLf &
+            "create table student_unit(id int)" & vbCrLf & "create table student_assignment(id int)", UserType.sa)
         Return cat
     End Function
 

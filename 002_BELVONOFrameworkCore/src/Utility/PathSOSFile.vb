@@ -62,14 +62,15 @@ Public Class PathSOSFile
     End Sub
 
     ''' <summary>
-    ''' Writes three lines in the order Load expects: the MDF path, the instance name and the
-    ''' encrypted connection string. MDF, Catalog and Catalog.Instance must all be set.
+    ''' Writes three lines in the order Load expects: the MDF path, the instance's full name
+    ''' (server\instance, as Load's Instance takes it) and the encrypted connection string. MDF,
+    ''' Catalog and Catalog.Instance must all be set.
     ''' </summary>
     Public Sub Save()
         Dim wrtr As System.IO.StreamWriter = File.CreateText
         Try
             wrtr.WriteLine(Me.MDF.FullName.ToUpper)
-            wrtr.WriteLine(Me.Catalog.Instance.Name)
+            wrtr.WriteLine(Me.Catalog.Instance.FullName)
             wrtr.WriteLine(Me.Catalog.SAConnectionString.Encrypt)
         Catch ex As Exception
             Throw ex
