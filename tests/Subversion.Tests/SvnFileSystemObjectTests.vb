@@ -52,8 +52,7 @@ Public Class SvnFileSystemObjectTests
             Assert.StartsWith("M       ", lines("a.txt"))
             Assert.StartsWith(" M      ", lines("b.txt"))
             Assert.StartsWith("?       ", lines("loose.txt"))
-            Assert.StartsWith("A       ", lines("new.txt"))
-            Assert.EndsWith("new.txt", lines("new.txt"))
+            Assert.Equal("A       new.txt", lines("new.txt"))
         End Using
     End Sub
 
