@@ -548,8 +548,8 @@ Friend Class Engine
                 column = "recovery_model"
                 v = Array.IndexOf({"full", "bulk_logged", "simple"}, Word(t, 5)) + 1
                 If v = 0 Then Throw Syntax(t(5))
-            Case "single_user", "multi_user", "restricted_user" : column = "user_access_desc"
-            Case "emergency", "online", "offline" : column = "state_desc"
+            Case "single_user", "multi_user" : column = "user_access_desc"
+            Case "emergency", "online" : column = "state_desc"
             Case Else : Throw Syntax(t(4))
         End Select
         Exec("update $m.__databases set " & column & " = @p1 where name = @p0", name, v)

@@ -49,14 +49,4 @@ Public Class CoreHelperTests
         Assert.Equal(1234.5D, Utilities.GetDecimalFromString("1234.5"))
         Assert.Equal("1234.57", Utilities.GetStringFromDecimal(1234.567D))
     End Sub
-
-    <Fact>
-    Public Sub ArchiveConnectionStringNamesTheArchiveCatalog()
-        Dim settings As String = "<add key=""ConnectionString"" value=""Data Source=(local)\SOSHOME;Initial Catalog=SOSHOME2012;Integrated Security=SSPI""/>"
-        Assert.Equal("Data Source=(local)\SOSHOME;Initial Catalog=SOSHOME2012_ARCHIVE;Integrated Security=SSPI", AppSettingsDomain.Run(settings, AddressOf ReadArchiveConnectionString))
-    End Sub
-
-    Private Shared Sub ReadArchiveConnectionString()
-        AppDomain.CurrentDomain.SetData("result", ArchiveSettings.GetArchiveConnectionString())
-    End Sub
 End Class

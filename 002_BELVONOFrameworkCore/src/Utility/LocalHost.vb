@@ -428,8 +428,8 @@ Public Class LocalHost
         Return New Folder(GetFolderPath(specialFolder))
     End Function
     ''' <summary>
-    ''' Off Windows, Mono gives no path for ProgramFiles or System; the environment variable of the
-    ''' same name (%ProgramFiles% on Windows) names the folder there.
+    ''' Off Windows, Mono gives no path for ProgramFiles; the environment variable of that name (set
+    ''' on Windows too, as %ProgramFiles%) names the folder there.
     ''' </summary>
     Private Shared Function GetFolderPath(ByVal specialFolder As System.Environment.SpecialFolder) As String
         Dim path As String = System.Environment.GetFolderPath(specialFolder)
