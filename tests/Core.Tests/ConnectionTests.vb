@@ -20,10 +20,17 @@ Public Class ConnectionTests
     Public Sub AWrongPasswordFailsAtOnce()
         Dim inst As Instance = SqlServerFixture.SOSHome
         inst.SAPassword = "not-the-password"
-        Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew
-        Dim ex As SqlException = Assert.Throws(Of SqlException)(Sub() inst.Master.OpenConnection(UserType.sa))
-        Assert.Equal(18456, ex.Number)
-        Assert.True(watch.Elapsed.TotalSeconds < 5, "a failed login is not retried")
+        Dim logged As New List(Of String)
+        Dim note As LogEntries.EntryAddedEventHandler = Sub(m, v) logged.Add(m)
+        AddHandler inst.Master.Log.EntryAdded, note
+        Try
+            Dim ex As SqlException = Assert.Throws(Of SqlException)(Sub() inst.Master.OpenConnection(UserType.sa))
+            Assert.Equal(18456, ex.Number)
+        Finally
+            RemoveHandler inst.Master.Log.EntryAdded, note
+        End Try
+        Assert.Contains("Connection not opened", logged)
+        Assert.DoesNotContain(logged, Function(m) m.StartsWith("Retrying connect"))
     End Sub
 
     <Fact>

@@ -67,8 +67,12 @@ Public Class HelperTests
         Assert.True(New PathString(file).IsFile)
         Assert.False(New PathString(file & ".none").Exists)
 
-        Assert.Equal("", New ParameterLine().GetValueFor("no-such-option"))
-        Assert.False(CBool(New ParameterLine().DoesOptionExist("no-such-option")))
+        ' The test host is started with "--port <number>".
+        Dim args As New ParameterLine
+        Assert.True(CBool(args.DoesOptionExist("--port")))
+        Assert.Matches("^[0-9]+$", args.GetValueFor("--port"))
+        Assert.Equal("", args.GetValueFor("no-such-option"))
+        Assert.False(CBool(args.DoesOptionExist("no-such-option")))
 
         Dim root As String = New Folder(dir).Drive.Name
         Assert.Contains(root, Drives.GetDrives.Cast(Of Drive).Select(Function(d) d.Name))

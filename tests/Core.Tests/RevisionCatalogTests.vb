@@ -37,15 +37,11 @@ Public Class RevisionCatalogTests
 
         ' The locations file names the client folder; it lives in the machine's SOS data folder.
         Dim client As String = TestEnv.NewTempFolder("mm-revisions")
-        Dim locations As New MMRevisionsLocationsFile
-        locations.Parent.Create()
-        System.IO.File.WriteAllText(locations.FullName, client & vbCrLf)
-        Try
-            Revisions.EnsureMMRevisionsAreUpToDate("Math")
-            Dim downloaded As String = System.IO.Path.Combine(client, "math", "unit1", "intro", "3", "file.swf")
-            Assert.Equal(New Byte() {1, 2, 3}, System.IO.File.ReadAllBytes(downloaded))
-        Finally
-            locations.Delete(True) ' with the folders it leaves empty
-        End Try
+        WithClientFolders(
+            Sub()
+                Revisions.EnsureMMRevisionsAreUpToDate("Math")
+                Dim downloaded As String = System.IO.Path.Combine(client, "math", "unit1", "intro", "3", "file.swf")
+                Assert.Equal(New Byte() {1, 2, 3}, System.IO.File.ReadAllBytes(downloaded))
+            End Sub, client)
     End Sub
 End Class
