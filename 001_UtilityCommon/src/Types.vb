@@ -81,8 +81,8 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
                 .Enabled = Me.Enabled
                 .Name = Name
                 ' A port rule must hold a single numeric port here; a list, a range or an
-                ' empty value makes CInt throw.
-                .Port = CInt(Me.LocalPorts)
+                ' empty value makes Integer.Parse throw.
+                .Port = Integer.Parse(Me.LocalPorts)
                 .Protocol = CType(Me.Protocol, NetFwTypeLib.NET_FW_IP_PROTOCOL_)
                 .RemoteAddresses = Me.RemoteAddresses
                 .Scope = Me.Scope

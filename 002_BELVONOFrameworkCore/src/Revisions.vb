@@ -320,17 +320,17 @@ Public Class Revisions
                     If lt = LoadType.AllContent Then sb.Append(", xml as contents")
                     sb.AppendLine()
                     sb.AppendLine("from curriculum_revision")
+                    If ns IsNot Nothing Then sb.AppendLine("where namespace = @namespace")
                 End If
             Else
                 sb.Append("select namespace, folder, filename, extension, revision")
                 If lt = LoadType.AllContent Or lt = LoadType.AllMMContent Then sb.Append(", contents")
                 sb.AppendLine()
                 sb.AppendLine("from mmupdate" & i & "..curriculum_revision")
+                If ns IsNot Nothing Then sb.AppendLine("where namespace = @namespace")
             End If
 
         Next
-
-        If ns IsNot Nothing Then sb.AppendLine("where namespace = @namespace")
 
         Return sb.ToString
 

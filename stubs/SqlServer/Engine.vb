@@ -356,6 +356,7 @@ Friend Class Engine
             ElseIf x.IsWord("@@servicename") Then
                 sb.Append(Literal(mstore.Name))
             ElseIf table AndAlso x.IsWord("clustered", "nonclustered") Then
+            ElseIf table AndAlso x.Text = "," AndAlso nx = ")" Then ' a column list may end in a comma
             ElseIf table AndAlso x.IsWord("with") AndAlso nx = "(" Then
                 i = t.FindIndex(i, Function(y) y.Text = ")")
             ElseIf table AndAlso x.IsWord("on") AndAlso nx.ToLower = "primary" Then

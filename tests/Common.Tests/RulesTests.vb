@@ -94,6 +94,12 @@ Public Class RulesTests
 
         found.Delete()
         Assert.Equal(0, Rules.GetRules(True).Count)
+
+        ' A port list is refused, not read as one number (80,81 -> 8081).
+        Dim list As RuleV5 = RuleV5.NewPortRule
+        list.Name = "Web" : list.LocalPorts = "80,81" : list.Protocol = Proto.TCP
+        Assert.Throws(Of FormatException)(Sub() list.Save())
+        Assert.Equal(0, Rules.GetRules(True).Count)
     End Sub
 
     <Fact>

@@ -25,4 +25,12 @@ Public Class RegistryPathTests
         Assert.False(app.Exists)
         Assert.Null(Registry.LocalMachine.OpenSubKey("SOFTWARE\CoreTests\App\Child"))
     End Sub
+
+    <Fact>
+    Public Sub SettingValueWritesItUnderTheKeyCreatedWhenMissing()
+        RegistryPath.Delete("HKLM\SOFTWARE\Example")
+        Dim location As New RegistryPath("HKLM\SOFTWARE\Example\InstallLocation")
+        location.Value = "/opt/example"
+        Assert.Equal("/opt/example", Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Example", "InstallLocation", Nothing))
+    End Sub
 End Class

@@ -44,4 +44,47 @@ Public Class RevisionCatalogTests
                 Assert.Equal(New Byte() {1, 2, 3}, System.IO.File.ReadAllBytes(downloaded))
             End Sub, client)
     End Sub
+
+    <Fact>
+    Public Sub ReadsOneNamespaceAcrossTheCommonTableAndEachRevisionCatalog()
+        Dim rev0 As RevisionCatalog = PrepareRevisionCatalog()
+        Dim main As Catalog = Catalog.GetMainCatalog
+        main.ExecuteNonQuery("create table curriculum_revision(namespace varchar(100), folder varchar(100), filename varchar(100), revision int, xml varchar(200))" & vbCrLf &
+            "insert into curriculum_revision values ('math', 'unit1', 'intro', 1, '<math/>')" & vbCrLf &
+            "insert into curriculum_revision values ('sci', 'unit1', 'intro', 1, '<sci/>')", UserType.sa)
+        Dim rev1 As New RevisionCatalog(SqlServerFixture.NewCatalog("MMUPDATE1"))
+        RevisionCatalogs.All().Add(rev1)
+        Try
+            rev1.ExecuteNonQuery("create table curriculum_revision(namespace varchar(100), folder varchar(100), filename varchar(100), extension varchar(10), revision int, contents varbinary(max))", UserType.sa)
+            rev0.ExecuteNonQuery("delete from curriculum_revision", UserType.sa)
+            For Each cat As Catalog In {rev0, rev1}
+                Using cn As SqlConnection = cat.NewConnection(UserType.sa)
+                    cn.Open()
+                    For Each ns As String In {"math", "sci"}
+                        Dim cmd As New SqlCommand("insert into curriculum_revision values (@ns, @folder, 'intro', 'swf', 2, @contents)", cn)
+                        cmd.Parameters.AddWithValue("@ns", ns)
+                        cmd.Parameters.AddWithValue("@folder", cat.Name.ToLower)
+                        cmd.Parameters.AddWithValue("@contents", System.Text.Encoding.ASCII.GetBytes(ns & " " & cat.Name.ToLower))
+                        cmd.ExecuteNonQuery()
+                    Next
+                End Using
+            Next
+
+            Dim rows As New List(Of String)
+            Using dr As SqlDataReader = main.ExecuteReader(Revisions.GetCurriculumRevisionsSql("math", Revisions.LoadType.MetaDataOnly), UserType.SOS, New SqlParameter("@namespace", "math"))
+                While dr.Read
+                    rows.Add(dr("namespace") & " " & dr("folder") & " " & dr("extension"))
+                End While
+            End Using
+            Assert.Equal({"math mmupdate0 swf", "math mmupdate1 swf", "math unit1 xml"}, rows.OrderBy(Function(r) r))
+
+            Dim client As String = TestEnv.NewTempFolder("mm-namespace")
+            WithClientFolders(Sub() Revisions.EnsureMMRevisionsAreUpToDate("Math"), client)
+            Assert.Equal("math mmupdate1", System.IO.File.ReadAllText(System.IO.Path.Combine(client, "math", "mmupdate1", "intro", "2", "file.swf")))
+            Assert.Equal({"math"}, System.IO.Directory.GetDirectories(client).Select(Function(d) System.IO.Path.GetFileName(d)))
+        Finally
+            RevisionCatalogs.All().RemoveAt(RevisionCatalogs.All().Count - 1)
+            rev1.Drop()
+        End Try
+    End Sub
 End Class

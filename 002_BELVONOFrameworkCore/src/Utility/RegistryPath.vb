@@ -118,7 +118,7 @@ Partial Public Class RegistryPath
             Return CStr(Registry.GetValue(DirName, BaseName, CStr("")))
         End Get
         Set(ByVal Value As String)
-            Throw New NotImplementedException("Setting key values is not implemented yet.")
+            Registry.SetValue(DirName, BaseName, Value)
         End Set
     End Property
     Public ReadOnly Property BaseKey() As String
