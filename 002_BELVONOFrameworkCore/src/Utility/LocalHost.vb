@@ -135,8 +135,16 @@ Public Class LocalHost
             For Each adapter As NetworkInterface In NetworkInterface.GetAllNetworkInterfaces
                 If adapter.OperationalStatus = OperationalStatus.Up Then
                     For Each address As UnicastIPAddressInformation In adapter.GetIPProperties.UnicastAddresses
-                        If address.DuplicateAddressDetectionState = DuplicateAddressDetectionState.Preferred AndAlso _
-                            address.AddressPreferredLifetime <> UInt32.MaxValue Then
+                        ' Mono leaves both members NotImplemented: there an address counts as
+                        ' preferred with a finite lifetime unless it is on the loopback adapter.
+                        Dim preferred As Boolean
+                        Try
+                            preferred = address.DuplicateAddressDetectionState = DuplicateAddressDetectionState.Preferred AndAlso _
+                                address.AddressPreferredLifetime <> UInt32.MaxValue
+                        Catch ex As NotImplementedException
+                            preferred = adapter.NetworkInterfaceType <> NetworkInterfaceType.Loopback
+                        End Try
+                        If preferred Then
                             selected = address.Address
                             If address.Address.AddressFamily = AddressFamily.InterNetwork Then
                                 Exit For
