@@ -1,7 +1,8 @@
 ' Part of the SQL Server stand-in (see Server.vb): one instance's databases, each one SQLite file at
 ' its data-file path, with an empty file at its log path. master.mdf keeps the server's tables
-' (__databases, __logins); every database file keeps __files, __principals, __schemas and
-' __rolemembers. The system views 002 reads are built over these tables per connection.
+' (__databases, __logins); every database file keeps __files, __principals, __schemas,
+' __rolemembers and __procedures. The system views 002 reads are built over these tables per
+' connection.
 Friend Class DataStore
     Public Const PRODUCT_VERSION As String = "10.50.1600.1"
 
@@ -78,6 +79,7 @@ Friend Class DataStore
              "create table __principals(name text collate nocase primary key, type text, sid text, default_schema text);" &
              "create table __schemas(name text collate nocase primary key, owner text collate nocase);" &
              "create table __rolemembers(role text collate nocase, member text collate nocase, primary key(role, member));" &
+             "create table __procedures(name text collate nocase primary key, text text);" &
              "insert into __principals values('dbo', 'S', '01', 'dbo'), ('guest', 'S', null, 'guest'), ('public', 'R', null, null), ('db_owner', 'R', null, null), ('db_backupoperator', 'R', null, null);" &
              "insert into __schemas values('dbo', 'dbo'), ('guest', 'guest'), ('sys', 'sys'), ('INFORMATION_SCHEMA', 'INFORMATION_SCHEMA'), ('db_owner', 'db_owner'), ('db_backupoperator', 'db_backupoperator');" &
              "insert into __files values(1, 0, @p0, @p1, @p2), (2, 1, @p3, @p4, @p5)", dataName, mdf, dataPages, logName, ldf, logPages)

@@ -2,13 +2,15 @@
 ' shapes 002 sends. select, insert, update, delete and create / drop of tables and views run on
 ' SQLite after a few rewrites ([names], db..table, dbo., the system views, serverproperty,
 ' object_id, @@SERVICENAME). The server's own statements and system procedures are carried out
-' here on DataStore's tables. Errors carry SQL Server's numbers and stop the request.
+' here on DataStore's tables. Errors carry SQL Server's numbers and stop the request. Procedures,
+' transactions and RAISERROR are in Procedures.vb.
 Imports System.Text
 Imports System.Text.RegularExpressions
 
 Friend Class SqlError
     Inherits Exception
     Public ReadOnly Number As Integer, Severity As Integer
+    Public State As Integer = 1
     Public Sub New(number As Integer, message As String, Optional severity As Integer = 16)
         MyBase.New(message)
         Me.Number = number
@@ -80,20 +82,21 @@ Friend Class Engine
     ''' Opens the session's database, with master attached when it is another one.
     ''' </summary>
     Private Sub Connected(work As Action)
-        Dim file As String = mstore.PathOf(msession.Database)
-        If file Is Nothing Then Throw New SqlError(911, "Database '" & msession.Database & "' does not exist. Make sure that the name is entered correctly.")
-        mconn = DataStore.Open(file)
+        Dim file As String = mstore.PathOf(CurrentDb)
+        If file Is Nothing Then Throw New SqlError(911, "Database '" & CurrentDb & "' does not exist. Make sure that the name is entered correctly.")
+        Dim opened As Boolean = mconn Is Nothing ' an open transaction keeps its connection
+        If opened Then mconn = DataStore.Open(file)
         Try
             ms = "main"
-            If Not msession.Database.Equals("master", StringComparison.OrdinalIgnoreCase) Then
+            If Not CurrentDb.Equals("master", StringComparison.OrdinalIgnoreCase) Then
                 ms = "master"
-                NonQuery("attach database " & Literal(mstore.MasterPath) & " as master")
+                If opened Then NonQuery("attach database " & Literal(mstore.MasterPath) & " as master")
             End If
             work()
         Catch ex As SqliteException
             Throw Translate(ex)
         Finally
-            mconn.Close()
+            If Not mheld Then mconn.Close() : mconn = Nothing
         End Try
     End Sub
 
@@ -168,6 +171,10 @@ Friend Class Engine
         If t(i).IsWord("begin") Then
             i += 1
             s.Body = ParseList(t, i, True)
+        ElseIf t(i).IsWord("create") AndAlso i + 1 < t.Count AndAlso t(i + 1).IsWord("procedure", "proc") Then
+            ' A procedure's body runs to the end of the batch.
+            s.Toks = t.GetRange(i, t.Count - i)
+            i = t.Count
         ElseIf t(i).IsWord("if") Then
             i += 1
             s.Cond = Take(t, i)
@@ -206,7 +213,7 @@ Friend Class Engine
             Return Not (r.Last.IsWord("union", "all", "as", "grant") OrElse (r(0).IsWord("insert") AndAlso Not r.Any(Function(y) y.IsWord("values"))))
         End If
         Return x.IsWord("insert", "update", "delete", "create", "drop", "alter", "exec", "execute", "if", "begin", "end", "else",
-                        "grant", "backup", "restore", "dbcc", "reconfigure")
+                        "grant", "backup", "restore", "dbcc", "reconfigure", "declare", "raiserror")
     End Function
 #End Region
 
@@ -231,8 +238,14 @@ Friend Class Engine
         Dim w0 As String = Word(t, 0), w1 As String = Word(t, 1)
         Select Case w0
             Case "select"
-                Results.Add(Query(ToSqlite(t)))
+                If w1.StartsWith("@") AndAlso Word(t, 2) = "=" Then SelectInto(t) Else Results.Add(Query(ToSqlite(t)))
                 Return
+            Case "declare"
+                For Each x As Tok In t.Where(Function(y) y.Text.StartsWith("@"))
+                    mparams(x.Text) = DBNull.Value
+                Next
+                Return
+            Case "raiserror" : RaisError(t)
             Case "insert", "update", "delete"
                 Results.Add(New Result With {.Count = NonQuery(ToSqlite(t))})
                 Return
@@ -253,6 +266,7 @@ Friend Class Engine
                     Case "drop schema"
                         If Exec("delete from main.__schemas where name = @p0", t(2).Text) = 0 Then Throw New SqlError(15151, "Cannot drop the schema '" & t(2).Text & "', because it does not exist or you do not have permission.")
                     Case "create table", "create view", "drop table", "drop view" : NonQuery(ToSqlite(t))
+                    Case "create procedure", "create proc" : CreateProcedure(t)
                     Case Else : Throw Syntax(t(1))
                 End Select
             Case "grant" : Grant(t)
@@ -342,6 +356,11 @@ Friend Class Engine
             ElseIf x.IsWord("sys") AndAlso nx = "." Then
                 sb.Append(View("sys_" & t(i + 2).Text))
                 i += 2
+            ElseIf i = 0 AndAlso x.IsWord("delete") AndAlso Not nx.Equals("from", StringComparison.OrdinalIgnoreCase) Then
+                sb.Append("delete from") ' FROM is optional in T-SQL
+            ElseIf x.IsWord("dateadd") AndAlso nx = "(" Then
+                sb.Append("dateadd('" & t(i + 2).Text & "'") ' the date part is a keyword: dateadd(second, n, d)
+                i += 2
             ElseIf x.Kind = "w"c AndAlso DataStore.Views.ContainsKey(x.Text) Then
                 sb.Append(View(x.Text))
             ElseIf x.IsWord("serverproperty", "object_id") AndAlso nx = "(" Then
@@ -394,7 +413,7 @@ Friend Class Engine
     ''' db..table: the database's file is attached under its name.
     ''' </summary>
     Private Function Attach(db As String) As String
-        If db.Equals(msession.Database, StringComparison.OrdinalIgnoreCase) Then Return "main"
+        If db.Equals(CurrentDb, StringComparison.OrdinalIgnoreCase) Then Return "main"
         If mattached.Add(db) Then
             Dim file As String = DbFile(db)
             If file Is Nothing Then Throw New SqlError(911, "Database '" & db & "' does not exist. Make sure that the name is entered correctly.")
@@ -658,7 +677,10 @@ Friend Class Engine
     Private Sub Proc(name As String, args As List(Of KeyValuePair(Of String, Object)))
         Dim names() As String = Nothing
         If name.StartsWith("sys.", StringComparison.OrdinalIgnoreCase) OrElse name.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) Then name = name.Substring(4)
-        If Not PROCS.TryGetValue(name, names) Then Throw New SqlError(2812, "Could not find stored procedure '" & name & "'.")
+        If Not PROCS.TryGetValue(name, names) Then
+            UserProc(name, args)
+            Return
+        End If
         Dim v(names.Length - 1) As String
         For i As Integer = 0 To args.Count - 1
             Dim key As String = args(i).Key

@@ -9,6 +9,7 @@ Friend Class Session
     Private Shared ReadOnly COLLATION() As Byte = {&H9, &H4, &HD0, &H0, &H34}
 
     Private mclient As TcpClient, mstream As NetworkStream, mstore As DataStore
+    Private mtx As Engine ' the engine of the open transaction
     Public Login As String, Database As String
 
     Public Sub New(client As TcpClient, store As DataStore)
@@ -27,6 +28,7 @@ Friend Class Session
                     Case &H10 : If Not DoLogin(msg) Then Exit Do
                     Case &H1 : Answer(msg, Function(e) e.Execute(Encoding.Unicode.GetString(msg, Headers(msg), msg.Length - Headers(msg)), Nothing), False)
                     Case &H3 : Answer(msg, Function(e) New RpcCall(msg, Headers(msg)).Execute(e), True)
+                    Case &HE : Transact(msg)
                 End Select
             Loop
         Catch ex As IOException ' the client went away
@@ -116,11 +118,12 @@ Friend Class Session
     End Function
 
     ''' <summary>
-    ''' Runs a request and sends its results: each statement's rows and DONE (DONEINPROC in an RPC),
+    ''' Runs a request (in the open transaction's engine, if any) and sends its results: each statement's rows and DONE (DONEINPROC in an RPC),
     ''' then an error if one stopped it, and a final DONE (DONEPROC after a return status).
     ''' </summary>
     Private Sub Answer(msg() As Byte, work As Func(Of Engine, List(Of Result)), rpc As Boolean)
-        Dim e As New Engine(Me, mstore), t As New Tokens, fail As SqlError = Nothing
+        Dim e As Engine = If(mtx, New Engine(Me, mstore)), t As New Tokens, fail As SqlError = Nothing
+        e.Results.Clear()
         Try
             work(e)
         Catch ex As SqlError
@@ -137,6 +140,25 @@ Friend Class Session
         Else
             t.Done(&HFD, If(fail Is Nothing, 0, 2), 0, 0)
         End If
+        Send(t.ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' A transaction manager request: 5 begins a transaction, 7 commits it, 8 rolls it back. The
+    ''' reply's ENVCHANGE gives the begun transaction's 8-byte id, or the ended one's.
+    ''' </summary>
+    Private Sub Transact(msg() As Byte)
+        Dim kind As Integer = BitConverter.ToUInt16(msg, Headers(msg)), t As New Tokens
+        Dim e As Engine = If(mtx, New Engine(Me, mstore)), id() As Byte = BitConverter.GetBytes(CLng(e.GetHashCode))
+        Try
+            e.Transaction(If(kind = 5, "begin", If(kind = 7, "commit", "rollback")))
+            mtx = If(kind = 5, e, Nothing)
+            t.U8(&HE3) : t.U16(11) : t.U8(If(kind = 5, 8, kind + 2))
+            If kind = 5 Then t.U8(8) : t.Bytes(id) : t.U8(0) Else t.U8(0) : t.U8(8) : t.Bytes(id)
+            t.Done(&HFD, 0, 0, 0)
+        Catch ex As SqlError
+            t.Err(ex) : t.Done(&HFD, 2, 0, 0)
+        End Try
         Send(t.ToArray)
     End Sub
 
@@ -179,12 +201,14 @@ Friend Class Session
         Private Shared Function ReadValue(msg() As Byte, ByRef pos As Integer) As Object
             Dim type As Byte = msg(pos) : pos += 1
             Select Case type
-                Case &H26, &H68, &H6D ' INTN, BITN, FLTN
+                Case &H26, &H68, &H6D, &H6F, &H24 ' INTN, BITN, FLTN, DATETIMN, GUID
                     Dim len As Integer = msg(pos + 1) : pos += 2
                     If len = 0 Then Return DBNull.Value
                     Dim v As Object
                     Select Case True
                         Case type = &H6D : v = If(len = 8, BitConverter.ToDouble(msg, pos), CDbl(BitConverter.ToSingle(msg, pos)))
+                        Case type = &H6F : v = New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(msg, pos)).AddMilliseconds(BitConverter.ToUInt32(msg, pos + 4) / 0.3)
+                        Case type = &H24 : v = New Guid(msg.Skip(pos).Take(16).ToArray).ToString
                         Case len = 1 : v = CInt(msg(pos))
                         Case len = 2 : v = CInt(BitConverter.ToInt16(msg, pos))
                         Case len = 4 : v = BitConverter.ToInt32(msg, pos)
@@ -253,7 +277,7 @@ Friend Class Session
         Public Sub Err(e As SqlError)
             Dim server As String = Environment.MachineName
             U8(&HAA) : U16(4 + 1 + 1 + 2 + e.Message.Length * 2 + 1 + server.Length * 2 + 1 + 4)
-            U32(e.Number) : U8(1) : U8(e.Severity)
+            U32(e.Number) : U8(e.State) : U8(e.Severity)
             U16(e.Message.Length) : Bytes(Encoding.Unicode.GetBytes(e.Message))
             BVarChar(server) : U8(0) : U32(1)
         End Sub
