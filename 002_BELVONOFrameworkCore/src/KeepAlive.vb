@@ -134,8 +134,9 @@ Public Class KeepAliveException : Inherits Exception
         If ex.State = 1 Then
             ' For "In use;computer:LAB1,pid:42", Computer is LAB1 and Pid is 42. Unknown keys
             ' are ignored, and missing ones keep "" or -1. A message with no ";" or a pair
-            ' with no ":" throws here.
-            Dim props = ex.Message.Split(";"c)(1).Split(","c)
+            ' with no ":" throws here. The first error's own text is read, as Class and State
+            ' are: under Mono Message repeats it on a second line.
+            Dim props = ex.Errors(0).Message.Split(";"c)(1).Split(","c)
             For Each prop In props
                 Dim parts = prop.Split(":"c)
                 Select Case parts(0).ToLower.Trim

@@ -28,7 +28,8 @@ Public Class SqlServerFixture
     End Function
 
     ''' <summary>
-    ''' A new SOS catalog holding the application tables 002 reads and writes, at dbVersion.
+    ''' A new SOS catalog holding the application tables 002 reads and writes, at dbVersion: a few
+    ''' made here, and the shipped home-catalog.sql's tables and procedures, run as the installer does.
     ''' </summary>
     Public Shared Function NewSOSCatalog(name As String, dbVersion As String) As Catalog
         Dim cat As Catalog = NewCatalog(name)
@@ -36,7 +37,10 @@ Public Class SqlServerFixture
             "insert into application_settings values ('" & dbVersion & "', '', 1, 0, 0)" & vbCrLf &
             "create table [user](user_id varchar(20), password varchar(32), user_type char(1))" & vbCrLf &
             "create table term(id int)" & vbCrLf & "create table student_subject(id int)" & vbCrLf &
-            "create table student_unit(id int)" & vbCrLf & "create table student_assignment(id int)", UserType.sa)
+            "create table student_unit(id int)", UserType.sa)
+        Using script As New System.IO.StreamReader(GetType(SqlServerFixture).Assembly.GetManifestResourceStream("home-catalog.sql"))
+            cat.ExecuteNonQuery(script.ReadToEnd, UserType.sa)
+        End Using
         Return cat
     End Function
 
