@@ -49,9 +49,8 @@ Public Class RevisionCatalogTests
     Public Sub ReadsOneNamespaceAcrossTheCommonTableAndEachRevisionCatalog()
         Dim rev0 As RevisionCatalog = PrepareRevisionCatalog()
         Dim main As Catalog = Catalog.GetMainCatalog
-        main.ExecuteNonQuery("create table curriculum_revision(namespace varchar(100), folder varchar(100), filename varchar(100), revision int, xml varchar(200))" & vbCrLf &
-            "insert into curriculum_revision values ('math', 'unit1', 'intro', 1, '<math/>')" & vbCrLf &
-            "insert into curriculum_revision values ('sci', 'unit1', 'intro', 1, '<sci/>')", UserType.sa)
+        main.ExecuteNonQuery("insert into curriculum_revision (namespace, folder, filename, revision, xml) values ('math', 'unit1', 'intro', 1, '<math/>')" & vbCrLf &
+            "insert into curriculum_revision (namespace, folder, filename, revision, xml) values ('sci', 'unit1', 'intro', 1, '<sci/>')", UserType.sa)
         Dim rev1 As New RevisionCatalog(SqlServerFixture.NewCatalog("MMUPDATE1"))
         RevisionCatalogs.All().Add(rev1)
         Try
