@@ -8,6 +8,8 @@ Public Class ExtensionTests
         list.Add("a\b\swf", True)
         list.Add("a\b\swf", True)
         Assert.Equal(1, list.Count)
+        list.Add("a\b\swf", False)
+        Assert.Equal(2, list.Count)
 
         Dim chars As Char() = {"*"c}
         chars.Add("/"c, "\"c)

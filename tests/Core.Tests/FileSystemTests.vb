@@ -64,6 +64,23 @@ Public Class FileSystemTests
     End Sub
 
     <Fact>
+    Public Sub LengthRefreshContainsAndToStringCaseReadTheFile()
+        Dim late As File = mRoot.NewFile("src\late notes")
+        Assert.Equal(0, late.Length(True))
+        NewTextFile("src\late notes", "abc")
+        Assert.Equal(3, late.Length(True))
+        System.IO.File.AppendAllText(late.FullName, "de")
+        Assert.Equal(5, late.Length(True))
+
+        NewTextFile("src\deep\late notes", "x")
+        Assert.True(mRoot.Contains("late notes", True))
+
+        late.ToStringPathStyle = PathStyle.Name
+        late.ToStringCase = StringCase.Capitalize
+        Assert.Equal("Late Notes", late.ToString)
+    End Sub
+
+    <Fact>
     Public Sub FileContentsSaveCompressAndEncryptRoundTrip()
         Dim f As File = NewTextFile("notes.txt", "one" & vbNewLine)
         f.AppendLine("two")
@@ -164,5 +181,19 @@ Public Class FileSystemTests
         Assert.Throws(Of System.IO.IOException)(Sub() alone.Run())
         alone.Overwrite = True
         alone.Run()
+    End Sub
+
+    <Fact>
+    Public Sub CopyJobsTestSizeAgainstTheFileInTheDestinationFolder()
+        Dim a As File = NewTree()
+        NewTextFile("dst\a.txt", "HELLO")
+        NewTextFile("dst\b.txt", "12")
+        Dim jobs As New CopyJobs(mRoot.NewSubFolder("dst")) With {.TestSize = True, .Overwrite = True}
+        jobs.Add(a)
+        jobs.Add(NewTextFile("src\c.txt", "seven!!"))
+        jobs.Run()
+        ' a.txt is the same size there and stays; c.txt, as long as the whole folder, is copied.
+        Assert.Equal("HELLO", System.IO.File.ReadAllText(mRoot.NewFile("dst\a.txt").FullName))
+        Assert.Equal("seven!!", System.IO.File.ReadAllText(mRoot.NewFile("dst\c.txt").FullName))
     End Sub
 End Class

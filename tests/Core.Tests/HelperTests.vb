@@ -78,4 +78,16 @@ Public Class HelperTests
         Assert.Contains(root, Drives.GetDrives.Cast(Of Drive).Select(Function(d) d.Name))
         Assert.Contains(root, Drives.GetInstance.Cast(Of Drive).Select(Function(d) d.Name))
     End Sub
+
+    <Fact>
+    Public Sub AppIsTheRunningProgramFromAnyFolder()
+        Dim here As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = TestEnv.NewTempFolder("app")
+        Try
+            Assert.Equal(Windows.Forms.Application.ExecutablePath, App.Path.FullName)
+            Assert.True(App.Folder.Equals(New Folder(System.IO.Path.GetDirectoryName(Windows.Forms.Application.ExecutablePath))))
+        Finally
+            Environment.CurrentDirectory = here
+        End Try
+    End Sub
 End Class

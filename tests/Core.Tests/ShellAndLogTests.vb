@@ -28,6 +28,24 @@ Public Class ShellAndLogTests
     End Sub
 
     <Fact>
+    Public Sub ShellReturnsTheExitCodeWithAllOutputAndRunsAResource()
+        Dim sh As New Shell() With {.ThrowShellEx = False}
+        For i As Integer = 1 To 20
+            Assert.Equal(0, sh.Execute("echo " & i))
+            Assert.Equal(i & vbNewLine, sh.STDOUT)
+        Next
+        Assert.Equal(5, sh.Execute("sh -c ""exit 5"""))
+
+        ' resource-echo.sh, embedded in this test assembly, is written over the file of its name
+        ' in the temporary folder, which is made first with the execute bit Linux needs.
+        Dim script As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "resource-echo.sh")
+        System.IO.File.WriteAllText(script, "")
+        Shell.Exec("chmod +x " & script)
+        sh.ExecuteResource("resource-echo.sh", "back")
+        Assert.Equal("resource ran back" & vbNewLine, sh.STDOUT)
+    End Sub
+
+    <Fact>
     Public Sub LogEntriesRaiseKeepAndWriteEntries()
         Dim log As New LogEntries()
         Dim raised As New List(Of String)

@@ -3,7 +3,7 @@ Namespace Utility
 Public Class App
     Public Shared ReadOnly Property Path() As ExecutableFile
         Get
-            Return New ExecutableFile(System.IO.Path.GetFileName(System.Windows.Forms.Application.ExecutablePath))
+            Return New ExecutableFile(System.Windows.Forms.Application.ExecutablePath)
         End Get
     End Property
 

@@ -146,9 +146,12 @@ Namespace Utility
 
         Public ReadOnly Property SameSize() As Boolean
             Get
-                ' Both Source and Destination must be castable to ISizable. A missing destination
-                ' file counts as length 0.
-                Return CType(Source, ISizable).Length = CType(Destination, ISizable).Length
+                ' Both Source and Destination must be castable to ISizable. A file copied into a
+                ' folder is compared with the file of its name there. A missing destination file
+                ' counts as length 0.
+                Dim dst As ISizable = Destination
+                If Destination.IsFolder AndAlso TypeOf Source Is File Then dst = Destination.ToFolder.NewFile(CType(Source, File).Name)
+                Return CType(Source, ISizable).Length = dst.Length
             End Get
         End Property
 

@@ -10,7 +10,7 @@ Namespace Utility
         End Sub
 
         Public Sub New(ByVal dest As ICopyable)
-
+            Destination = dest
         End Sub
 
         Private mdest As FileSystemObject = Nothing

@@ -28,6 +28,7 @@ Namespace Utility
       Dim dr As Drive
       For Each drv As String In Directory.GetLogicalDrives()
         dr = New Drive(drv)
+        If dr.IsCDRom AndAlso dr.IsReady Then Return dr
       Next
       Return Nothing
     End Function

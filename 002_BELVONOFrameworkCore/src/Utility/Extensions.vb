@@ -6,7 +6,7 @@ Public Module ArrayListExtensions
 
 	<System.Runtime.CompilerServices.Extension()> _
 	Function Add(ByVal al As ArrayList, ByVal e As Object, ByVal addOnlyIfUnique As Boolean) As Int32
-		If al.Contains(e) Then
+		If addOnlyIfUnique AndAlso al.Contains(e) Then
 			Return 0
 		Else
 			Return al.Add(e)

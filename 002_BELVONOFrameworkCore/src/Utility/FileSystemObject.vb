@@ -373,6 +373,9 @@ Namespace Utility
                 Case StringCase.Upper
                     result = result.ToUpper()
 
+                Case StringCase.Capitalize
+                    result = StrConv(result, VbStrConv.ProperCase)
+
             End Select
             Return result
 
@@ -411,9 +414,9 @@ Namespace Utility
         '''<param optional="8" name="refresh"> If true, then it double checks the physical length of the path, otherwise it uses the cached version and speeds things up. </param>
         Public Function Length(Optional ByVal refresh As Boolean = False) As Long Implements ISizable.Length
             If Me.IsFile Then
-                ' Files are read from the FileInfo on every call and report 0 when missing. This
-                ' check uses the cached existence state.
-                If Exists() Then
+                ' Files are read from the FileInfo on every call and report 0 when missing. With
+                ' refresh the existence and length are read from the disk again.
+                If Exists(refresh) Then
                     Return Me.ToFileInfo.Length()
                 End If
                 Return 0

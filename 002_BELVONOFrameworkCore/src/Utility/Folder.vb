@@ -57,7 +57,7 @@ Namespace Utility
 		End Function
 		Public Function Contains(ByVal file As String, ByVal recursive As Boolean) As Boolean
 			Dim sso As SearchOption = CType(IIf(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly), SearchOption)
-			Return ToDirectoryInfo.GetFiles(file, sso).Length = 1
+			Return ToDirectoryInfo.GetFiles(file, sso).Length > 0
 		End Function
 #End Region
 

@@ -57,30 +57,30 @@ Public Class Shell
 
     Public Shared Function Exec(ByVal file As System.IO.FileInfo, ByVal wait As Boolean) As Integer
         Dim sh As New Shell
-        sh.Execute("""" & file.FullName & """", wait)
+        Return sh.Execute("""" & file.FullName & """", wait)
     End Function
 
     Public Shared Function Exec(ByVal cmdline As String, ByVal wait As Boolean) As Integer
         Dim sh As New Shell
-        sh.Execute(cmdline, wait)
+        Return sh.Execute(cmdline, wait)
     End Function
 
     Public Shared Function Exec(ByVal cmdline As String) As Integer
         Dim sh As New Shell
-        sh.Execute(cmdline)
+        Return sh.Execute(cmdline)
     End Function
 
     Public Shared Function Exec(ByVal file As System.IO.FileInfo, Optional ByVal args As String = "") As Integer
         Dim sh As New Shell
-        sh.Execute("""" & file.FullName & """ " & args)
+        Return sh.Execute("""" & file.FullName & """ " & args)
     End Function
 
     Public Function Execute(ByVal file As System.IO.FileInfo) As Integer
-        Me.Execute("""" & file.FullName & """")
+        Return Me.Execute("""" & file.FullName & """")
     End Function
 
     Public Function Execute(ByVal cmdline As String) As Integer
-        Me.Execute(cmdline, True)
+        Return Me.Execute(cmdline, True)
     End Function
 
     Public Function Execute(ByVal cmdline As String, ByVal wait As Boolean) As Integer
@@ -140,11 +140,15 @@ Public Class Shell
                 Do While Not mExited
                     Threading.Thread.Sleep(100)
                 Loop
+                ' Exited can come before all output is in. Now that the asynchronous reads have
+                ' begun, WaitForExit with no timeout waits for the redirected streams to end.
+                mProc.WaitForExit()
             End If
 
             If Me.ThrowShellEx AndAlso Me.mEx IsNot Nothing Then
                 Throw mEx
             End If
+            Return mExitCode
         Catch sex As ShellException
             Throw sex
         Catch ex As Exception
@@ -232,10 +236,11 @@ Public Class Shell
     End Sub
 
     Private Sub ExitHandler(ByVal proc As System.Diagnostics.Process, ByVal e As System.EventArgs) Handles mProc.Exited
-        ' WaitForExit with no timeout also waits for the redirected streams to finish, so all
-        ' output is captured before mExited is set.
+        ' This does not always wait for the redirected output: Exited can come before Execute
+        ' has begun the asynchronous reads. Execute waits for it again after its wait loop.
         mProc.WaitForExit()
 
+        mExitCode = mProc.ExitCode
         ' Zero and negative exit codes count as success.
         If mProc.ExitCode > 0 Then
             mEx = New ShellException(Me, mProc)
@@ -415,6 +420,11 @@ Public Class Shell
                 LogEntries.GetInstance.AddVerbose("Resx reference is nothing")
                 If Me.ResourceCommand.Length > 0 Then
                     LogEntries.GetInstance.AddVerbose("Resx cmd exists")
+                    ' The resource comes from the caller's assembly, the first on the stack outside
+                    ' this one, and is kept as a file in the temporary folder.
+                    Dim asm As System.Reflection.Assembly = New StackTrace().GetFrames().Select(Function(f) f.GetMethod.DeclaringType.Assembly).First(Function(a) a IsNot GetType(Shell).Assembly)
+                    Dim loc As String = asm.GetManifestResourceNames().First(Function(n) n.ToLower.EndsWith("." & Me.ResourceCommand.ToLower))
+                    mResxFile = New Resource(Me.ResourceCommand, asm, loc).GetResourceAsTempFile(New Folder(System.IO.Path.GetTempPath)).ToFileInfo
                 End If
             End If
 
