@@ -480,15 +480,14 @@ Public Class Revision
 
     Public Property Contents() As String
         Get
-            ' The setter stores the value unchanged in the compressed field, which the getter
-            ' gunzips. A value set here must therefore already be in compressed form to read back.
+            ' The setter gzips the value into the compressed field, which the getter gunzips.
             If mCompressedContent Is Nothing Then
                 Return Nothing
             End If
             Return mCompressedContent.GunzipToString()
         End Get
         Set(ByVal value As String)
-            mCompressedContent = value
+            mCompressedContent = If(value Is Nothing, Nothing, value.GZipToString())
         End Set
     End Property
 

@@ -284,7 +284,7 @@ Public Class Revisions
     Shared Function GetCurriculumRevisionCandidatesSql(ns As String, lt As LoadType) As String
         Dim sb As New StringBuilder
         sb.Append("select cs.namespace, cr.folder, cr.filename, cr.extension, cr.revision")
-        If lt = LoadType.AllContent Or lt = LoadType.AllMMContent Then sb.Append(", content")
+        If lt = LoadType.AllContent Or lt = LoadType.AllMMContent Then sb.Append(", cr.contents")
         sb.AppendLine()
         sb.AppendLine("from curriculum_subject cs")
         sb.AppendLine("left join(" + vbCrLf)

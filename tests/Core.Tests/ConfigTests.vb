@@ -14,6 +14,7 @@ Public Class ConfigTests
         Dim list As ArrayList = conf.QueryList("Instances/SOSHOME/SOSCatalogs")
         Assert.Equal(10, list.Count)
         Assert.Equal({"SOSHOME2011", "sosuid=SOSUSER"}, list.GetRange(0, 2).Cast(Of String))
+        Assert.Equal({"SOSHOME", "sapwd=8736A5B3BDBFA124D27CB2A630F73817"}, conf.QueryList("/Instances/").GetRange(0, 2).Cast(Of String))
         Assert.Equal("SOSCatalogs", conf.QuerySubConf("Instances").GetList("SOSHOME")(1))
     End Sub
 

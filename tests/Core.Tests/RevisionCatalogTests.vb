@@ -76,6 +76,14 @@ Public Class RevisionCatalogTests
                 End While
             End Using
             Assert.Equal({"math mmupdate0 swf", "math mmupdate1 swf", "math unit1 xml"}, rows.OrderBy(Function(r) r))
+            main.ExecuteNonQuery("create table curriculum_subject(namespace varchar(100))" & vbCrLf & "insert into curriculum_subject values ('math')", UserType.sa)
+            rows.Clear()
+            Using dr As SqlDataReader = main.ExecuteReader(Revisions.GetCurriculumRevisionCandidatesSql("math", Revisions.LoadType.AllMMContent), UserType.SOS, New SqlParameter("@namespace", "math"))
+                While dr.Read
+                    rows.Add(dr("folder") & " " & System.Text.Encoding.ASCII.GetString(dr("contents")))
+                End While
+            End Using
+            Assert.Equal({"mmupdate0 math mmupdate0", "mmupdate1 math mmupdate1"}, rows)
 
             Dim client As String = TestEnv.NewTempFolder("mm-namespace")
             WithClientFolders(Sub() Revisions.EnsureMMRevisionsAreUpToDate("Math"), client)

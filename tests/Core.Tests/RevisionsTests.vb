@@ -55,6 +55,8 @@ Public Class RevisionsTests
         Assert.Equal("swf two", copy.Contents)
         Dim xml As New Revision(newest.Where("sci2012")(0).RevisionData)
         Assert.Equal("<lesson/>", xml.Contents)
+        xml.Contents = "<lesson n=""2""/>"
+        Assert.Equal("<lesson n=""2""/>", xml.Contents)
 
         Dim local() As MMRevisionData = newest.MMRevisionData
         Dim ws() As CurriculumRevisionsWS.MMRevisionData = Nothing

@@ -256,7 +256,7 @@ Namespace Utility
 
         ''' <summary>
         ''' The last segment names a list section inside the section given by the preceding
-        ''' segments.
+        ''' segments. A single segment names a list of this config.
         ''' </summary>
         Public Function QueryList(ByVal strPath As String) As ArrayList
             Dim conf As Config = Me, arr() As String, i As Integer, strTemp As String = ""
@@ -265,7 +265,8 @@ Namespace Utility
             For i = 0 To arr.Length - 2
                 strTemp += "/" + arr(i)
             Next
-            Return Me.QuerySubConf(strTemp).GetList(arr(UBound(arr)))
+            If arr.Length > 1 Then conf = Me.QuerySubConf(strTemp)
+            Return conf.GetList(arr(UBound(arr)))
         End Function
 
 
