@@ -30,6 +30,13 @@ Namespace SharpSvn
     Incomplete
   End Enum
 
+  Public Enum SvnNodeKind
+    None
+    File
+    Directory
+    Unknown
+  End Enum
+
   Public Enum SvnChangeAction
     None
     Add
@@ -138,12 +145,14 @@ Namespace SharpSvn
 
   Public Class SvnInfoEventArgs
     Public Property Uri As Uri
+    Public Property NodeKind As SvnNodeKind
   End Class
 
-  ''' <summary>Uri is Nothing for an unversioned item.</summary>
+  ''' <summary>Uri is Nothing for an unversioned item, whose NodeKind is the one on disk.</summary>
   Public Class SvnStatusEventArgs
     Public Property Path As String
     Public Property Uri As Uri
+    Public Property NodeKind As SvnNodeKind
     Public Property LocalContentStatus As SvnStatus
     Public Property LocalPropertyStatus As SvnStatus
   End Class
@@ -151,6 +160,11 @@ Namespace SharpSvn
   ''' <summary>A folder's EntryUri ends in "/", as svn lists folders.</summary>
   Public Class SvnListEventArgs
     Public Property EntryUri As Uri
+    Public Property Entry As SvnDirEntry
+  End Class
+
+  Public Class SvnDirEntry
+    Public Property NodeKind As SvnNodeKind
   End Class
 
   Public Class SvnLogEventArgs
@@ -165,6 +179,7 @@ Namespace SharpSvn
   Public Class SvnChangeItem
     Public Property RepositoryPath As Uri
     Public Property Action As SvnChangeAction
+    Public Property NodeKind As SvnNodeKind
   End Class
 
 #End Region
@@ -230,7 +245,8 @@ Namespace SharpSvn
     End Function
 
     Public Function GetInfo(target As SvnTarget, ByRef info As SvnInfoEventArgs) As Boolean
-      info = New SvnInfoEventArgs With {.Uri = New Uri(RunXml("info", target.TargetName).Descendants("url").First().Value)}
+      Dim e As XElement = RunXml("info", target.TargetName).Descendants("entry").First()
+      info = New SvnInfoEventArgs With {.Uri = New Uri(e.Element("url").Value), .NodeKind = ToNodeKind(e.@kind)}
       Return True
     End Function
 
@@ -249,9 +265,11 @@ Namespace SharpSvn
       Dim entries As IEnumerable(Of XElement) = RunXml("status", "--depth", DepthName(args.Depth), target).Descendants("entry")
       ' svn status gives no URLs: svn info on the same tree gives those of the versioned items.
       Dim urls As New Dictionary(Of String, String)
+      Dim kinds As New Dictionary(Of String, String)
       If entries.Any(Function(e) e.Element("wc-status").@item <> "unversioned") Then
         For Each e As XElement In RunXml("info", "--depth", DepthName(args.Depth), target).Descendants("entry")
           urls(e.@path) = e.Element("url").Value & If(e.@kind = "dir", "/", "")
+          kinds(e.@path) = e.@kind
         Next
       End If
       statuses = New Collection(Of SvnStatusEventArgs)
@@ -259,6 +277,7 @@ Namespace SharpSvn
         Dim wc As XElement = e.Element("wc-status")
         statuses.Add(New SvnStatusEventArgs With {.Path = e.@path,
           .Uri = If(urls.ContainsKey(e.@path), New Uri(urls(e.@path)), Nothing),
+          .NodeKind = If(kinds.ContainsKey(e.@path), ToNodeKind(kinds(e.@path)), If(IO.Directory.Exists(e.@path), SvnNodeKind.Directory, SvnNodeKind.File)),
           .LocalContentStatus = ToStatus(wc.@item), .LocalPropertyStatus = ToStatus(wc.@props)})
       Next
       Return True
@@ -268,7 +287,8 @@ Namespace SharpSvn
       list = New Collection(Of SvnListEventArgs)
       For Each l As XElement In RunXml("list", uri.AbsoluteUri).Descendants("list")
         For Each e As XElement In l.Elements("entry")
-          list.Add(New SvnListEventArgs With {.EntryUri = New Uri(l.@path.TrimEnd("/"c) & "/" & e.Element("name").Value & If(e.@kind = "dir", "/", ""))})
+          list.Add(New SvnListEventArgs With {.EntryUri = New Uri(l.@path.TrimEnd("/"c) & "/" & e.Element("name").Value & If(e.@kind = "dir", "/", "")),
+            .Entry = New SvnDirEntry With {.NodeKind = ToNodeKind(e.@kind)}})
         Next
       Next
       Return True
@@ -283,7 +303,7 @@ Namespace SharpSvn
           .LogMessage = CStr(e.Element("msg")), .Time = CDate(e.Element("date"))}
         For Each p As XElement In e.Descendants("path")
           item.ChangedPaths.Add(New SvnChangeItem With {.RepositoryPath = New Uri(root & p.Value & If(p.@kind = "dir", "/", "")),
-            .Action = CType(" ADMR".IndexOf(p.@action), SvnChangeAction)}) ' svn's letters, in SvnChangeAction's order
+            .Action = CType(" ADMR".IndexOf(p.@action), SvnChangeAction), .NodeKind = ToNodeKind(p.@kind)}) ' svn's letters, in SvnChangeAction's order
         Next
         logItems.Add(item)
       Next
@@ -305,6 +325,13 @@ Namespace SharpSvn
     Private Shared Function ToStatus(name As String) As SvnStatus
       If name = "unversioned" Then Return SvnStatus.NotVersioned
       Return [Enum].Parse(GetType(SvnStatus), name, True)
+    End Function
+
+    ''' <summary>svn's "file" and "dir"; None where svn gives no kind.</summary>
+    Private Shared Function ToNodeKind(kind As String) As SvnNodeKind
+      If kind = "file" Then Return SvnNodeKind.File
+      If kind = "dir" Then Return SvnNodeKind.Directory
+      Return SvnNodeKind.None
     End Function
 
     Private Shared Function Committed(output As String) As SvnCommitResult

@@ -18,6 +18,7 @@ Public Class SvnFileSystemObjectTests
             Assert.Equal(New Uri(r.Url & "/trunk/sub"), folder.URI)
             Assert.Equal("sub", folder.Name)
             Assert.True(folder.IsFolder)
+            Assert.IsType(Of SvnFolder)(SvnFileSystemObject.Create(folder.URI))
 
             Dim remote As New SvnFile(New Uri(r.Url & "/trunk/sub/b.txt"))
             Assert.Equal("", remote.FullName)

@@ -25,21 +25,21 @@ Namespace SourceControl.Subversion
     End Sub
 
     ''' <summary>
-    ''' A change item that is a folder (its path ends in "/") gives an SvnFolder, which keeps no
-    ''' ChangeAction.
+    ''' A change item that is a folder (its node kind is Directory) gives an SvnFolder, which keeps
+    ''' no ChangeAction.
     ''' </summary>
     Public Shared Function Create(chg As SharpSvn.SvnChangeItem) As Subversion.SvnFileSystemObject
-      If Not chg.RepositoryPath.AbsolutePath.EndsWith("/") Then
+      If chg.NodeKind <> SharpSvn.SvnNodeKind.Directory Then
         Return New Subversion.SvnFile(chg)
       End If
       Return New Subversion.SvnFolder(chg.RepositoryPath)
     End Function
 
     Public Shared Function Create(st As SharpSvn.SvnStatusEventArgs) As Subversion.SvnFileSystemObject
-      ' A status entry that carries a repository URI is built from that URI. Otherwise the kind is
-      ' read from disk.
+      ' A status entry that carries a repository URI is built from that URI, with the entry's node
+      ' kind. Otherwise the kind is read from disk.
       If Not st.Uri Is Nothing Then
-        Return Create(st.Uri)
+        Return Create(st.Uri, st.NodeKind)
       End If
       Dim path As New BELVONO.Framework.Core.Utility.PathString(st.Path)
       If path.Exists Then
@@ -56,9 +56,16 @@ Namespace SourceControl.Subversion
       Return New Subversion.SvnFile(st.Path)
     End Function
 
-    Public Shared Function Create(uri As Uri) As Subversion.SvnFileSystemObject
-      ' A folder's URI ends in "/", as svn lists folders; any other URI is taken for a file.
-      If Not uri.AbsolutePath.EndsWith("/") Then
+    Public Shared Function Create(uri As Uri, Optional kind As SharpSvn.SvnNodeKind = SharpSvn.SvnNodeKind.None) As Subversion.SvnFileSystemObject
+      ' The node kind decides: the one given, else the one svn info gives for the URI.
+      If kind = SharpSvn.SvnNodeKind.None Then
+        Dim info As SvnInfoEventArgs = Nothing
+        Using svnClient As New SvnClient()
+          svnClient.GetInfo(New SvnUriTarget(uri), info)
+        End Using
+        kind = info.NodeKind
+      End If
+      If kind <> SharpSvn.SvnNodeKind.Directory Then
         Return New Subversion.SvnFile(uri)
       Else
         Return New Subversion.SvnFolder(uri)
@@ -66,7 +73,7 @@ Namespace SourceControl.Subversion
     End Function
 
     Public Shared Function Create(listEventArgs As SharpSvn.SvnListEventArgs) As Subversion.SvnFileSystemObject
-      Return Create(listEventArgs.EntryUri)
+      Return Create(listEventArgs.EntryUri, listEventArgs.Entry.NodeKind)
     End Function
 
 
