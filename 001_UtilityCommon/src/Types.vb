@@ -220,8 +220,11 @@ Public Class RuleV6
         ' Validation runs before any COM property is written.
         BrokenRuleException.DemandValid("Saved failed", Me)
 
-        ' Rules made with the parameterless constructor get a fresh firewall rule object here.
-        If Me.mrule Is Nothing Then Me.mrule = DirectCast(CreateObject("HNetCfg.FwRule"), NetFwTypeLib.INetFwRule)
+        ' Rules made with the parameterless constructor get a fresh firewall rule object here, which
+        ' is added to the firewall at the end; a rule it holds already takes the values as they are
+        ' written.
+        Dim isNew As Boolean = Me.mrule Is Nothing
+        If isNew Then Me.mrule = DirectCast(CreateObject("HNetCfg.FwRule"), NetFwTypeLib.INetFwRule)
         With mrule
             ' Protocol goes first because the rule object accepts port values only for TCP and
             ' UDP.
@@ -250,7 +253,7 @@ Public Class RuleV6
             If Not String.IsNullOrEmpty(Me.ServiceName) Then .serviceName = Me.ServiceName
         End With
 
-        INetFW.GetINetFwRules.Add(Me.mrule)
+        If isNew Then INetFW.GetINetFwRules.Add(Me.mrule)
     End Sub
 
     Public Sub New()

@@ -45,6 +45,10 @@ Public Class RulesTests
         Assert.Equal({"SOS-TCP1433"}, NamesOf(found.WherePortIs(1433, Proto.All)))
         Assert.Equal({"SOS-UDP1434", "SOS-TCP1434"}, NamesOf(found.WherePortIs(1434, Proto.All)))
         Assert.Equal({"SOS-UDP1434"}, NamesOf(found.WherePortIs(1434, Proto.UDP)))
+
+        ' Saving rules read from the firewall adds no second copy of them.
+        found.Save()
+        Assert.Equal(NamesOf(found), NamesOf(Rules.GetRules))
     End Sub
 
     <Fact>
