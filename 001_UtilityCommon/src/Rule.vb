@@ -155,7 +155,7 @@ Public MustInherit Class Rule : Implements IBreakable
                 If (range.Length > 1) Then
                     Dim port As String = range(0)
                     flag = False
-                    Int32.TryParse(port, flag)
+                    flag = Int32.TryParse(port, Nothing)
                     If (flag = True) Then
                         Dim from As Integer = CInt(range(0))
                         ' The upper bound must be numeric or CInt throws; a range whose end is
