@@ -38,6 +38,8 @@ Public Module ArchiveSettings
                     ' 16 is the length of "initial catalog=", so "Initial Catalog=School" gives
                     ' "School".
                     strDBName = strCon.Substring(16)
+                ElseIf strCon.Trim().ToLower.StartsWith("database=") Then
+                    strDBName = strCon.Trim().Substring(9)
                 End If
             Next
 

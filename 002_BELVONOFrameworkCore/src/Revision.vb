@@ -306,7 +306,7 @@ Public Class Revision
             Catch ex As Exception
                 If throwEx Then
                     Dim msg As String
-                    If Directory.Exists(False) Then
+                    If Directory IsNot Nothing AndAlso Directory.Exists(False) Then
                         msg = "IO Trouble at " & Directory.FullName
                     Else
                         msg = "IO Trouble for " & Me.ToString

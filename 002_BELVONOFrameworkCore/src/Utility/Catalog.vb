@@ -428,14 +428,15 @@ Namespace Utility
 		End Property
 
 		Public Sub TestConnection(ut As UserType)
+			Dim retry As Boolean = RetryFailedConnections
 			Try
-				' The Finally turns retries on again even if they were off before, as on the main
-				' catalog.
+				' The Finally restores the retry setting the catalog had before, so retries that
+				' were off, as on the main catalog, stay off.
 				RetryFailedConnections = False
 				OpenConnection(ut)
 				CloseConnection()
 			Finally
-				RetryFailedConnections = True
+				RetryFailedConnections = retry
 			End Try
 		End Sub
 
@@ -607,9 +608,11 @@ Namespace Utility
 			OpenConnection(ut)
 			If LogSQL Then Log.AddDebug(sql)
 			SQLCommand.CommandText = sql
-			Dim obj As Object = SQLCommand.ExecuteScalar()
-			CloseConnection()
-			Return obj
+			Try
+				Return SQLCommand.ExecuteScalar()
+			Finally
+				CloseConnection()
+			End Try
 		End Function
 
 		Public Function ExecuteNonQuery(ByVal sql As String) As Integer

@@ -229,6 +229,7 @@ Namespace Utility
                     strTemp += "/" + arr(i)
                 Next
                 conf = Me.QuerySubConf(strTemp)
+                If conf Is Nothing Then Return ""
             Else
                 conf = Me
             End If
@@ -265,7 +266,9 @@ Namespace Utility
             For i = 0 To arr.Length - 2
                 strTemp += "/" + arr(i)
             Next
-            Return Me.QuerySubConf(strTemp).GetList(arr(UBound(arr)))
+            conf = Me.QuerySubConf(strTemp)
+            If conf Is Nothing Then Return New ArrayList()
+            Return conf.GetList(arr(UBound(arr)))
         End Function
 
 

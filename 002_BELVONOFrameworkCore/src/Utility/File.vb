@@ -239,7 +239,7 @@ Namespace Utility
 			decStream = New CryptoStream(stream, encrypt.CreateDecryptor(), CryptoStreamMode.Read)
 
 			Dim stream2 As New StreamWriter(outFile.FullName)
-			stream2.Write((New StreamReader(decStream).ReadToEnd))
+			decStream.CopyTo(stream2.BaseStream)
 			stream2.Flush()
 			stream2.Close()
 		End Sub

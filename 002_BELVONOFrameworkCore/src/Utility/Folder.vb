@@ -80,7 +80,7 @@ Namespace Utility
 				If fso.IsFile Then
 					fso.ToFile.CopyTo(dst, overwrite, testLength)
 				ElseIf fso.IsFolder Then
-					If Not overwrite AndAlso Not fso.Exists(False) Then Throw New IOException("Won't overwrite. Folder already exists: " & dst.FullName)
+					If Not overwrite AndAlso dst.ToFolder.NewSubFolder(fso.Name).Exists(False) Then Throw New IOException("Won't overwrite. Folder already exists: " & dst.FullName)
 					fso.ToFolder.CopyTo(dst, overwrite, testLength)
 				End If
 			Next

@@ -104,6 +104,7 @@ Exit_fro:
 
                 If reg Is Nothing Then Throw New Exception("Registry key not found: " & strKey & vbNewLine & "Is MSSQL Server installed?")
                 Dim objAllInstances As Object = reg.GetValue("Installedinstances")
+                reg.Close()
                 If Not objAllInstances Is Nothing Then
                     Dim astrInstanceNames As String() = objAllInstances
                     For Each strInstance As String In astrInstanceNames

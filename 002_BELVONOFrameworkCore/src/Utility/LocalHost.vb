@@ -281,6 +281,7 @@ Public Class LocalHost
     Public Function ScanRegistry(ByVal regKey As RegistryKey, ByVal subKey As String, ByVal val As String, ByVal search As String) As ArrayList
         Dim found As New ArrayList
         Dim main As RegistryKey = regKey.OpenSubKey(subKey)
+        If main Is Nothing Then Return found
         For Each sub2 As String In main.GetSubKeyNames
             Dim sub3 As RegistryKey = main.OpenSubKey(sub2)
             If sub3 IsNot Nothing Then

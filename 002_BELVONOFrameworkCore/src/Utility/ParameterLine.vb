@@ -21,7 +21,7 @@ Namespace Utility
                 Return ""
             End If
         End Function
-        Public Function DoesOptionExist(ByVal opt As String) As String
+        Public Function DoesOptionExist(ByVal opt As String) As Boolean
             If Not opt.StartsWith("-") Then opt = "-" + opt
             Return Array.IndexOf(Environment.GetCommandLineArgs(), opt) <> -1
         End Function

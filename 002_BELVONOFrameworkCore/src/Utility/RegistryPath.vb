@@ -80,7 +80,9 @@ Partial Public Class RegistryPath
     End Function
     Public ReadOnly Property Exists() As Boolean
         Get
-            Return (Me.GetSubKey IsNot Nothing)
+            Using key As RegistryKey = Me.GetSubKey
+                Return (key IsNot Nothing)
+            End Using
         End Get
     End Property
     ''' <summary>

@@ -56,6 +56,7 @@ Namespace Utility
                 ' e.g. a 10-byte stream gives data(9) with indices 0 to 9.
                 Dim data(stream.Length - 1) As Byte
                 stream.Read(data, 0, stream.Length)
+                stream.Close()
 
                 Return data
             End Get

@@ -94,6 +94,7 @@ Public Class Shell
             ' Set after Clear, because Clear empties mCommandLine.
             mCommandLine = cmdline
 
+            If mProc IsNot Nothing Then mProc.Dispose()
             mProc = New System.Diagnostics.Process
             ' Without this the Exited event never fires, ExitHandler never runs and the wait loop
             ' never ends.
@@ -275,7 +276,7 @@ Public Class Shell
             If ndx = -1 Then
                 cmd = mCommandLine.Trim
             Else
-                cmd = Left(mCommandLine, ndx)
+                cmd = Left(mCommandLine.Trim, ndx)
             End If
 
             ' Lower-casing happens before expansion, so values of environment variables keep their
@@ -348,7 +349,7 @@ Public Class Shell
             If ndx = -1 Then
                 Return ""
             Else
-                Return mCommandLine.Substring(ndx).Trim
+                Return mCommandLine.Trim.Substring(ndx).Trim
             End If
 
 

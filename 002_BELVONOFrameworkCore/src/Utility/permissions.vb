@@ -183,6 +183,7 @@ Module permissions
 
         ' SET_ACCESS replaces any rights this user already had in the old ACL with intAR.
         If ErrorCode <> 0 Then
+            LocalFree(secDescriptor)
             Dim win32ex As New System.ComponentModel.Win32Exception(ErrorCode)
             Throw New Exception(win32ex.Message)
         End If
@@ -193,6 +194,8 @@ Module permissions
         ' Only DACL_SECURITY_INFORMATION is passed, so the owner, group and SACL arguments are
         ' ignored.
         If ErrorCode <> 0 Then
+            LocalFree(newACL)
+            LocalFree(secDescriptor)
             Dim win32ex As New System.ComponentModel.Win32Exception(ErrorCode)
             Throw New Exception(win32ex.Message)
         End If
