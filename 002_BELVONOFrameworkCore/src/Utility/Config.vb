@@ -229,6 +229,7 @@ Namespace Utility
                     strTemp += "/" + arr(i)
                 Next
                 conf = Me.QuerySubConf(strTemp)
+                If conf Is Nothing Then Return ""
             Else
                 conf = Me
             End If
@@ -266,6 +267,7 @@ Namespace Utility
                 strTemp += "/" + arr(i)
             Next
             If arr.Length > 1 Then conf = Me.QuerySubConf(strTemp)
+            If conf Is Nothing Then Return New ArrayList()
             Return conf.GetList(arr(UBound(arr)))
         End Function
 
