@@ -57,6 +57,9 @@ Public Class ApplicationDataTests
         Assert.Equal(0, cat.ExecuteScaler("select score from grade", UserType.sa))
         Assert.Equal(2627, Assert.Throws(Of SqlException)(Sub() cat.ExecuteNonQuery("insert into grade (student) values ('ann')", UserType.sa)).Number)
         Assert.NotNull(New Catalog("SOSHOME2012", cat.Instance).Tables.Item("GRADE"))
+        ' The single-argument Add lists a table that already exists without creating it
+        cat.Tables.Add(New Table("grade"))
+        Assert.Equal(0, cat.ExecuteScaler("select score from grade", UserType.sa))
         Dim keyless As New Table("log")
         keyless.Columns.Add("id", "int", True)
         keyless.Columns.Add("text", "varchar", True, 200)
@@ -65,7 +68,7 @@ Public Class ApplicationDataTests
         Assert.Equal("started", cat.ExecuteScaler("select text from log where id = 1", UserType.sa))
 
         Dim v As View = cat.Views.Add("passing")
-        v.Sql = "select student from grade where score >= 0" & vbCrLf
+        v.Sql = "select student from grade where score >= 0"
         v.Recreate()
         v.Recreate()
         Assert.Equal("ann", cat.ExecuteScaler("select student from passing", UserType.sa))

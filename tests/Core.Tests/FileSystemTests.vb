@@ -59,6 +59,11 @@ Public Class FileSystemTests
         Assert.False(mRoot.NewSubFolder("x").Exists(True))
         Assert.True(mRoot.Exists(True))
 
+        ' b.log is listed twice
+        Dim twice As FileSystemObjects = all + logs
+        twice.Delete()
+        Assert.Equal(0, twice.Count)
+        Assert.Equal(0, src.GetFiles(True).Count)
         src.Delete(True)
         Assert.False(src.Exists(True))
     End Sub

@@ -22,6 +22,7 @@ Public Class InstalledApplicationsTests
         Install(UNINSTALL, "{home2011}", "Switched-On Schoolhouse 2011 - Home Edition", "2011.1.0", dir & "/home2011")
         Install(UNINSTALL, "{home2012}", "Switched-On Schoolhouse 2012 - Home Edition", "2012.2.0", dir & "/home2012")
         Install(UNINSTALL, "{school2012}", "Switched-On Schoolhouse 2012 - School Edition", "2012.1.0", dir & "/school2012")
+        Install(UNINSTALL, "{school2011}", "switched-on schoolhouse 2011 School Edition", "2011.1.0", dir & "/school2011")
         Install(UNINSTALL, "{homedb2012}", "Switched-On Schoolhouse 2012 - Home Edition Database", "2012.2.0", dir & "/db2012")
         Install(UNINSTALL, "{other}", "Another Program", "1.0", dir & "/other")
         ' The 64-bit view's copy of a key already seen is skipped
@@ -33,7 +34,7 @@ Public Class InstalledApplicationsTests
         Assert.Equal(New Version(1, 0), other.Version)
 
         Dim sos As InstalledSOSApplications = InstalledApplications.GetSOSApplications()
-        Assert.Equal({"{home2011}", "{home2012}", "{school2012}"}, sos.Cast(Of InstalledSOSApplication).Select(Function(a) a.Name).OrderBy(Function(n) n))
+        Assert.Equal({"{home2011}", "{home2012}", "{school2011}", "{school2012}"}, sos.Cast(Of InstalledSOSApplication).Select(Function(a) a.Name).OrderBy(Function(n) n))
         Dim latest As InstalledSOSApplication = sos.Latest
         Assert.Equal("{home2012}", latest.Name)
         Assert.Equal(2012, latest.Year)
@@ -42,10 +43,12 @@ Public Class InstalledApplicationsTests
         Dim school As InstalledSOSApplication = sos.Cast(Of InstalledSOSApplication).Single(Function(a) a.Name = "{school2012}")
         Assert.True(school.IsSchool)
         Assert.Equal("SCHOOL", school.ProductType)
+        Assert.Equal(2011, sos.Cast(Of InstalledSOSApplication).Single(Function(a) a.Name = "{school2011}").Year)
         Assert.Equal({"{home2011}", "{home2012}"}, sos.HomeApplications.Cast(Of InstalledApplication).Select(Function(a) a.Name).OrderBy(Function(n) n))
         Assert.Empty(sos.HomeDbApplications)
 
         Dim db As InstalledSOSDatabaseApplication = InstalledApplications.GetSOSDatabaseInstallations().Cast(Of InstalledSOSDatabaseApplication).Single()
+        Assert.Equal({"{homedb2012}"}, InstalledApplications.GetSOSDatabaseInstallations().HomeDbApplications.Cast(Of InstalledApplication).Select(Function(a) a.Name))
         Assert.Equal(dir & "/db2012/Data/", db.DataFolder.FullName)
         Assert.Equal(dir & "/db2012/Data/sosHOME2012.mdf", db.MDF.FullName)
         Assert.Equal(dir & "/db2012/Data/sosHOME2012_log.ldf", db.LDF.FullName)

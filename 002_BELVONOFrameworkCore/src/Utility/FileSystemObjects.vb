@@ -236,6 +236,8 @@ Namespace Utility
             ' Deletes on disk before removing from the list. If Delete throws, that item stays
             ' listed and higher-indexed items are already gone.
             For ix As Integer = Me.Count - 1 To 0 Step -1
+                ' Remove drops every item of the same path, so ix can pass the end.
+                If ix >= Me.Count Then Continue For
                 cfso = Me.Item(ix)
                 cfso.Delete()
                 Remove(cfso)

@@ -43,7 +43,7 @@ Namespace Utility
 					ToDirectoryInfo.Delete(recursive)
 					Return
 				Catch ex As IOException
-					If ex.Message <> "The directory is not empty." Then Throw ex
+					If ex.Message <> "The directory is not empty." OrElse attempts = 2 Then Throw ex
 				End Try
 				System.Diagnostics.Debug.WriteLine("Folder delete failed on attempt " & attempts & "; recursive=" & recursive)
 				attempts += 1

@@ -31,15 +31,15 @@ Public Class InstalledSOSApplication
         End Get
     End Property
     Private Sub SetParsedProperties()
-        ' This match is case-sensitive, unlike the filters that select these entries. "(....)" is
-        ' any four characters. For example, "Switched-On Schoolhouse 2011 - Home Edition" gives
-        ' Year 2011 and IsHome True.
-        Dim r As String = "Switched-On Schoolhouse (....) - (\w+) Edition"
+        ' This match ignores case, as the filters that select these entries do, and the dash is
+        ' optional. "(....)" is any four characters. For example, "Switched-On Schoolhouse 2011 -
+        ' Home Edition" gives Year 2011 and IsHome True.
+        Dim r As String = "Switched-On Schoolhouse (....) (?:- )?(\w+) Edition"
         ' An empty year means the name has not been parsed yet. A failed match leaves it empty, so
         ' parsing is retried on every access.
         If myear = "" Then
             Dim m As Text.RegularExpressions.Match
-            m = Text.RegularExpressions.Regex.Match(DisplayName, r)
+            m = Text.RegularExpressions.Regex.Match(DisplayName, r, Text.RegularExpressions.RegexOptions.IgnoreCase)
             myear = m.Groups(1).Value
             misHome = m.Groups(2).Value.ToLower = "home"
         End If

@@ -40,9 +40,9 @@ Public Class InstalledSOSApplications
     Public Function HomeDbApplications() As InstalledSOSApplications
         Dim coll As New InstalledSOSApplications
         For Each _app As InstalledApplication In Me
-            ' Here the name must end in "home database edition", a different order from the
-            ' "edition database" suffix that GetSOSDatabaseInstallations accepts.
-            If Text.RegularExpressions.Regex.IsMatch(_app.DisplayName, "switched-on schoolhouse.*home database edition$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+            ' Here the name must end in "home edition database", the suffix that
+            ' GetSOSDatabaseInstallations accepts.
+            If Text.RegularExpressions.Regex.IsMatch(_app.DisplayName, "switched-on schoolhouse.*home edition database$", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 coll.Add(_app)
             End If
         Next

@@ -454,7 +454,8 @@ Exit_fro:
                             Return express05
                         End If
                     Else
-
+                        ' 2012 (11.x) is past 10.50 and gets 10 GB; 2000 (8.x) gets 4 GB.
+                        Return If(Version >= New Version("10.50"), express08, express05)
                     End If
                 Else
                     Return max08

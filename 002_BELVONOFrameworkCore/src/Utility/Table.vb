@@ -13,7 +13,7 @@ Public Class Tables : Inherits UtilityCollectionBase
 	End Function
 
 	Public Function Add(ByVal tbl As Table, ByVal create As Boolean) As Table
-		Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, UserType.sa, True)
+		If create Then Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, UserType.sa, True)
 		MyBase.List.Add([tbl])
 		Return [tbl]
 	End Function
@@ -411,7 +411,7 @@ Public Class View
 			Dim vName As String = Name.SqlIdentifier
 			result.AppendLine("create view " + vName)
 			result.AppendLine("as")
-			result.Append(Sql)
+			result.AppendLine(Sql)
 			result.Append("go")
 
 			Return result.ToString
