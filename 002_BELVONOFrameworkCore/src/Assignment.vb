@@ -347,10 +347,10 @@ Public Class Assignment
                     End If
                 Next
 
-                ' Newlines are removed and the result is trimmed before it is wrapped. Element
+                ' Newlines become line feeds and the result is trimmed before it is wrapped. Element
                 ' names here and under problem must stay in step with CustomPresentationHTML and
                 ' CustomFilename.
-                .InnerXml = "<presentation>" & objXML.DocumentElement.InnerXml.Replace(Environment.NewLine, String.Empty).Trim & "</presentation>"
+                .InnerXml = "<presentation>" & objXML.DocumentElement.InnerXml.Replace(Environment.NewLine, vbLf).Trim & "</presentation>"
             End With
             objXMLOut.DocumentElement.AppendChild(objSection)
 

@@ -212,15 +212,14 @@ Public Class Revision
     End Property
 
     Public Sub UpdateServerFile(ByVal baseDir As BELVONO.Framework.Core.Utility.Folder)
-        ' Assigns the field directly rather than through BaseFolder, so a Directory cached from an
-        ' earlier base is kept.
-        mBaseFolder = baseDir
+        ' Set through BaseFolder, so a Directory cached from an earlier base is dropped.
+        BaseFolder = baseDir
         WriteFile()
     End Sub
 
     Public Sub WriteFile()
         ' Writes to the computed path Directory\Version\file.ext. While Version is still -1 and no
-        ' file exists, the folder is named "-1".
+        ' file exists, the folder is named "0", where GetFile looks when there is no higher one.
         WriteFile(File)
     End Sub
 
@@ -268,8 +267,8 @@ Public Class Revision
     Public ReadOnly Property File() As File
         Get
             ' This is a computed path that may not exist yet. GetFile looks for the highest
-            ' existing version instead.
-            Return Directory.NewSubFolder(CStr(Version)).NewFile("file." & Extension)
+            ' existing version instead. An unknown version (-1) maps to folder "0".
+            Return Directory.NewSubFolder(CStr(Math.Max(Version, 0))).NewFile("file." & Extension)
         End Get
     End Property
 

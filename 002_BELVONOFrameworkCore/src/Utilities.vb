@@ -99,10 +99,11 @@ Public NotInheritable Class Utilities
         End If
 
         Dim dcsp As New DESCryptoServiceProvider
+        Dim fsEncrypted As FileStream = Nothing
 
         Try
 
-            Dim fsEncrypted As New FileStream(strFilePath, FileMode.Open, FileAccess.Read)
+            fsEncrypted = New FileStream(strFilePath, FileMode.Open, FileAccess.Read)
 
             With dcsp
                 .Key = System.Text.Encoding.ASCII.GetBytes(strKey)
@@ -124,6 +125,8 @@ Public NotInheritable Class Utilities
 
         Catch ex As Exception
 
+        Finally
+            If fsEncrypted IsNot Nothing Then fsEncrypted.Close()
         End Try
 
     End Function
@@ -331,7 +334,7 @@ Public NotInheritable Class Utilities
         Dim objBinaryWriter As New BinaryWriter(objZipWriter)
 
         objBinaryWriter.Write(mobjFileTemp)
-        objBinaryWriter.Flush()
+        objBinaryWriter.Close()
 
         Return msCompressed.ToArray
 
@@ -374,7 +377,7 @@ Public NotInheritable Class Utilities
         Dim objTextWriter As New XmlTextWriter(objZipWriter, System.Text.Encoding.UTF8)
 
         dsZip.WriteXml(objTextWriter, XmlWriteMode.WriteSchema)
-        objZipWriter.Flush()
+        objTextWriter.Close()
 
         Return msCompressed.ToArray
 

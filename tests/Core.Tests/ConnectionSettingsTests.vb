@@ -14,6 +14,7 @@ Public Class ConnectionSettingsTests
         loaded.Load()
         Assert.Equal(cat.MDF.FullName.ToUpper, loaded.MDF.FullName)
         Assert.Equal(cat.MDF.FullName.ToUpper.Replace(".MDF", "_log.LDF"), loaded.LDF.FullName)
+        Assert.Equal(cat.LDF.FullName, saved.LDF.FullName)
         Assert.Equal("SOSHOME", loaded.Instance.Name)
         Using cn As New SqlConnection(loaded.ConnectionString)
             cn.Open()

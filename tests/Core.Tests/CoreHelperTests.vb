@@ -44,6 +44,7 @@ Public Class CoreHelperTests
         Assert.NotEqual(System.IO.File.ReadAllBytes(plain), System.IO.File.ReadAllBytes(encrypted))
         Assert.Equal("Unit 1 notes", Utilities.Decrypt(encrypted, "key12345", "iv123456"))
         Assert.Null(Utilities.Decrypt(encrypted, "wrongkey", "iv123456"))
+        System.IO.File.Open(encrypted, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None).Close()
         Assert.ThrowsAny(Of Exception)(Sub() Utilities.Encrypt(encrypted, "enc", "key12345", "iv123456"))
 
         Assert.Equal(1234.5D, Utilities.GetDecimalFromString("1234.5"))

@@ -48,6 +48,9 @@ Public Class CurriculumModelTests
         Assert.Equal("<body><p>Read <a href=""notes.htm"" target=""_blank"">this</a></p></body>", ass.CustomPresentationHTML)
         Assert.Equal("essays\mine.doc", ass.CustomFilename)
         Assert.Null(Assignment.CreateCustomXML("not xml", "f"))
+        ' Words on two lines stay apart, and preformatted text keeps its lines.
+        Dim lines As New Assignment With {.CustomXML = Assignment.CreateCustomXML("<html><body><pre>Read" & Environment.NewLine & "this</pre></body></html>", "f")}
+        Assert.Equal("<body><pre>Read" & vbLf & "this</pre></body>", lines.CustomPresentationHTML)
 
         Dim client As String = TestEnv.NewTempFolder("client")
         WithClientFolders(Sub() Assert.True(ass.StagingFolder.Equals(New Folder(System.IO.Path.Combine(client, "STAGING/math2012/unit1")))), client)

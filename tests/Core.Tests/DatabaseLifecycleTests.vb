@@ -14,7 +14,13 @@ Public Class DatabaseLifecycleTests
         Dim sos As IEnumerable(Of String) = inst.SOSCatalogs.Cast(Of Catalog).Select(Function(c) c.Name)
         Assert.Contains("SOSHOME2012", sos)
         Assert.DoesNotContain("LIFECYCLE", sos)
+        Dim logged As New List(Of String)
+        Dim note As LogEntries.EntryAddedEventHandler = Sub(m, v) logged.Add(m)
+        AddHandler inst.Master.Log.EntryAdded, note
         Assert.Contains("MASTER", inst.Catalogs.Cast(Of Catalog).Select(Function(c) c.Name))
+        RemoveHandler inst.Master.Log.EntryAdded, note
+        ' The connection that listed the databases is closed again.
+        Assert.Contains("Disconnecting from MASTER", logged)
         Assert.Equal(1801, Assert.Throws(Of SqlException)(Sub() inst.CreateDatabase("LIFECYCLE")).Number)
 
         Dim mdf As File = cat.MDF

@@ -88,6 +88,10 @@ Public Class FileSystemTests
         f.Save()
         f.Reload()
         Assert.Equal("one" & vbNewLine & "two" & vbNewLine, f.Contents)
+        Dim accents As File = NewTextFile("accents.txt", "Grüße" & vbNewLine)
+        accents.AppendLine("café")
+        accents.Save()
+        Assert.Equal("Grüße" & vbNewLine & "café" & vbNewLine, System.IO.File.ReadAllText(accents.FullName))
 
         Dim gz As File = f.Clone("gz")
         Assert.Equal("notes.gz", gz.Name)

@@ -36,6 +36,9 @@ Public Class HelperTests
         Dim encrypted As String = System.IO.Path.ChangeExtension(plain, "enc")
         Assert.NotEqual(System.IO.File.ReadAllBytes(plain), System.IO.File.ReadAllBytes(encrypted))
         Assert.Equal("id,name", Util.Decrypt(encrypted, "8bytekey", "initvect").TrimStart(ChrW(&HFEFF)))
+        Assert.Null(Util.Decrypt(encrypted, "wrongkey", "initvect"))
+        ' Decrypt has let go of the file.
+        System.IO.File.Open(encrypted, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None).Close()
         Assert.Throws(Of System.IO.FileNotFoundException)(Sub() Util.Encrypt(plain & ".none", "enc", "8bytekey", "initvect"))
     End Sub
 

@@ -83,6 +83,20 @@ Public Class RevisionsTests
     End Sub
 
     <Fact>
+    Public Sub WritesWhereTheRevisionIsFoundAgain()
+        Dim rev As New Revision(New Folder(mBase), "math2012", "unit1", "intro", "xml", 1) With {.BinaryContents = System.Text.Encoding.ASCII.GetBytes("<one/>")}
+        rev.WriteFile()
+        Dim server As String = TestEnv.NewTempFolder("server")
+        rev.UpdateServerFile(New Folder(server))
+        Assert.Equal("<one/>", System.IO.File.ReadAllText(Combine(server, "math2012/unit1/intro/1/file.xml")))
+
+        ' A revision of no known version is written where GetFile looks.
+        Dim unknown As New Revision(New Folder(mBase), "sci2012", "unit2", "lesson", "xml") With {.BinaryContents = System.Text.Encoding.ASCII.GetBytes("<new/>")}
+        unknown.WriteFile()
+        Assert.Equal("<new/>", System.IO.File.ReadAllText(unknown.GetFile().FullName))
+    End Sub
+
+    <Fact>
     Public Sub UpdatesClientFilesAndMirrorsServerFiles()
         Dim older As String = TestEnv.NewTempFolder("client-old"), current As String = TestEnv.NewTempFolder("client")
         Dim oldSwf As String = Put(older, "math2012\unit1\intro\1\file.swf", "swf one")

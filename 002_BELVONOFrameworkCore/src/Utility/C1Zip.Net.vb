@@ -103,7 +103,7 @@ Namespace Utility
             Dim descsp As New DESCryptoServiceProvider
 
             ' Create the File Stream to read the encrypted file
-            Dim fsInput As System.IO.FileStream
+            Dim fsInput As System.IO.FileStream = Nothing
             Dim csDecrypt As CryptoStream
 
             Try
@@ -120,6 +120,8 @@ Namespace Utility
 
             Catch cre As CryptographicException
             Catch ex As Exception
+            Finally
+                If fsInput IsNot Nothing Then fsInput.Close()
             End Try
             Return Nothing
         End Function

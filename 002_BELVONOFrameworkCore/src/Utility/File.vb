@@ -75,11 +75,11 @@ Namespace Utility
 				If b Is Nothing Then
 					Return Nothing
 				Else
-					Return System.Text.Encoding.ASCII.GetString(BinaryContents)
+					Return System.Text.Encoding.UTF8.GetString(BinaryContents)
 				End If
 			End Get
 			Set(ByVal value As String)
-				mbinContents = System.Text.Encoding.ASCII.GetBytes(value)
+				mbinContents = System.Text.Encoding.UTF8.GetBytes(value)
 			End Set
 		End Property
 
@@ -234,14 +234,15 @@ Namespace Utility
 			encrypt.Key = System.Text.Encoding.ASCII.GetBytes(pwd)
 			encrypt.IV = System.Text.Encoding.ASCII.GetBytes(pwd)
 
-			Dim stream As New FileStream(inFile.FullName, FileMode.Open, FileAccess.Read)
+			Using stream As New FileStream(inFile.FullName, FileMode.Open, FileAccess.Read)
 
-			decStream = New CryptoStream(stream, encrypt.CreateDecryptor(), CryptoStreamMode.Read)
+				decStream = New CryptoStream(stream, encrypt.CreateDecryptor(), CryptoStreamMode.Read)
 
-			Dim stream2 As New StreamWriter(outFile.FullName)
-			stream2.Write((New StreamReader(decStream).ReadToEnd))
-			stream2.Flush()
-			stream2.Close()
+				Using stream2 As New StreamWriter(outFile.FullName)
+					stream2.Write((New StreamReader(decStream).ReadToEnd))
+					stream2.Flush()
+				End Using
+			End Using
 		End Sub
 
 		Public Sub EncryptToFile(ByVal file As File, ByVal key As String)

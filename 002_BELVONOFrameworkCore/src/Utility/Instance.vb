@@ -253,11 +253,12 @@ Exit_fro:
                 Dim cats As New Catalogs(Me)
                 ' Reads the database list from the server on every access, so each call returns a
                 ' new Catalogs.
-                Dim reader As Data.SqlClient.SqlDataReader = Master.ExecuteReader("select distinct [name] from sysdatabases", UserType.sa, New Data.SqlClient.SqlParameter() {})
+                Dim masterCat As Catalog = Master
+                Dim reader As Data.SqlClient.SqlDataReader = masterCat.ExecuteReader("select distinct [name] from sysdatabases", UserType.sa, New Data.SqlClient.SqlParameter() {})
                 While reader.Read
                     cats.Add(New Catalog(CStr(reader("name")), Me))
                 End While
-                Master.CloseReader()
+                masterCat.CloseReader()
                 Return cats
             End Get
         End Property

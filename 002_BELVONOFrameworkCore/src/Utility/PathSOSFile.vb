@@ -31,9 +31,9 @@ Public Class PathSOSFile
     End Property
     Public ReadOnly Property LDF() As File
         Get
-            ' The replace is case-sensitive. For example, C:\DB\X.MDF becomes C:\DB\X_log.LDF.
-            ' Save writes the MDF path in upper case, so a path read back by Load matches.
-            Return New File(mobjMDF.FullName.Replace(".MDF", "_log.LDF"))
+            ' The extension's case is kept. For example, C:\DB\X.MDF becomes C:\DB\X_log.LDF and
+            ' C:\DB\x.mdf becomes C:\DB\x_log.ldf.
+            Return New File(mobjMDF.FullName.Replace(".MDF", "_log.LDF").Replace(".mdf", "_log.ldf"))
         End Get
     End Property
 

@@ -36,7 +36,7 @@ Public Class XMLFile
     Public ReadOnly Property ContentsWithoutBOM() As String
         Get
             If StartsWithUTF8BOM Then
-                Return Contents.Substring(3)
+                Return Contents.Substring(1)
             Else
                 Return Contents
             End If
@@ -58,13 +58,13 @@ Public Class XMLFile
                 Dim bgs() As Byte = BinaryContents
                 Dim i As Integer
                 ' Finds the first '<' byte. Anything before it, such as a byte order mark, is cut
-                ' off before LoadXml.
+                ' off before LoadXml; Contents reads UTF-8, so the bytes are counted as characters.
                 For i = 0 To bgs.Length - 1
                     If Chr(bgs(i)) = "<" Then
                         Exit For
                     End If
                 Next
-                mdoc.LoadXml(Me.Contents.Substring(i))
+                mdoc.LoadXml(Me.Contents.Substring(System.Text.Encoding.UTF8.GetCharCount(bgs, 0, i)))
             End If
         Catch ex As Exception
             mloadException = ex
