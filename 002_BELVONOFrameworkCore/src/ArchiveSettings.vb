@@ -45,12 +45,14 @@ Public Module ArchiveSettings
                 strDBName = "SOSSCHOOL2013"
             End If
 
-            intStartPos = strConnectionString.IndexOf(strDBName)
+            ' The name is looked for from the catalog keyword on, so a server or user of the same
+            ' name is passed over.
+            intStartPos = strConnectionString.IndexOf(strDBName, Math.Max(0, strConnectionString.IndexOf("initial catalog", StringComparison.OrdinalIgnoreCase)))
 
             ' -1 means the name was not found, and the string is left unchanged.
             If intStartPos > 0 Then
-                ' Replace changes every place the name occurs, not only the catalog value.
-                mstrConnectionString = strConnectionString.Replace(strDBName, strDBName & "_ARCHIVE")
+                ' Only the catalog value gets the suffix.
+                mstrConnectionString = strConnectionString.Insert(intStartPos + strDBName.Length, "_ARCHIVE")
             Else
                 mstrConnectionString = strConnectionString
             End If
@@ -63,7 +65,7 @@ Public Module ArchiveSettings
 
     Public Function GetArchiveConnectionString() As String
         ' An empty string means "not yet built", so an empty result is rebuilt on every call.
-        If mstrConnectionString.Equals(String.Empty) Then
+        If String.IsNullOrEmpty(mstrConnectionString) Then
             SetArchiveConnectionString()
         End If
 

@@ -53,7 +53,7 @@ Namespace Utility
         End Property
         Public Property Kilobytes As Double
             Get
-                Return mbytes / 1024.0F
+                Return mbytes / 1024.0
             End Get
             Set(value As Double)
                 ' Setting a unit converts the value to a whole number of bytes. Example: Megabytes

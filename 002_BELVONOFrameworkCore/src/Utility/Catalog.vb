@@ -128,6 +128,7 @@ Namespace Utility
 						End While
 					Finally
 						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						CloseConnection()
 					End Try
 
 
@@ -150,6 +151,7 @@ Namespace Utility
 						End While
 					Finally
 						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						CloseConnection()
 					End Try
 				End If
 				Return mviews
@@ -863,6 +865,7 @@ Namespace Utility
 
 				Try
 					intYr = Me.Year
+					If intYr = -1 Then strRet &= "Catalog name must end in a year (YYYY)" & vbCrLf
 				Catch ex As Exception
 					strRet &= "Catalog name must end in a year (YYYY)" & vbCrLf
 				End Try
@@ -966,6 +969,7 @@ Namespace Utility
 					End Select
 				Loop
 			End Using
+			CloseConnection()
 			' The cache is never refreshed for the life of this object, and ForgetDBLoads does not
 			' clear it.
 			mcached_sys_databasetable = True

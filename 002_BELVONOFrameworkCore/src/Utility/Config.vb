@@ -282,7 +282,7 @@ Namespace Utility
                     If Me.GetIndentLevel(str) > 0 Then Continue For
                     If str.Trim.ToLower() = strKey.ToLower() Then blnInside = True
                 Else
-                    If Me.GetIndentLevel(str) = 0 Then Exit For
+                    If Me.GetIndentLevel(str) = 0 AndAlso str.Trim <> "" Then Exit For
                     str = str.Trim()
                     If str <> "" Then al.Add(str.Trim())
                 End If

@@ -9,13 +9,15 @@ Public Class Instances
         ' added afterwards are not seen.
         Static insts As Instances = Nothing
         If insts Is Nothing Then
-            insts = New Instances
+            ' The list is filled before it is kept, so no caller sees it half-built.
+            Dim found As New Instances
             Dim master_config As Config = Singleton.GetInstance.Config
             For Each sql_config As Config In master_config.QuerySubConfs("/Instances/")
                 ' Each sub-configuration's name is treated as a named SQL instance on this
                 ' machine.
-                insts.Add(New Instance("(local)\" + sql_config.Name))
+                found.Add(New Instance("(local)\" + sql_config.Name))
             Next
+            insts = found
         End If
         Return insts
     End Function

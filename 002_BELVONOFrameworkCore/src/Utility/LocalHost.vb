@@ -288,8 +288,10 @@ Public Class LocalHost
                 If data IsNot Nothing AndAlso data.Contains(search) Then
                     found.Add(data)
                 End If
+                sub3.Close()
             End If
         Next
+        main.Close()
         ScanRegistry = found
     End Function
     Public Sub BackupRegistry(ByVal dest As FileInfo)

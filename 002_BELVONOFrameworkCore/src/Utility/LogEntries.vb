@@ -23,8 +23,8 @@ Public Class LogEntries
             ' The file name is fixed inside the common application data folder, so every program
             ' using this class shares the same file.
             Dim strLogFilename As String = System.IO.Path.Combine(mypath, "du.log")
-            ' mLogfile is set before the open is tried. After a failure, LogToFile still reports
-            ' True, and setting it again does not retry.
+            ' mLogfile is set before the open is tried and cleared again after a failure, so
+            ' LogToFile then reports False and setting it again retries.
             mLogfile = New System.IO.FileInfo(strLogFilename)
 
             Try
@@ -33,6 +33,7 @@ Public Class LogEntries
                 mLogStream = New System.IO.StreamWriter(strLogFilename)
             Catch ex As Exception
                 mLogStream = Nothing
+                mLogfile = Nothing
                 Dim msg As String = "Could not access Log file. The program " & _
                     "will function normally though no logging will be performed. " & _
                     "If you need logging please unlock this file and restart. " & _
@@ -49,9 +50,13 @@ Public Class LogEntries
             Return Not mLogfile Is Nothing
         End Get
         Set(ByVal value As Boolean)
-            ' Setting False does not close or detach a log file that is already open.
+            ' Setting False closes the log file, so entries are kept in memory only.
             If value Then
                 EstablishLogFile()
+            Else
+                If mLogStream IsNot Nothing Then mLogStream.Close()
+                mLogStream = Nothing
+                mLogfile = Nothing
             End If
         End Set
     End Property

@@ -100,9 +100,10 @@ Partial Public Class NTService
     End Sub
     
     Public Shared Sub Start(ByVal name As String)
-        ' There is no existence check here, so a missing service leaves the instance without a
-        ' controller.
+        ' A missing service leaves the instance without a controller, so it is reported as
+        ' Terminate(name) reports it.
         Dim sc As New NTService(name)
+        If Not sc.Exists() Then Throw New Exception("Failed to start service " & name & " because it doesn't exist.")
         sc.Start()
     End Sub
     

@@ -41,6 +41,7 @@ Public Class frmBrokenRules
         If msg.Length > 0 Then
             Dim form As New frmBrokenRules(breakables)
             form.ShowDialog()
+            form.Dispose()
             Return True
         Else
             Return False
