@@ -334,7 +334,7 @@ Public NotInheritable Class Utilities
         Dim objBinaryWriter As New BinaryWriter(objZipWriter)
 
         objBinaryWriter.Write(mobjFileTemp)
-        objBinaryWriter.Flush()
+        objBinaryWriter.Close()
 
         Return msCompressed.ToArray
 
@@ -377,7 +377,7 @@ Public NotInheritable Class Utilities
         Dim objTextWriter As New XmlTextWriter(objZipWriter, System.Text.Encoding.UTF8)
 
         dsZip.WriteXml(objTextWriter, XmlWriteMode.WriteSchema)
-        objZipWriter.Flush()
+        objTextWriter.Close()
 
         Return msCompressed.ToArray
 
