@@ -48,8 +48,8 @@ Public Class frmMain
         For Each r As Rule In e.GetExistingSQLRules
             Dim li As New ListViewItem
             li.Text = r.Name
-            ' A protocol of -1 is shown as an empty cell.
-            Dim p As String = IIf(r.Protocol = -1, "", r.Protocol.ToString)
+            ' Proto.NULL, the protocol of an XP application rule, is shown as an empty cell.
+            Dim p As String = IIf(r.Protocol = Proto.NULL, "", r.Protocol.ToString)
 
             With li
                 ' Tag keeps the Rule object, so each row can be traced back to its rule.
