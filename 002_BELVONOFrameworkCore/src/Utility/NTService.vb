@@ -18,22 +18,22 @@ Partial Public Class NTService
     ''' Name and Exists may be used on them.
     ''' </summary>
     Public Sub New(ByVal name As String)
-        NewYa(name)
+        Initialize(name)
     End Sub
     Public Sub New(ByVal sc As ServiceController)
-        NewYa(sc)
+        Initialize(sc)
     End Sub
-    Private Sub NewYa(ByVal name As String)
+    Private Sub Initialize(ByVal name As String)
         ' The name is matched case-insensitively against installed services before a controller is
         ' created.
         If Exists(name) Then
-            NewYa(New ServiceController(name))
+            Initialize(New ServiceController(name))
         End If
         ' This runs after the delegated constructor, so Name keeps the caller's spelling rather
         ' than the service's own.
         mname = name
     End Sub
-    Private Sub NewYa(ByVal sc As ServiceController)
+    Private Sub Initialize(ByVal sc As ServiceController)
         msc = sc
         mname = sc.ServiceName
     End Sub
