@@ -254,14 +254,12 @@ Public Class SqlNTService
     End Property
     Public ReadOnly Property TemplateDataFolder() As Folder
         Get
-            Dim f As Folder = MSSQLFolder.NewSubFolder("template data")
-            Return f
+            Return MSSQLFolder.NewSubFolder("template data")
         End Get
     End Property
     Public ReadOnly Property DataFolder() As Folder
         Get
-            Dim f As Folder = MSSQLFolder.NewSubFolder("data")
-            Return f
+            Return MSSQLFolder.NewSubFolder("data")
         End Get
     End Property
 End Class
