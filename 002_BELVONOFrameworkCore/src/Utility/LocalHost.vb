@@ -35,8 +35,8 @@ Public Class LocalHost
         Public wProcessorArchitecture As Short
         Public wReserved As Short
         Public dwPageSize As Integer
-        Public lpMinimumApplicationAddInforess As IntPtr
-        Public lpMaximumApplicationAddInforess As IntPtr
+        Public lpMinimumApplicationAddress As IntPtr
+        Public lpMaximumApplicationAddress As IntPtr
         Public dwActiveProcessorMask As IntPtr
         Public dwNumberOfProcessors As Integer
         Public dwProcessorType As Integer
