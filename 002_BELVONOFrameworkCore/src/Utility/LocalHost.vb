@@ -322,7 +322,7 @@ Public Class LocalHost
             If base IsNot Nothing Then
                 subkeys = CType(base.GetValue("Installedinstances"), String())
             End If
-            If subkeys Is Nothing Then Return (New String(-1) {})
+            If subkeys Is Nothing Then Return New String() {}
             Return subkeys
         End Get
     End Property
