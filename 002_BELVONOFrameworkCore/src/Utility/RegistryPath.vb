@@ -117,7 +117,7 @@ Partial Public Class RegistryPath
         Get
             ' The last segment is read as a value name under the key in DirName; a missing value
             ' yields the empty default.
-            Return CStr(Registry.GetValue(DirName, BaseName, CStr("")))
+            Return CStr(Registry.GetValue(DirName, BaseName, ""))
         End Get
         Set(ByVal Value As String)
             Registry.SetValue(DirName, BaseName, Value)
