@@ -77,8 +77,6 @@ Namespace Utility
 
         Public Function GetResourceAsTempFile(ByVal tmpDir As Folder) As File
 
-            Dim le As LogEntries = LogEntries.GetInstance
-
             LogEntries.GetInstance.AddVerbose("Temp dir: " & tmpDir.FullName)
 
             ' The temp file takes the resource Name, not its Location.
