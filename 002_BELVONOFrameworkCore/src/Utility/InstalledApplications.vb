@@ -11,20 +11,19 @@ Public Class InstalledApplications
         ' The list is built once per process and then reused, so programs installed or removed
         ' afterwards are not seen.
         Static apps As InstalledApplications = Nothing
-        Dim userpaths, machinepaths As RegistryPaths
-        userpaths = New RegistryPaths
-        machinepaths = New RegistryPaths
+        Dim uninstallPaths As RegistryPaths
+        uninstallPaths = New RegistryPaths
         If apps Is Nothing Then
             apps = New InstalledApplications
             ' The order matters: when a key name appears under several roots, the first one seen
             ' wins, so current-user entries take precedence over machine entries.
-            userpaths.Add("CurrentUser\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall")
+            uninstallPaths.Add("CurrentUser\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall")
             '32 bit version of registry in win2k3
-            userpaths.Add("LocalMachine\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall")
+            uninstallPaths.Add("LocalMachine\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall")
             '64 bit version of registry in win7
-            userpaths.Add("LocalMachine\SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
+            uninstallPaths.Add("LocalMachine\SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall")
             ' A root that doesn't exist, such as Wow6432Node on 32-bit Windows, is skipped.
-            For Each p As RegistryPath In userpaths
+            For Each p As RegistryPath In uninstallPaths
                 If Not p.Exists Then
                     Continue For
                 End If
