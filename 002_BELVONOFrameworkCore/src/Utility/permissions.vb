@@ -107,7 +107,7 @@ Module permissions
                        ByVal strPerm As String)
 
 
-        Dim sUS As EXPLICIT_ACCESS = New EXPLICIT_ACCESS
+        Dim explicitAccess As EXPLICIT_ACCESS = New EXPLICIT_ACCESS
         Dim flagIsFile As Boolean = True
         Dim intAR As Integer
 
@@ -176,10 +176,10 @@ Module permissions
         End If
 
         'Build new key using ADVAPI32.DLL
-        BuildExplicitAccessWithName(sUS, strUserName, intAR, SET_ACCESS, CONTAINER_INHERIT_ACE Or OBJECT_INHERIT_ACE)
+        BuildExplicitAccessWithName(explicitAccess, strUserName, intAR, SET_ACCESS, CONTAINER_INHERIT_ACE Or OBJECT_INHERIT_ACE)
 
         'Replace old ACL with a new one
-        ErrorCode = SetEntriesInAcl(1, sUS, pACL, newACL)
+        ErrorCode = SetEntriesInAcl(1, explicitAccess, pACL, newACL)
 
         ' SET_ACCESS replaces any rights this user already had in the old ACL with intAR.
         If ErrorCode <> 0 Then
