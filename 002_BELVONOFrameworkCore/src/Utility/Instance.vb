@@ -69,11 +69,11 @@ Namespace Utility
                         If cat.Query("maincat") = "1" Then
                             strDatasource = "(local)" & "\" & inst.Name
                             ' Leaves both loops at the first match.
-                            GoTo Exit_fro
+                            GoTo Exit_For
                         End If
                     Next
                 Next
-Exit_fro:
+Exit_For:
             Else
                 Dim b As New Data.SqlClient.SqlConnectionStringBuilder(strInstance)
                 strDatasource = b.DataSource
