@@ -325,7 +325,7 @@ Exit_For:
                 Dim asc As ServiceController() = ServiceController.GetServices
 
                 For i As Integer = 0 To asc.Length - 1
-                    If asc(i).ServiceName.ToString.ToLower = strServiceName Then Return asc(i)
+                    If asc(i).ServiceName.ToLower = strServiceName Then Return asc(i)
                 Next
                 Singleton.GetInstance.Log.AddWarn("Couldn't find ServiceControler for instance: " & FriendlyName)
                 Return Nothing
