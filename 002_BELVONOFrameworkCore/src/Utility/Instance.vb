@@ -55,14 +55,14 @@ Namespace Utility
             End Get
         End Property
         Public Shared Function GetCurrentSOSInstance() As Instance
-            Dim strInstance As String = ConfigurationManager.AppSettings("ConnectionString")
+            Dim strConnectionString As String = ConfigurationManager.AppSettings("ConnectionString")
 
 
             Dim strDatasource As String = Nothing
             ' With no ConnectionString setting, the first instance that has a catalog marked
             ' maincat=1 is used. If no catalog is marked, Nothing reaches the constructor, and its
             ' Split call fails.
-            If strInstance Is Nothing Then
+            If strConnectionString Is Nothing Then
                 Dim _conf As Config = Singleton.GetInstance.Config
                 For Each inst As Config In _conf.QuerySubConfs("/Instances/")
                     For Each cat As Config In inst.QuerySubConfs("/SOSCatalogs/")
@@ -75,7 +75,7 @@ Namespace Utility
                 Next
 Exit_For:
             Else
-                Dim b As New Data.SqlClient.SqlConnectionStringBuilder(strInstance)
+                Dim b As New Data.SqlClient.SqlConnectionStringBuilder(strConnectionString)
                 strDatasource = b.DataSource
             End If
             Return New Instance(strDatasource)
