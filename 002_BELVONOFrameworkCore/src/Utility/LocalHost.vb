@@ -282,14 +282,14 @@ Public Class LocalHost
         Dim found As New ArrayList
         Dim main As RegistryKey = regKey.OpenSubKey(subKey)
         If main Is Nothing Then Return found
-        For Each sub2 As String In main.GetSubKeyNames
-            Dim sub3 As RegistryKey = main.OpenSubKey(sub2)
-            If sub3 IsNot Nothing Then
-                Dim data As String = CStr(sub3.GetValue(val))
+        For Each childName As String In main.GetSubKeyNames
+            Dim childKey As RegistryKey = main.OpenSubKey(childName)
+            If childKey IsNot Nothing Then
+                Dim data As String = CStr(childKey.GetValue(val))
                 If data IsNot Nothing AndAlso data.Contains(search) Then
                     found.Add(data)
                 End If
-                sub3.Close()
+                childKey.Close()
             End If
         Next
         main.Close()
