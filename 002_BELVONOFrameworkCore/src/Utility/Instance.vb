@@ -55,27 +55,27 @@ Namespace Utility
             End Get
         End Property
         Public Shared Function GetCurrentSOSInstance() As Instance
-            Dim strInstance As String = ConfigurationManager.AppSettings("ConnectionString")
+            Dim strConnectionString As String = ConfigurationManager.AppSettings("ConnectionString")
 
 
             Dim strDatasource As String = Nothing
             ' With no ConnectionString setting, the first instance that has a catalog marked
             ' maincat=1 is used. If no catalog is marked, Nothing reaches the constructor, and its
             ' Split call fails.
-            If strInstance Is Nothing Then
+            If strConnectionString Is Nothing Then
                 Dim _conf As Config = Singleton.GetInstance.Config
                 For Each inst As Config In _conf.QuerySubConfs("/Instances/")
                     For Each cat As Config In inst.QuerySubConfs("/SOSCatalogs/")
                         If cat.Query("maincat") = "1" Then
                             strDatasource = "(local)" & "\" & inst.Name
                             ' Leaves both loops at the first match.
-                            GoTo Exit_fro
+                            GoTo Exit_For
                         End If
                     Next
                 Next
-Exit_fro:
+Exit_For:
             Else
-                Dim b As New Data.SqlClient.SqlConnectionStringBuilder(strInstance)
+                Dim b As New Data.SqlClient.SqlConnectionStringBuilder(strConnectionString)
                 strDatasource = b.DataSource
             End If
             Return New Instance(strDatasource)
@@ -325,7 +325,7 @@ Exit_fro:
                 Dim asc As ServiceController() = ServiceController.GetServices
 
                 For i As Integer = 0 To asc.Length - 1
-                    If asc(i).ServiceName.ToString.ToLower = strServiceName Then Return asc(i)
+                    If asc(i).ServiceName.ToLower = strServiceName Then Return asc(i)
                 Next
                 Singleton.GetInstance.Log.AddWarn("Couldn't find ServiceControler for instance: " & FriendlyName)
                 Return Nothing
