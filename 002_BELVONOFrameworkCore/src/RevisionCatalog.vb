@@ -17,7 +17,7 @@ Public Class RevisionCatalog
         Get
             ' Parses the name after the eight-character prefix, e.g. "mmupdate3" gives 3. A
             ' non-numeric suffix throws.
-            Return CInt(Me.Name.Substring("mmupdate".Length))
+            Return CInt(Me.Name.Substring(RevisionCatalogs.REVISION_CATALOG_PREFIX.Length))
         End Get
     End Property
 

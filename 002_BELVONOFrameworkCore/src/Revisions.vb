@@ -326,7 +326,7 @@ Public Class Revisions
                 sb.Append("select namespace, folder, filename, extension, revision")
                 If lt = LoadType.AllContent Or lt = LoadType.AllMMContent Then sb.Append(", contents")
                 sb.AppendLine()
-                sb.AppendLine("from mmupdate" & i & "..curriculum_revision")
+                sb.AppendLine("from " & RevisionCatalogs.REVISION_CATALOG_PREFIX & i & ".." & RevisionCatalog.CONTENTS_TABLE_NAME)
                 If ns IsNot Nothing Then sb.AppendLine("where namespace = @namespace")
             End If
 
@@ -355,7 +355,7 @@ Public Class Revisions
 
         Me.KeepAlive.Ping()
 
-        Dim revTable As String = "curriculum_revision"
+        Dim revTable As String = RevisionCatalog.CONTENTS_TABLE_NAME
 
         ' Deleting before inserting keeps one row per namespace, folder, file name and extension,
         ' whatever its revision.
@@ -1114,7 +1114,7 @@ Public Class Revisions
         Dim nsAry() As String = name.Split("."c)
         Dim ext As String = nsAry.Last.ToLower.Trim
 
-        If nsAry.Count < 2 OrElse ext = "" OrElse (trex AndAlso exts.Contains(ext) = False) OrElse name.Length > 260 OrElse name.IndexOfAny(invfiln) >= 0 OrElse name.Trim <> name Then
+        If nsAry.Count < 2 OrElse ext = "" OrElse (trex AndAlso exts.Contains(ext) = False) OrElse name.Length > Folder.MAX_PATH OrElse name.IndexOfAny(invfiln) >= 0 OrElse name.Trim <> name Then
             Return False
         Else
             Return True
