@@ -306,11 +306,11 @@ Public Class Revisions
 
 
         Dim sb As New StringBuilder
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
         ' Ordinal -1 stands for the common table of XML revisions, and 0 up to the highest ordinal
         ' read the mmupdate databases. Without a revision catalog only the common part is built,
         ' so for the two multimedia load types the result is empty.
-        For i As Integer = -1 To If(rcs Is Nothing, -1, rcs.Ordinal) 'the minus one represents common
+        For i As Integer = -1 To If(revCat Is Nothing, -1, revCat.Ordinal) 'the minus one represents common
             ' This check keeps "union" off the first select, including when the common part was
             ' skipped. Union rather than union all drops rows that are identical in every column.
             If sb.ToString <> "" Then sb.AppendLine("union")
@@ -349,7 +349,7 @@ Public Class Revisions
         ' KeepAlive must be set before Commit, because here it is used without the null check that
         ' UpdateClientFiles makes.
         Me.KeepAlive.Ping()
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(True)
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(True)
 
         Dim main As Utility.Catalog = Utility.Catalog.GetMainCatalog
 
@@ -373,7 +373,7 @@ Public Class Revisions
             ' Each namespace gets its own connection and transaction. A failure rolls back only
             ' that namespace, namespaces handled earlier stay committed, and later ones are not
             ' attempted because the exception propagates.
-            Using cn As SqlClient.SqlConnection = rcs.NewConnection(UserType.SOS)
+            Using cn As SqlClient.SqlConnection = revCat.NewConnection(UserType.SOS)
                 cn.Open()
                 Dim tx As SqlClient.SqlTransaction = cn.BeginTransaction
                 Dim cmdIndex As Integer = 0
@@ -725,8 +725,8 @@ Public Class Revisions
 
         Dim revs As New Revisions
 
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
-        If rcs Is Nothing Then Return Nothing
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
+        If revCat Is Nothing Then Return Nothing
 
         Dim main As Utility.Catalog = Utility.Catalog.GetMainCatalog
         Dim sql As String = GetCurriculumRevisionsSql(Nothing, lt)
