@@ -1103,18 +1103,18 @@ Public Class Revisions
     Shared Function LooksLikeAFilename(name As String, exts As ArrayList) As Boolean
 
 
-        Dim trex As Boolean = exts IsNot Nothing
+        Dim checkExtensions As Boolean = exts IsNot Nothing
 
         ' Built once and shared by all calls.
-        Static invfiln As Char()
-        If invfiln Is Nothing Then
-            invfiln = File.InvalidPathChars
-            invfiln.Add("/"c, "\"c)
+        Static invalidChars As Char()
+        If invalidChars Is Nothing Then
+            invalidChars = File.InvalidPathChars
+            invalidChars.Add("/"c, "\"c)
         End If
-        Dim nsAry() As String = name.Split("."c)
-        Dim ext As String = nsAry.Last.ToLower.Trim
+        Dim nameParts() As String = name.Split("."c)
+        Dim ext As String = nameParts.Last.ToLower.Trim
 
-        If nsAry.Count < 2 OrElse ext = "" OrElse (trex AndAlso exts.Contains(ext) = False) OrElse name.Length > Folder.MAX_PATH OrElse name.IndexOfAny(invfiln) >= 0 OrElse name.Trim <> name Then
+        If nameParts.Count < 2 OrElse ext = "" OrElse (checkExtensions AndAlso exts.Contains(ext) = False) OrElse name.Length > Folder.MAX_PATH OrElse name.IndexOfAny(invalidChars) >= 0 OrElse name.Trim <> name Then
             Return False
         Else
             Return True
