@@ -45,8 +45,7 @@ Public Class MMRevisionsLocationsFile
     End Property
 
     Public Shared Function GetFolders() As FileSystemObjects
-        Dim rel_revs_file As MMRevisionsLocationsFile = New MMRevisionsLocationsFile()
-        Return rel_revs_file.Folders
+        Return New MMRevisionsLocationsFile().Folders
     End Function
 
 End Class

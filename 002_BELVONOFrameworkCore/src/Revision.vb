@@ -455,7 +455,7 @@ Public Class Revision
 
     Private Function IsCompresses(ByVal str As String) As Boolean
         Try
-            Dim dummy() As Byte = Convert.FromBase64String(str)
+            Convert.FromBase64String(str)
             Return True
         Catch
             Return False

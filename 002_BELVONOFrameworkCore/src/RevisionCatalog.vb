@@ -24,10 +24,9 @@ Public Class RevisionCatalog
     Public Shared Function EnsureDatabaseIsCorrect() As RevisionCatalog
         Dim maxUsage As Int64 = New ByteConverter("500 MB").Bytes
         Dim candidate As RevisionCatalog
-        Dim RevCats As RevisionCatalogs = RevisionCatalogs.All()
         Dim tbl As Table
         Dim cols As Columns
-        If RevCats.Count = 0 Then
+        If RevisionCatalogs.All().Count = 0 Then
             candidate = CreateRevisionCatalog(0)
         Else
             candidate = RevisionCatalogs.GetHighestRevisionCatalog(False)

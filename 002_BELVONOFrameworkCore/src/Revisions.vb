@@ -50,8 +50,7 @@ Public Class Revisions
         Return rev
     End Function
     Public Function Add(file As File) As Revision
-        Dim rev As New Revision(file)
-        Return Me.Add(rev)
+        Return Me.Add(New Revision(file))
     End Function
     Public Function Add(file As File, onlyAddIfRevisionIsHighestVersion As Boolean) As Revision
         Return Me.Add(New Revision(file), onlyAddIfRevisionIsHighestVersion)
@@ -749,7 +748,6 @@ Public Class Revisions
     End Function
     Private Shared Function GetRevisionsOnHardDrive(ns As String, folder As String) As Revisions
         Dim revs As New Revisions
-        revs = New Revisions
         For Each f As Folder In ClientMMFolders()
 
             ' The folder narrows the search only when a namespace is also given.
