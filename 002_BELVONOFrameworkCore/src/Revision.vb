@@ -396,17 +396,17 @@ Public Class Revision
 
         ' Resizes the ByRef output to match the input. An empty input gives an empty array.
         ReDim local(ws.Length - 1)
-        For Each mmr1 As CurriculumRevisionsWS.MMRevisionData In ws
+        For Each wsData As CurriculumRevisionsWS.MMRevisionData In ws
 
             mmr = New MMRevisionData
 
             With mmr
-                .Content = mmr1.Content
-                .NameSpace_ = mmr1.NameSpace_
-                .Filename = mmr1.Filename
-                .Folder = mmr1.Folder
-                .Version = mmr1.Version
-                .Extension = mmr1.Extension
+                .Content = wsData.Content
+                .NameSpace_ = wsData.NameSpace_
+                .Filename = wsData.Filename
+                .Folder = wsData.Folder
+                .Version = wsData.Version
+                .Extension = wsData.Extension
             End With
 
             local(i) = mmr
