@@ -489,7 +489,7 @@ Public Class Revisions
 
 
         Dim p As New StringBuilder
-        Dim k As Boolean = False
+        Dim orNeeded As Boolean = False
         Dim strarry(2) As String
 
         Dim catName As String = cat.Name
@@ -506,8 +506,8 @@ Public Class Revisions
             strarry = ff.Split("\"c)
             Dim fn As String = strarry(1) + "." + strarry(2)
 
-            p.AppendLine("            " + If(k, "or ", "   ") + "(sa.folder='" + SqlText(strarry(0)) + "' and (po.html like '%" & SqlText(fn) & "%' or patindex('%" & SqlText(strarry(1)) & "/%/file." & SqlText(strarry(2)) & "%', po.html) > 1))")
-            k = True
+            p.AppendLine("            " + If(orNeeded, "or ", "   ") + "(sa.folder='" + SqlText(strarry(0)) + "' and (po.html like '%" & SqlText(fn) & "%' or patindex('%" & SqlText(strarry(1)) & "/%/file." & SqlText(strarry(2)) & "%', po.html) > 1))")
+            orNeeded = True
         Next
 
         p.AppendLine("            " + ")")
@@ -600,11 +600,11 @@ Public Class Revisions
             ' collection caches one OfType sequence. OfType is deferred, so the cached sequence
             ' still sees later adds and removes, but it must not be enumerated while the
             ' collection is being changed.
-            Static se As IEnumerable(Of Revision)
-            If se Is Nothing Then
-                se = Me.OfType(Of Revision)()
+            Static sequence As IEnumerable(Of Revision)
+            If sequence Is Nothing Then
+                sequence = Me.OfType(Of Revision)()
             End If
-            Return se
+            Return sequence
         End Get
     End Property
 
@@ -647,10 +647,10 @@ Public Class Revisions
 
         For Each rev As Revision In Me
 
-            Dim u = revs.Where(rev)
-            u = u.Where(Function(r) r.Version = rev.Version)
+            Dim matching = revs.Where(rev)
+            matching = matching.Where(Function(r) r.Version = rev.Version)
 
-            If u.Count = 0 Then Return False
+            If matching.Count = 0 Then Return False
 
         Next
 
