@@ -17,17 +17,16 @@ Public Class RevisionCatalog
         Get
             ' Parses the name after the eight-character prefix, e.g. "mmupdate3" gives 3. A
             ' non-numeric suffix throws.
-            Return CInt(Me.Name.Substring("mmupdate".Length))
+            Return CInt(Me.Name.Substring(RevisionCatalogs.REVISION_CATALOG_PREFIX.Length))
         End Get
     End Property
 
     Public Shared Function EnsureDatabaseIsCorrect() As RevisionCatalog
         Dim maxUsage As Int64 = New ByteConverter("500 MB").Bytes
         Dim candidate As RevisionCatalog
-        Dim RevCats As RevisionCatalogs = RevisionCatalogs.All()
         Dim tbl As Table
         Dim cols As Columns
-        If RevCats.Count = 0 Then
+        If RevisionCatalogs.All().Count = 0 Then
             candidate = CreateRevisionCatalog(0)
         Else
             candidate = RevisionCatalogs.GetHighestRevisionCatalog(False)

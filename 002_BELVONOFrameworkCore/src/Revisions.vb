@@ -50,8 +50,7 @@ Public Class Revisions
         Return rev
     End Function
     Public Function Add(file As File) As Revision
-        Dim rev As New Revision(file)
-        Return Me.Add(rev)
+        Return Me.Add(New Revision(file))
     End Function
     Public Function Add(file As File, onlyAddIfRevisionIsHighestVersion As Boolean) As Revision
         Return Me.Add(New Revision(file), onlyAddIfRevisionIsHighestVersion)
@@ -306,11 +305,11 @@ Public Class Revisions
 
 
         Dim sb As New StringBuilder
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
         ' Ordinal -1 stands for the common table of XML revisions, and 0 up to the highest ordinal
         ' read the mmupdate databases. Without a revision catalog only the common part is built,
         ' so for the two multimedia load types the result is empty.
-        For i As Integer = -1 To If(rcs Is Nothing, -1, rcs.Ordinal) 'the minus one represents common
+        For i As Integer = -1 To If(revCat Is Nothing, -1, revCat.Ordinal) 'the minus one represents common
             ' This check keeps "union" off the first select, including when the common part was
             ' skipped. Union rather than union all drops rows that are identical in every column.
             If sb.ToString <> "" Then sb.AppendLine("union")
@@ -326,7 +325,7 @@ Public Class Revisions
                 sb.Append("select namespace, folder, filename, extension, revision")
                 If lt = LoadType.AllContent Or lt = LoadType.AllMMContent Then sb.Append(", contents")
                 sb.AppendLine()
-                sb.AppendLine("from mmupdate" & i & "..curriculum_revision")
+                sb.AppendLine("from " & RevisionCatalogs.REVISION_CATALOG_PREFIX & i & ".." & RevisionCatalog.CONTENTS_TABLE_NAME)
                 If ns IsNot Nothing Then sb.AppendLine("where namespace = @namespace")
             End If
 
@@ -349,13 +348,13 @@ Public Class Revisions
         ' KeepAlive must be set before Commit, because here it is used without the null check that
         ' UpdateClientFiles makes.
         Me.KeepAlive.Ping()
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(True)
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(True)
 
         Dim main As Utility.Catalog = Utility.Catalog.GetMainCatalog
 
         Me.KeepAlive.Ping()
 
-        Dim revTable As String = "curriculum_revision"
+        Dim revTable As String = RevisionCatalog.CONTENTS_TABLE_NAME
 
         ' Deleting before inserting keeps one row per namespace, folder, file name and extension,
         ' whatever its revision.
@@ -373,7 +372,7 @@ Public Class Revisions
             ' Each namespace gets its own connection and transaction. A failure rolls back only
             ' that namespace, namespaces handled earlier stay committed, and later ones are not
             ' attempted because the exception propagates.
-            Using cn As SqlClient.SqlConnection = rcs.NewConnection(UserType.SOS)
+            Using cn As SqlClient.SqlConnection = revCat.NewConnection(UserType.SOS)
                 cn.Open()
                 Dim tx As SqlClient.SqlTransaction = cn.BeginTransaction
                 Dim cmdIndex As Integer = 0
@@ -490,7 +489,7 @@ Public Class Revisions
 
 
         Dim p As New StringBuilder
-        Dim k As Boolean = False
+        Dim orNeeded As Boolean = False
         Dim strarry(2) As String
 
         Dim catName As String = cat.Name
@@ -507,8 +506,8 @@ Public Class Revisions
             strarry = ff.Split("\"c)
             Dim fn As String = strarry(1) + "." + strarry(2)
 
-            p.AppendLine("            " + If(k, "or ", "   ") + "(sa.folder='" + SqlText(strarry(0)) + "' and (po.html like '%" & SqlText(fn) & "%' or patindex('%" & SqlText(strarry(1)) & "/%/file." & SqlText(strarry(2)) & "%', po.html) > 1))")
-            k = True
+            p.AppendLine("            " + If(orNeeded, "or ", "   ") + "(sa.folder='" + SqlText(strarry(0)) + "' and (po.html like '%" & SqlText(fn) & "%' or patindex('%" & SqlText(strarry(1)) & "/%/file." & SqlText(strarry(2)) & "%', po.html) > 1))")
+            orNeeded = True
         Next
 
         p.AppendLine("            " + ")")
@@ -601,11 +600,11 @@ Public Class Revisions
             ' collection caches one OfType sequence. OfType is deferred, so the cached sequence
             ' still sees later adds and removes, but it must not be enumerated while the
             ' collection is being changed.
-            Static se As IEnumerable(Of Revision)
-            If se Is Nothing Then
-                se = Me.OfType(Of Revision)()
+            Static sequence As IEnumerable(Of Revision)
+            If sequence Is Nothing Then
+                sequence = Me.OfType(Of Revision)()
             End If
-            Return se
+            Return sequence
         End Get
     End Property
 
@@ -648,10 +647,10 @@ Public Class Revisions
 
         For Each rev As Revision In Me
 
-            Dim u = revs.Where(rev)
-            u = u.Where(Function(r) r.Version = rev.Version)
+            Dim matching = revs.Where(rev)
+            matching = matching.Where(Function(r) r.Version = rev.Version)
 
-            If u.Count = 0 Then Return False
+            If matching.Count = 0 Then Return False
 
         Next
 
@@ -725,8 +724,8 @@ Public Class Revisions
 
         Dim revs As New Revisions
 
-        Dim rcs As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
-        If rcs Is Nothing Then Return Nothing
+        Dim revCat As RevisionCatalog = RevisionCatalogs.GetHighestRevisionCatalog(False)
+        If revCat Is Nothing Then Return Nothing
 
         Dim main As Utility.Catalog = Utility.Catalog.GetMainCatalog
         Dim sql As String = GetCurriculumRevisionsSql(Nothing, lt)
@@ -749,7 +748,6 @@ Public Class Revisions
     End Function
     Private Shared Function GetRevisionsOnHardDrive(ns As String, folder As String) As Revisions
         Dim revs As New Revisions
-        revs = New Revisions
         For Each f As Folder In ClientMMFolders()
 
             ' The folder narrows the search only when a namespace is also given.
@@ -1103,18 +1101,18 @@ Public Class Revisions
     Shared Function LooksLikeAFilename(name As String, exts As ArrayList) As Boolean
 
 
-        Dim trex As Boolean = exts IsNot Nothing
+        Dim checkExtensions As Boolean = exts IsNot Nothing
 
         ' Built once and shared by all calls.
-        Static invfiln As Char()
-        If invfiln Is Nothing Then
-            invfiln = File.InvalidPathChars
-            invfiln.Add("/"c, "\"c)
+        Static invalidChars As Char()
+        If invalidChars Is Nothing Then
+            invalidChars = File.InvalidPathChars
+            invalidChars.Add("/"c, "\"c)
         End If
-        Dim nsAry() As String = name.Split("."c)
-        Dim ext As String = nsAry.Last.ToLower.Trim
+        Dim nameParts() As String = name.Split("."c)
+        Dim ext As String = nameParts.Last.ToLower.Trim
 
-        If nsAry.Count < 2 OrElse ext = "" OrElse (trex AndAlso exts.Contains(ext) = False) OrElse name.Length > 260 OrElse name.IndexOfAny(invfiln) >= 0 OrElse name.Trim <> name Then
+        If nameParts.Count < 2 OrElse ext = "" OrElse (checkExtensions AndAlso exts.Contains(ext) = False) OrElse name.Length > Folder.MAX_PATH OrElse name.IndexOfAny(invalidChars) >= 0 OrElse name.Trim <> name Then
             Return False
         Else
             Return True
