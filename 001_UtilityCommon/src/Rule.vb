@@ -143,41 +143,39 @@ Public MustInherit Class Rule : Implements IBreakable
     ''' </summary>
     Public ReadOnly Property LocalPortsArray() As Integer()
         Get
-            Dim flag As Boolean
+            Dim isNumber As Boolean
             Dim i As Integer
             If String.IsNullOrEmpty(LocalPorts) Then Return New Integer() {}
             Dim ports As String() = Me.LocalPorts.Split(New Char() {","c})
-            Dim arrayList As New ArrayList
-            Dim num2 As Integer = ports.Length - 1
-            Dim num1 As Integer = 0
-            Do While (num1 <= num2)
-                Dim range As String() = ports(num1).Split(New Char() {"-"c})
+            Dim portList As New ArrayList
+            Dim lastIndex As Integer = ports.Length - 1
+            Dim index As Integer = 0
+            Do While (index <= lastIndex)
+                Dim range As String() = ports(index).Split(New Char() {"-"c})
                 If (range.Length > 1) Then
                     Dim port As String = range(0)
-                    flag = False
-                    flag = Int32.TryParse(port, Nothing)
-                    If (flag = True) Then
+                    isNumber = Int32.TryParse(port, Nothing)
+                    If (isNumber = True) Then
                         Dim from As Integer = CInt(range(0))
                         ' The upper bound must be numeric or CInt throws; a range whose end is
                         ' below its start adds nothing.
                         Dim [to] As Integer = CInt(range(1))
                         For i = from To [to]
-                            arrayList.Add(i)
+                            portList.Add(i)
                         Next
                     Else
-                        arrayList.Add(Me.ResolvePort(ports(num1)))
+                        portList.Add(Me.ResolvePort(ports(index)))
                     End If
                 Else
-                    arrayList.Add(Me.ResolvePort(ports(num1)))
+                    portList.Add(Me.ResolvePort(ports(index)))
                 End If
-                num1 += 1
+                index += 1
             Loop
-            Dim numArray As Integer() = New Integer((arrayList.Count - 1)) {}
-            Dim num4 As Integer = arrayList.Count - 1
-            For i = 0 To num4
-                numArray(i) = CInt(arrayList(i))
+            Dim portArray As Integer() = New Integer((portList.Count - 1)) {}
+            For i = 0 To portList.Count - 1
+                portArray(i) = CInt(portList(i))
             Next
-            Return numArray
+            Return portArray
         End Get
     End Property
 
