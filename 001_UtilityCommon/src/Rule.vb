@@ -183,12 +183,11 @@ Public MustInherit Class Rule : Implements IBreakable
     ''' Anything that is not a number, such as "*", becomes 0 rather than an error.
     ''' </summary>
     Private Function ResolvePort(ByVal port As String) As Integer
-        Dim p = port
-        Dim flag As Boolean = False
+        Dim isNumber As Boolean = False
 
-        Int32.TryParse(p, flag)
+        isNumber = Int32.TryParse(port, Nothing)
 
-        If (flag = True) Then Return CInt(port)
+        If (isNumber = True) Then Return CInt(port)
         Return 0
     End Function
 
