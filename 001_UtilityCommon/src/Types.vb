@@ -334,9 +334,7 @@ Public Class RuleV6
 
     Public Property Domain() As Boolean
         Get
-            ' Bits 1, 2 and 4 are the DOMAIN, PRIVATE and PUBLIC values of
-            ' NET_FW_PROFILE_TYPE2_.
-            Return ((Me.Profiles And 1) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN)
@@ -345,7 +343,7 @@ Public Class RuleV6
 
     Public Property Private_() As Boolean
         Get
-            Return ((Me.Profiles And 2) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE)
@@ -354,7 +352,7 @@ Public Class RuleV6
 
     Public Property Public_() As Boolean
         Get
-            Return ((Me.Profiles And 4) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PUBLIC) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PUBLIC)
