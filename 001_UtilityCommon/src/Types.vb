@@ -278,7 +278,7 @@ Public Class RuleV6
         Get
             Dim list As New ArrayList
             ' Values outside 0 to 256 are rejected.
-            If (Me.Protocol < 0) Or (Me.Protocol > 256) Then
+            If (Me.Protocol < Proto.HOPOPT) Or (Me.Protocol > Proto.Any) Then
                 list.Add("Protocol is invalid")
             End If
             If (Me.IcmpTypesAndCodes IsNot Nothing) AndAlso (Me.IcmpTypesAndCodes.Trim.Length = 0) Then
