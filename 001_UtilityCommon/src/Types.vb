@@ -311,9 +311,9 @@ Public Class RuleV6
     ''' clears it. Example: Profiles 7, clearing PRIVATE (2) gives 5; setting it again gives 7.
     ''' Any other profile value leaves current False, so it can be added but never removed.
     ''' </summary>
-    Private Sub SetProfiles(ByVal b As Boolean, ByVal p As NetFwTypeLib.NET_FW_PROFILE_TYPE2_)
+    Private Sub SetProfiles(ByVal include As Boolean, ByVal profile As NetFwTypeLib.NET_FW_PROFILE_TYPE2_)
         Dim current As Boolean
-        Select Case p
+        Select Case profile
             Case NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN
                 current = Me.Domain
             Case NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE
@@ -323,12 +323,12 @@ Public Class RuleV6
             Case Else
         End Select
 
-        If (b And current = False) Then
-            Me.Profiles = Me.Profiles Or p
+        If (include And current = False) Then
+            Me.Profiles = Me.Profiles Or profile
         End If
 
-        If ((Not b) And current) Then
-            Me.Profiles = Me.Profiles Xor p
+        If ((Not include) And current) Then
+            Me.Profiles = Me.Profiles Xor profile
         End If
     End Sub
 
