@@ -64,7 +64,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
     ''' IpVersion is not written back.
     ''' </summary>
     Public Overrides Sub Save()
-        Dim firewall = INetFW.GetINetFwProfile
+        Dim profile = INetFW.GetINetFwProfile
 
         ' An app rule takes this branch first; with neither object set, Save does nothing.
         If IsAppRule Then
@@ -75,7 +75,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
                 .RemoteAddresses = Me.RemoteAddresses
                 .Scope = Me.Scope
             End With
-            firewall.AuthorizedApplications.Add(Me.mapp)
+            profile.AuthorizedApplications.Add(Me.mapp)
         ElseIf IsPortRule Then
             With mport
                 .Enabled = Me.Enabled
@@ -87,7 +87,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
                 .RemoteAddresses = Me.RemoteAddresses
                 .Scope = Me.Scope
             End With
-            firewall.GloballyOpenPorts.Add(Me.mport)
+            profile.GloballyOpenPorts.Add(Me.mport)
         End If
     End Sub
 
