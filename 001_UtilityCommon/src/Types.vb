@@ -228,7 +228,7 @@ Public Class RuleV6
         With mrule
             ' Protocol goes first because the rule object accepts port values only for TCP and
             ' UDP.
-            .Protocol = CInt(Me.Protocol)
+            .Protocol = Me.Protocol
             .Action = Me.Action
             ' Writes the trimmed, lower-cased name, and only when one is set.
             If ApplicationFile IsNot Nothing Then .ApplicationName = ApplicationName
