@@ -260,7 +260,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalDelete()
       Using svnClient As New SvnClient()
         Dim args As New SvnDeleteArgs()
-        Dim result As SvnCommitResult = Nothing
 
         ' Schedules the deletion in the working copy. The repository is changed only by a later
         ' commit.
@@ -282,7 +281,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalMove(ByVal moveto As BELVONO.Framework.Core.Utility.FileSystemObject)
       Using svnClient As New SvnClient()
         Dim args As New SvnMoveArgs()
-        Dim result As SvnCommitResult = Nothing
 
         DemandSuccess(svnClient.Move(WorkingCopy.FullName, moveto.FullName, args))
       End Using
@@ -302,7 +300,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalCopy(ByVal copyto As Subversion.SvnFileSystemObject)
       Using svnClient As New SvnClient()
         Dim args As New SvnCopyArgs()
-        Dim result As SvnCommitResult = Nothing
 
         DemandSuccess(svnClient.Copy(WorkingCopy.FullName, copyto.WorkingCopy.FullName, args))
       End Using
