@@ -232,13 +232,9 @@ Namespace SourceControl.Subversion
     End Property
 
     Public Function StatusLine(remove As BELVONO.Framework.Core.Utility.FileSystemObject) As String
-      Dim s As String = ""
-
       ' Needs a working copy. The status columns and the text from WorkingCopy.Remove are
       ' separated by one space.
-      s = StatusString & " " & WorkingCopy.Remove(remove)
-
-      Return s
+      Return StatusString & " " & WorkingCopy.Remove(remove)
 
     End Function
 
