@@ -574,15 +574,15 @@ Namespace SourceControl.Subversion
         If Not WorkingCopy Is Nothing Then
 
           Dim c As SvnFileSystemObject
-          For Each fso_ As BELVONO.Framework.Core.Utility.FileSystemObject In WorkingCopyFolder.FileSystemObjects
+          For Each fso As BELVONO.Framework.Core.Utility.FileSystemObject In WorkingCopyFolder.FileSystemObjects
 
             ' Skips the Subversion administrative folders, and anything else whose name ends in
             ' ".svn".
-            If fso_.Name.EndsWith(".svn") Then
+            If fso.Name.EndsWith(".svn") Then
               Continue For
             End If
 
-            c = ToSvnFileSystemObject(fso_)
+            c = ToSvnFileSystemObject(fso)
             msfsos.Add(c)
             If recursive Then
               If TypeOf c Is SvnFolder Then
