@@ -64,7 +64,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
     ''' IpVersion is not written back.
     ''' </summary>
     Public Overrides Sub Save()
-        Dim firewall = INetFW.GetINetFwProfile
+        Dim profile = INetFW.GetINetFwProfile
 
         ' An app rule takes this branch first; with neither object set, Save does nothing.
         If IsAppRule Then
@@ -75,7 +75,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
                 .RemoteAddresses = Me.RemoteAddresses
                 .Scope = Me.Scope
             End With
-            firewall.AuthorizedApplications.Add(Me.mapp)
+            profile.AuthorizedApplications.Add(Me.mapp)
         ElseIf IsPortRule Then
             With mport
                 .Enabled = Me.Enabled
@@ -87,7 +87,7 @@ Public Class RuleV5 : Inherits Rule : Implements IBreakable
                 .RemoteAddresses = Me.RemoteAddresses
                 .Scope = Me.Scope
             End With
-            firewall.GloballyOpenPorts.Add(Me.mport)
+            profile.GloballyOpenPorts.Add(Me.mport)
         End If
     End Sub
 
@@ -228,7 +228,7 @@ Public Class RuleV6
         With mrule
             ' Protocol goes first because the rule object accepts port values only for TCP and
             ' UDP.
-            .Protocol = CInt(Me.Protocol)
+            .Protocol = Me.Protocol
             .Action = Me.Action
             ' Writes the trimmed, lower-cased name, and only when one is set.
             If ApplicationFile IsNot Nothing Then .ApplicationName = ApplicationName
@@ -278,7 +278,7 @@ Public Class RuleV6
         Get
             Dim list As New ArrayList
             ' Values outside 0 to 256 are rejected.
-            If (Me.Protocol < 0) Or (Me.Protocol > 256) Then
+            If (Me.Protocol < Proto.HOPOPT) Or (Me.Protocol > Proto.Any) Then
                 list.Add("Protocol is invalid")
             End If
             If (Me.IcmpTypesAndCodes IsNot Nothing) AndAlso (Me.IcmpTypesAndCodes.Trim.Length = 0) Then
@@ -311,9 +311,9 @@ Public Class RuleV6
     ''' clears it. Example: Profiles 7, clearing PRIVATE (2) gives 5; setting it again gives 7.
     ''' Any other profile value leaves current False, so it can be added but never removed.
     ''' </summary>
-    Private Sub SetProfiles(ByVal b As Boolean, ByVal p As NetFwTypeLib.NET_FW_PROFILE_TYPE2_)
+    Private Sub SetProfiles(ByVal include As Boolean, ByVal profile As NetFwTypeLib.NET_FW_PROFILE_TYPE2_)
         Dim current As Boolean
-        Select Case p
+        Select Case profile
             Case NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN
                 current = Me.Domain
             Case NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE
@@ -323,20 +323,18 @@ Public Class RuleV6
             Case Else
         End Select
 
-        If (b And current = False) Then
-            Me.Profiles = Me.Profiles Or p
+        If (include And current = False) Then
+            Me.Profiles = Me.Profiles Or profile
         End If
 
-        If ((Not b) And current) Then
-            Me.Profiles = Me.Profiles Xor p
+        If ((Not include) And current) Then
+            Me.Profiles = Me.Profiles Xor profile
         End If
     End Sub
 
     Public Property Domain() As Boolean
         Get
-            ' Bits 1, 2 and 4 are the DOMAIN, PRIVATE and PUBLIC values of
-            ' NET_FW_PROFILE_TYPE2_.
-            Return ((Me.Profiles And 1) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_DOMAIN)
@@ -345,7 +343,7 @@ Public Class RuleV6
 
     Public Property Private_() As Boolean
         Get
-            Return ((Me.Profiles And 2) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PRIVATE)
@@ -354,7 +352,7 @@ Public Class RuleV6
 
     Public Property Public_() As Boolean
         Get
-            Return ((Me.Profiles And 4) <> 0)
+            Return ((Me.Profiles And NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PUBLIC) <> 0)
         End Get
         Set(ByVal value As Boolean)
             Me.SetProfiles(value, NetFwTypeLib.NET_FW_PROFILE_TYPE2_.NET_FW_PROFILE2_PUBLIC)

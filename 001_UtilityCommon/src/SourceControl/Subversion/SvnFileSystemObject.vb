@@ -232,13 +232,9 @@ Namespace SourceControl.Subversion
     End Property
 
     Public Function StatusLine(remove As BELVONO.Framework.Core.Utility.FileSystemObject) As String
-      Dim s As String = ""
-
       ' Needs a working copy. The status columns and the text from WorkingCopy.Remove are
       ' separated by one space.
-      s = StatusString & " " & WorkingCopy.Remove(remove)
-
-      Return s
+      Return StatusString & " " & WorkingCopy.Remove(remove)
 
     End Function
 
@@ -260,7 +256,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalDelete()
       Using svnClient As New SvnClient()
         Dim args As New SvnDeleteArgs()
-        Dim result As SvnCommitResult = Nothing
 
         ' Schedules the deletion in the working copy. The repository is changed only by a later
         ' commit.
@@ -282,7 +277,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalMove(ByVal moveto As BELVONO.Framework.Core.Utility.FileSystemObject)
       Using svnClient As New SvnClient()
         Dim args As New SvnMoveArgs()
-        Dim result As SvnCommitResult = Nothing
 
         DemandSuccess(svnClient.Move(WorkingCopy.FullName, moveto.FullName, args))
       End Using
@@ -302,7 +296,6 @@ Namespace SourceControl.Subversion
     Public Sub LocalCopy(ByVal copyto As Subversion.SvnFileSystemObject)
       Using svnClient As New SvnClient()
         Dim args As New SvnCopyArgs()
-        Dim result As SvnCommitResult = Nothing
 
         DemandSuccess(svnClient.Copy(WorkingCopy.FullName, copyto.WorkingCopy.FullName, args))
       End Using
@@ -581,15 +574,15 @@ Namespace SourceControl.Subversion
         If Not WorkingCopy Is Nothing Then
 
           Dim c As SvnFileSystemObject
-          For Each fso_ As BELVONO.Framework.Core.Utility.FileSystemObject In WorkingCopyFolder.FileSystemObjects
+          For Each fso As BELVONO.Framework.Core.Utility.FileSystemObject In WorkingCopyFolder.FileSystemObjects
 
             ' Skips the Subversion administrative folders, and anything else whose name ends in
             ' ".svn".
-            If fso_.Name.EndsWith(".svn") Then
+            If fso.Name.EndsWith(".svn") Then
               Continue For
             End If
 
-            c = ToSvnFileSystemObject(fso_)
+            c = ToSvnFileSystemObject(fso)
             msfsos.Add(c)
             If recursive Then
               If TypeOf c Is SvnFolder Then
