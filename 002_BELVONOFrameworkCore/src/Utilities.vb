@@ -328,12 +328,12 @@ Public NotInheritable Class Utilities
     End Function
 
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
-   Public Shared Function Zip(ByVal mobjFileTemp() As Byte) As Byte()
+   Public Shared Function Zip(ByVal arrBytes() As Byte) As Byte()
         Dim msCompressed As New MemoryStream()
         Dim objZipWriter As New C1ZStreamWriter(msCompressed)
         Dim objBinaryWriter As New BinaryWriter(objZipWriter)
 
-        objBinaryWriter.Write(mobjFileTemp)
+        objBinaryWriter.Write(arrBytes)
         objBinaryWriter.Close()
 
         Return msCompressed.ToArray
@@ -341,12 +341,10 @@ Public NotInheritable Class Utilities
     End Function
 
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
-   Public Shared Function UnZip(ByVal mobjFileTemp() As Byte) As Byte()
-        Dim arrCompressed() As Byte = New Byte() {}
-
+   Public Shared Function UnZip(ByVal arrZipped() As Byte) As Byte()
         Try
 
-            Dim msCompressed As New System.IO.MemoryStream(mobjFileTemp)
+            Dim msCompressed As New System.IO.MemoryStream(arrZipped)
             Dim objZipReader As New C1.C1Zip.C1ZStreamReader(msCompressed)
             Dim objBinaryReader As New BinaryReader(objZipReader)
             Dim intCount As Integer
@@ -361,12 +359,10 @@ Public NotInheritable Class Utilities
                 msUnzipped.Write(pBytes, 0, intCount)
             End While
 
-            arrCompressed = msUnzipped.ToArray
-
-            Return arrCompressed
+            Return msUnzipped.ToArray
         Catch ex As Exception
             ' Assuming that the caller should still see the file
-            Return mobjFileTemp
+            Return arrZipped
         End Try
     End Function
 
