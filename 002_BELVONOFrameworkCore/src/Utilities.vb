@@ -158,15 +158,14 @@ Public NotInheritable Class Utilities
     Public Shared Function ReadResource(ByVal strResourceName As String) As StreamReader
 
         Dim streamData As Stream = Nothing
-        Dim srReader As StreamReader = Nothing
-        Dim mm As Assembly
+        Dim objAssembly As Assembly
 
-        mm = Reflection.Assembly.GetCallingAssembly
-        For Each strSource As String In mm.GetManifestResourceNames()
+        objAssembly = Reflection.Assembly.GetCallingAssembly
+        For Each strSource As String In objAssembly.GetManifestResourceNames()
 
             Dim astrParts As String() = strSource.Split(New Char() {"."c})
             If (astrParts(astrParts.Length() - 2) + "." + astrParts(astrParts.Length() - 1)).ToLower().Trim() = strResourceName.ToLower().Trim() Then
-                streamData = mm.GetManifestResourceStream(strSource)
+                streamData = objAssembly.GetManifestResourceStream(strSource)
                 Exit For
             End If
 
@@ -175,8 +174,7 @@ Public NotInheritable Class Utilities
         If streamData Is Nothing Then
             Return Nothing
         Else
-            srReader = New StreamReader(streamData)
-            Return srReader
+            Return New StreamReader(streamData)
         End If
 
     End Function
@@ -186,27 +184,27 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function ResourceToStream(ByVal strResourceName As String, ByVal strDLLPath As String, Optional ByVal strBaseName As String = "theme") As System.IO.Stream
         Dim streamData As System.IO.Stream = Nothing
-        Dim mm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFile(strDLLPath)
-        For Each strSource As String In mm.GetManifestResourceNames()
+        Dim objAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFile(strDLLPath)
+        For Each strSource As String In objAssembly.GetManifestResourceNames()
             Dim astrParts As String() = strSource.Split(New Char() {"."c})
             If (astrParts(astrParts.Length() - 2) + "." + astrParts(astrParts.Length() - 1)).ToLower().Trim() = strResourceName.ToLower().Trim() Then
-                streamData = mm.GetManifestResourceStream(strSource)
+                streamData = objAssembly.GetManifestResourceStream(strSource)
                 Exit For
             End If
         Next
 
         If streamData Is Nothing Then
             Try
-                Dim m_ResourceManager As System.Resources.ResourceManager = New System.Resources.ResourceManager(strBaseName, mm)
-                m_ResourceManager.IgnoreCase = True
+                Dim objResourceManager As System.Resources.ResourceManager = New System.Resources.ResourceManager(strBaseName, objAssembly)
+                objResourceManager.IgnoreCase = True
                 Dim bytData() As Byte
-                bytData = CType(m_ResourceManager.GetObject(strResourceName), Byte())
+                bytData = CType(objResourceManager.GetObject(strResourceName), Byte())
                 streamData = New MemoryStream(bytData)
             Catch
                 streamData = Nothing
             End Try
         End If
-        mm = Nothing
+        objAssembly = Nothing
 
         If Not streamData Is Nothing Then
             Return streamData
