@@ -137,7 +137,6 @@ Public NotInheritable Class Utilities
 
         Dim dbDcrypt As New DESCryptoServiceProvider
         Dim msMemoryStream As New MemoryStream
-        Dim sb As New StringBuilder
 
         dbDcrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
         dbDcrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
@@ -250,7 +249,6 @@ Public NotInheritable Class Utilities
         Dim arr(CInt(strToDecrypt.Length / 2 - 1)) As Byte
         Dim intTemp As Integer
         Dim msMemoryStream As New MemoryStream
-        Dim sb As New StringBuilder
 
         For intIndex = 0 To CInt(strToDecrypt.Length / 2 - 1)
             intTemp = Convert.ToInt32(strToDecrypt.Substring(intIndex * 2, 2), 16)
@@ -264,9 +262,7 @@ Public NotInheritable Class Utilities
         csStream.Write(arr, 0, arr.Length)
         csStream.FlushFinalBlock()
 
-        sb.Append(Encoding.UTF8.GetString(msMemoryStream.ToArray()))
-
-        Return sb.ToString()
+        Return Encoding.UTF8.GetString(msMemoryStream.ToArray())
 
 
     End Function
@@ -287,8 +283,7 @@ Public NotInheritable Class Utilities
    Public Shared Function DecryptedPassword(ByVal textPassword As String) As String
         Try
 
-            textPassword = Utilities.DecryptString(textPassword)
-            Return textPassword
+            Return Utilities.DecryptString(textPassword)
         Catch ex As System.Security.Cryptography.CryptographicException
             Return textPassword
         End Try
