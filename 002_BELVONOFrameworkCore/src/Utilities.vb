@@ -308,7 +308,7 @@ Public NotInheritable Class Utilities
                 Dim objMo As New ManagementObject("Win32_logicaldisk='" & strName & "'")
                 objMo.Get()
                 Dim intDriveType As Integer = Convert.ToInt32(objMo.Properties("DriveType").Value)
-                If intDriveType.Equals(5) Then
+                If intDriveType = DriveType.CDRom Then
                     colNewDrive.Add(strName)
                 End If
             Next
