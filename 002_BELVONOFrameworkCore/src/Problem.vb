@@ -6,7 +6,7 @@ Imports System.Security.Permissions
 ''' consistent.
 ''' </summary>
 Public Class Problem
-    Private mobjStudentAssignmentId As Guid
+    Private mguidStudentAssignmentId As Guid
     Private mguidStudentUnitId As Guid
     Private mguidStudentSubjectId As Guid
     Private mstrUnitTitle As String
@@ -36,17 +36,17 @@ Public Class Problem
     ''' </summary>
     Private mstrReasonSkipped As String = String.Empty
     Private mguidGradedBy As Guid
-    Private dtGradedDate As DateTime
+    Private mdtGradedDate As DateTime
 
     ''' <summary>
     ''' Guid properties stay Guid.Empty until assigned.
     ''' </summary>
     Property StudentAssignmentId() As Guid
         Get
-            Return mobjStudentAssignmentId
+            Return mguidStudentAssignmentId
         End Get
         Set(ByVal Value As Guid)
-            mobjStudentAssignmentId = Value
+            mguidStudentAssignmentId = Value
         End Set
     End Property
 
@@ -163,10 +163,10 @@ Public Class Problem
     ''' </summary>
     Property GradedDate() As DateTime
         Get
-            Return Me.dtGradedDate
+            Return Me.mdtGradedDate
         End Get
         Set(ByVal Value As DateTime)
-            Me.dtGradedDate = Value
+            Me.mdtGradedDate = Value
         End Set
     End Property
 
