@@ -74,24 +74,24 @@ Public Class Singleton
             ' A new list on every call, so callers may change it without affecting others. It
             ' holds boxed Integers, so Contains must be given an Integer; a Long 4064 does not
             ' match.
-            Dim u As New ArrayList
+            Dim arrCodes As New ArrayList
 
-            u.Add(4064)
-            u.Add(18450)
-            u.Add(18451)
-            u.Add(18452)
-            u.Add(18456)
-            u.Add(18457)
-            u.Add(18458)
-            u.Add(18459)
-            u.Add(18460)
-            u.Add(18461)
-            u.Add(18470)
-            u.Add(18486)
-            u.Add(18487)
-            u.Add(18488)
+            arrCodes.Add(4064)
+            arrCodes.Add(18450)
+            arrCodes.Add(18451)
+            arrCodes.Add(18452)
+            arrCodes.Add(18456)
+            arrCodes.Add(18457)
+            arrCodes.Add(18458)
+            arrCodes.Add(18459)
+            arrCodes.Add(18460)
+            arrCodes.Add(18461)
+            arrCodes.Add(18470)
+            arrCodes.Add(18486)
+            arrCodes.Add(18487)
+            arrCodes.Add(18488)
 
-            Return u
+            Return arrCodes
 
         End Get
     End Property
