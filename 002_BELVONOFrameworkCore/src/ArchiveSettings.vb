@@ -21,8 +21,8 @@ Public Module ArchiveSettings
     Private Sub SetArchiveConnectionString()
 
         Dim strConnectionString As String = String.Empty
-        Dim strConn() As String
-        Dim strCon As String
+        Dim arrParts() As String
+        Dim strPart As String
         Dim strDBName As String = String.Empty
         Dim intStartPos As Integer
 
@@ -31,15 +31,15 @@ Public Module ArchiveSettings
             strConnectionString = ConfigurationManager.AppSettings.Item("ConnectionString")
 
 
-            strConn = strConnectionString.Split(";")
+            arrParts = strConnectionString.Split(";")
 
-            For Each strCon In strConn
-                If strCon.Trim().ToLower.StartsWith("initial catalog") Then
+            For Each strPart In arrParts
+                If strPart.Trim().ToLower.StartsWith("initial catalog") Then
                     ' 16 is the length of "initial catalog=", so "Initial Catalog=School" gives
                     ' "School".
-                    strDBName = strCon.Substring(16)
-                ElseIf strCon.Trim().ToLower.StartsWith("database=") Then
-                    strDBName = strCon.Trim().Substring(9)
+                    strDBName = strPart.Substring(16)
+                ElseIf strPart.Trim().ToLower.StartsWith("database=") Then
+                    strDBName = strPart.Trim().Substring(9)
                 End If
             Next
 
