@@ -135,13 +135,13 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function Decrypt(ByVal arrBytes() As Byte) As String
 
-        Dim dbDcrypt As New DESCryptoServiceProvider
+        Dim dcspDecrypt As New DESCryptoServiceProvider
         Dim msMemoryStream As New MemoryStream
 
-        dbDcrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbDcrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbDcrypt.CreateDecryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspDecrypt.CreateDecryptor(), CryptoStreamMode.Write)
         csStream.Write(arrBytes, 0, arrBytes.Length)
         csStream.FlushFinalBlock()
 
@@ -220,15 +220,15 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function EncryptString(ByVal strToEncrypt As String) As String
 
-        Dim dbEncrypt As New DESCryptoServiceProvider
+        Dim dcspEncrypt As New DESCryptoServiceProvider
         Dim arrSource() As Byte = Encoding.UTF8.GetBytes(strToEncrypt)
         Dim msMemoryStream As New MemoryStream
         Dim sb As New StringBuilder
 
-        dbEncrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbEncrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspEncrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspEncrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbEncrypt.CreateEncryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspEncrypt.CreateEncryptor(), CryptoStreamMode.Write)
         csStream.Write(arrSource, 0, arrSource.Length)
         csStream.FlushFinalBlock()
 
@@ -244,7 +244,7 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function DecryptString(ByVal strToDecrypt As String) As String
 
-        Dim dbDcrypt As New DESCryptoServiceProvider
+        Dim dcspDecrypt As New DESCryptoServiceProvider
         Dim intIndex As Integer
         Dim arr(CInt(strToDecrypt.Length / 2 - 1)) As Byte
         Dim intTemp As Integer
@@ -255,10 +255,10 @@ Public NotInheritable Class Utilities
             arr(intIndex) = CByte(intTemp)
         Next
 
-        dbDcrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbDcrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbDcrypt.CreateDecryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspDecrypt.CreateDecryptor(), CryptoStreamMode.Write)
         csStream.Write(arr, 0, arr.Length)
         csStream.FlushFinalBlock()
 
