@@ -135,14 +135,13 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function Decrypt(ByVal arrBytes() As Byte) As String
 
-        Dim dbDcrypt As New DESCryptoServiceProvider
+        Dim dcspDecrypt As New DESCryptoServiceProvider
         Dim msMemoryStream As New MemoryStream
-        Dim sb As New StringBuilder
 
-        dbDcrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbDcrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbDcrypt.CreateDecryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspDecrypt.CreateDecryptor(), CryptoStreamMode.Write)
         csStream.Write(arrBytes, 0, arrBytes.Length)
         csStream.FlushFinalBlock()
 
@@ -158,15 +157,14 @@ Public NotInheritable Class Utilities
     Public Shared Function ReadResource(ByVal strResourceName As String) As StreamReader
 
         Dim streamData As Stream = Nothing
-        Dim srReader As StreamReader = Nothing
-        Dim mm As Assembly
+        Dim objAssembly As Assembly
 
-        mm = Reflection.Assembly.GetCallingAssembly
-        For Each strSource As String In mm.GetManifestResourceNames()
+        objAssembly = Reflection.Assembly.GetCallingAssembly
+        For Each strSource As String In objAssembly.GetManifestResourceNames()
 
             Dim astrParts As String() = strSource.Split(New Char() {"."c})
             If (astrParts(astrParts.Length() - 2) + "." + astrParts(astrParts.Length() - 1)).ToLower().Trim() = strResourceName.ToLower().Trim() Then
-                streamData = mm.GetManifestResourceStream(strSource)
+                streamData = objAssembly.GetManifestResourceStream(strSource)
                 Exit For
             End If
 
@@ -175,8 +173,7 @@ Public NotInheritable Class Utilities
         If streamData Is Nothing Then
             Return Nothing
         Else
-            srReader = New StreamReader(streamData)
-            Return srReader
+            Return New StreamReader(streamData)
         End If
 
     End Function
@@ -186,27 +183,27 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function ResourceToStream(ByVal strResourceName As String, ByVal strDLLPath As String, Optional ByVal strBaseName As String = "theme") As System.IO.Stream
         Dim streamData As System.IO.Stream = Nothing
-        Dim mm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFile(strDLLPath)
-        For Each strSource As String In mm.GetManifestResourceNames()
+        Dim objAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFile(strDLLPath)
+        For Each strSource As String In objAssembly.GetManifestResourceNames()
             Dim astrParts As String() = strSource.Split(New Char() {"."c})
             If (astrParts(astrParts.Length() - 2) + "." + astrParts(astrParts.Length() - 1)).ToLower().Trim() = strResourceName.ToLower().Trim() Then
-                streamData = mm.GetManifestResourceStream(strSource)
+                streamData = objAssembly.GetManifestResourceStream(strSource)
                 Exit For
             End If
         Next
 
         If streamData Is Nothing Then
             Try
-                Dim m_ResourceManager As System.Resources.ResourceManager = New System.Resources.ResourceManager(strBaseName, mm)
-                m_ResourceManager.IgnoreCase = True
+                Dim objResourceManager As System.Resources.ResourceManager = New System.Resources.ResourceManager(strBaseName, objAssembly)
+                objResourceManager.IgnoreCase = True
                 Dim bytData() As Byte
-                bytData = CType(m_ResourceManager.GetObject(strResourceName), Byte())
+                bytData = CType(objResourceManager.GetObject(strResourceName), Byte())
                 streamData = New MemoryStream(bytData)
             Catch
                 streamData = Nothing
             End Try
         End If
-        mm = Nothing
+        objAssembly = Nothing
 
         If Not streamData Is Nothing Then
             Return streamData
@@ -223,15 +220,15 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function EncryptString(ByVal strToEncrypt As String) As String
 
-        Dim dbEncrypt As New DESCryptoServiceProvider
+        Dim dcspEncrypt As New DESCryptoServiceProvider
         Dim arrSource() As Byte = Encoding.UTF8.GetBytes(strToEncrypt)
         Dim msMemoryStream As New MemoryStream
         Dim sb As New StringBuilder
 
-        dbEncrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbEncrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspEncrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspEncrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbEncrypt.CreateEncryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspEncrypt.CreateEncryptor(), CryptoStreamMode.Write)
         csStream.Write(arrSource, 0, arrSource.Length)
         csStream.FlushFinalBlock()
 
@@ -247,28 +244,25 @@ Public NotInheritable Class Utilities
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
     Public Shared Function DecryptString(ByVal strToDecrypt As String) As String
 
-        Dim dbDcrypt As New DESCryptoServiceProvider
+        Dim dcspDecrypt As New DESCryptoServiceProvider
         Dim intIndex As Integer
         Dim arr(CInt(strToDecrypt.Length / 2 - 1)) As Byte
         Dim intTemp As Integer
         Dim msMemoryStream As New MemoryStream
-        Dim sb As New StringBuilder
 
         For intIndex = 0 To CInt(strToDecrypt.Length / 2 - 1)
             intTemp = Convert.ToInt32(strToDecrypt.Substring(intIndex * 2, 2), 16)
             arr(intIndex) = CByte(intTemp)
         Next
 
-        dbDcrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
-        dbDcrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.Key = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
+        dcspDecrypt.IV = System.Text.Encoding.ASCII.GetBytes(ENCRYPTSTRING_KEY)
 
-        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dbDcrypt.CreateDecryptor(), CryptoStreamMode.Write)
+        Dim csStream As CryptoStream = New CryptoStream(msMemoryStream, dcspDecrypt.CreateDecryptor(), CryptoStreamMode.Write)
         csStream.Write(arr, 0, arr.Length)
         csStream.FlushFinalBlock()
 
-        sb.Append(Encoding.UTF8.GetString(msMemoryStream.ToArray()))
-
-        Return sb.ToString()
+        Return Encoding.UTF8.GetString(msMemoryStream.ToArray())
 
 
     End Function
@@ -289,8 +283,7 @@ Public NotInheritable Class Utilities
    Public Shared Function DecryptedPassword(ByVal textPassword As String) As String
         Try
 
-            textPassword = Utilities.DecryptString(textPassword)
-            Return textPassword
+            Return Utilities.DecryptString(textPassword)
         Catch ex As System.Security.Cryptography.CryptographicException
             Return textPassword
         End Try
@@ -315,7 +308,7 @@ Public NotInheritable Class Utilities
                 Dim objMo As New ManagementObject("Win32_logicaldisk='" & strName & "'")
                 objMo.Get()
                 Dim intDriveType As Integer = Convert.ToInt32(objMo.Properties("DriveType").Value)
-                If intDriveType.Equals(5) Then
+                If intDriveType = DriveType.CDRom Then
                     colNewDrive.Add(strName)
                 End If
             Next
@@ -328,12 +321,12 @@ Public NotInheritable Class Utilities
     End Function
 
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
-   Public Shared Function Zip(ByVal mobjFileTemp() As Byte) As Byte()
+   Public Shared Function Zip(ByVal arrBytes() As Byte) As Byte()
         Dim msCompressed As New MemoryStream()
         Dim objZipWriter As New C1ZStreamWriter(msCompressed)
         Dim objBinaryWriter As New BinaryWriter(objZipWriter)
 
-        objBinaryWriter.Write(mobjFileTemp)
+        objBinaryWriter.Write(arrBytes)
         objBinaryWriter.Close()
 
         Return msCompressed.ToArray
@@ -341,12 +334,10 @@ Public NotInheritable Class Utilities
     End Function
 
     <StrongNameIdentityPermission(SecurityAction.LinkDemand, PublicKey:="0024000004800000940000000602000000240000525341310004000001000100CD8539705049DC55D3BDEF5087D28CCE7D1CAED38B81B6BBE54704A392D975352D644EDC9F683060129BC60BB4323BBDA9227437BE4808F7FCEFB880ED7E265793D1BE9EAF72FCF0CDFE9231A2810E63457C6597976DA643FA275765A67606BF461220738E0F92345183A50164D18D71B79B93B470B19300D74203FFF6C936A1")> _
-   Public Shared Function UnZip(ByVal mobjFileTemp() As Byte) As Byte()
-        Dim arrCompressed() As Byte = New Byte() {}
-
+   Public Shared Function UnZip(ByVal arrZipped() As Byte) As Byte()
         Try
 
-            Dim msCompressed As New System.IO.MemoryStream(mobjFileTemp)
+            Dim msCompressed As New System.IO.MemoryStream(arrZipped)
             Dim objZipReader As New C1.C1Zip.C1ZStreamReader(msCompressed)
             Dim objBinaryReader As New BinaryReader(objZipReader)
             Dim intCount As Integer
@@ -361,12 +352,10 @@ Public NotInheritable Class Utilities
                 msUnzipped.Write(pBytes, 0, intCount)
             End While
 
-            arrCompressed = msUnzipped.ToArray
-
-            Return arrCompressed
+            Return msUnzipped.ToArray
         Catch ex As Exception
             ' Assuming that the caller should still see the file
-            Return mobjFileTemp
+            Return arrZipped
         End Try
     End Function
 
