@@ -146,12 +146,11 @@ Namespace Utility
 
         Public ReadOnly Property SameSize() As Boolean
             Get
-                ' Both Source and Destination must be castable to ISizable. A file copied into a
-                ' folder is compared with the file of its name there. A missing destination file
-                ' counts as length 0.
+                ' A file copied into a folder is compared with the file of its name there. A
+                ' missing destination file counts as length 0.
                 Dim dst As ISizable = Destination
                 If Destination.IsFolder AndAlso TypeOf Source Is File Then dst = Destination.ToFolder.NewFile(CType(Source, File).Name)
-                Return CType(Source, ISizable).Length = dst.Length
+                Return Source.Length = dst.Length
             End Get
         End Property
 
@@ -188,7 +187,7 @@ Namespace Utility
         '''<param optional="8" name="refresh"> If true, then it double checks the physical length of the path, otherwise it uses the cached version and speeds things up. </param>
         Public Function Length(Optional ByVal refresh As Boolean = False) As Long Implements ISizable.Length
             ' Size is the source's size; the destination is not counted.
-            Return CType(Source, ISizable).Length(refresh)
+            Return Source.Length(refresh)
         End Function
 
         Public Function Kilobytes(Optional ByVal refresh As Boolean = False) As Double Implements ISizable.Kilobytes

@@ -186,9 +186,9 @@ Namespace Utility
 
         Private mbytesCopied As Long
         Private Sub CopyJob_AfterCopy(ByVal src As ICopyable, ByVal dst As FileSystemObject)
-            ' The source must implement ISizable, or the cast throws. The counter is updated
-            ' before AfterCopy is raised, so handlers see the new BytesCopied.
-            mbytesCopied += CType(src, ISizable).Length(False)
+            ' The counter is updated before AfterCopy is raised, so handlers see the new
+            ' BytesCopied.
+            mbytesCopied += src.Length(False)
             RaiseEvent AfterCopy(src, dst)
         End Sub
 

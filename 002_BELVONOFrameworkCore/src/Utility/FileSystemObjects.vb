@@ -259,12 +259,10 @@ Namespace Utility
             ' it.
             If refresh = True OrElse mbytes = -1 Then
                 mbytes = 0
-                Dim sz As ISizable
                 For Each fso As FileSystemObject In Me
-                    sz = CType(fso, ISizable)
                     ' The refresh flag is passed to every item, so a refresh also recounts nested
                     ' folders.
-                    mbytes += sz.Length(refresh)
+                    mbytes += fso.Length(refresh)
                 Next
             End If
             Return mbytes
