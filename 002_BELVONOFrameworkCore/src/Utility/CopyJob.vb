@@ -97,7 +97,7 @@ Namespace Utility
         Public Property Overwrite() As Boolean
             Get
                 ' While unset, a job on its own (no CopyJobs) does not overwrite.
-                Return CBool(IIf(moverwrite = -1, CopyJobs IsNot Nothing AndAlso CopyJobs.Overwrite, moverwrite = 1))
+                Return If(moverwrite = -1, CopyJobs IsNot Nothing AndAlso CopyJobs.Overwrite, moverwrite = 1)
             End Get
             Set(ByVal value As Boolean)
                 moverwrite = Math.Abs(CInt(value))

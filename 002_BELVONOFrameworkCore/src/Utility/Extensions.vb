@@ -190,7 +190,7 @@ Public Module ByteArrayExtensions
 	<System.Runtime.CompilerServices.Extension()> _
 	Function StartsWith(ByVal bs() As Byte, ByVal ParamArray bytes() As Int32) As Boolean
 		For ix As Int32 = 0 To bytes.Length - 1
-			If Int(bs(ix)) <> bytes(ix) Then Return False
+			If bs(ix) <> bytes(ix) Then Return False
 		Next ix
 		Return True
 	End Function

@@ -97,7 +97,7 @@ Namespace Utility
         Public ReadOnly Property DriveLetter() As String
             Get
                 ' "C:\x\y" gives "C". A path with no colon comes back whole.
-                Return FullName.Split(CChar(":"))(0)
+                Return FullName.Split(":"c)(0)
             End Get
         End Property
 

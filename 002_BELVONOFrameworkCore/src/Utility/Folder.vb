@@ -56,7 +56,7 @@ Namespace Utility
 			Return Contains(file, False)
 		End Function
 		Public Function Contains(ByVal file As String, ByVal recursive As Boolean) As Boolean
-			Dim sso As SearchOption = CType(IIf(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly), SearchOption)
+			Dim sso As SearchOption = If(recursive, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
 			Return ToDirectoryInfo.GetFiles(file, sso).Length > 0
 		End Function
 #End Region
