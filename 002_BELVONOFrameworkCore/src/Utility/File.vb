@@ -319,7 +319,6 @@ Namespace Utility
 				End If
 			End Get
 			Set(ByVal value As String)
-				Dim i As Integer = Extension.Length
 				FullName = Parent.NewFile(NameWithoutExtension).FullName
 				FullName &= "." & value
 			End Set

@@ -142,13 +142,11 @@ Namespace Utility
         End Function
 
         Public Function Add(ByVal file As System.IO.FileInfo) As FileSystemObject
-            Dim fso As New File(file)
-            Return Me.Add(fso)
+            Return Me.Add(New File(file))
         End Function
 
         Public Function Add(ByVal dir As System.IO.DirectoryInfo) As FileSystemObject
-            Dim fso As New Folder(dir)
-            Return Me.Add(fso)
+            Return Me.Add(New Folder(dir))
         End Function
 
         Public Function Add(ByVal dir As Folder) As FileSystemObject
