@@ -166,7 +166,7 @@ Public Module StringExtensions
 	End Function
 
 	<System.Runtime.CompilerServices.Extension()> _
-	Function CiEq(ByVal s As String, ByVal ParamArray ss() As String) As String
+	Function CiEq(ByVal s As String, ByVal ParamArray ss() As String) As Boolean
 		For Each s2 As String In ss
 			If s.Equals(s2, StringComparison.CurrentCultureIgnoreCase) Then Return True
 		Next s2
