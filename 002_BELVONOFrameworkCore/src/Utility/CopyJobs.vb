@@ -160,7 +160,7 @@ Namespace Utility
 
         Public Sub Run()
             ' The byte counter starts at zero on every Run.
-            Clear_()
+            ClearBytesCopied()
             For Each job As CopyJob In Me
                 ' Removing the handler first keeps a repeated Run from subscribing twice, which
                 ' would count each copy twice.
@@ -180,7 +180,7 @@ Namespace Utility
             End Get
         End Property
 
-        Private Sub Clear_()
+        Private Sub ClearBytesCopied()
             mbytesCopied = 0
         End Sub
 
@@ -245,18 +245,18 @@ Namespace Utility
                 For Each cj As CopyJob In Me
                     retval.AddRange(cj.BrokenRules)
                 Next
-                Dim t As New FileSystemObjects
+                Dim destinations As New FileSystemObjects
                 For Each cj As CopyJob In Me
                     ' Only file destinations are checked for clashes. Folder and missing
                     ' destinations may repeat.
                     If cj.Destination Is Nothing Then Continue For
                     If Not cj.Destination.IsFile Then Continue For
-                    If t.Contains(cj.Destination) Then
+                    If destinations.Contains(cj.Destination) Then
                         ' One message per repeat: three jobs writing the same file give two
                         ' messages.
                         retval.Add("The same destination file belongs to multiple CopyJobs: " & cj.Destination.FullName)
                     Else
-                        t.Add(cj.Destination)
+                        destinations.Add(cj.Destination)
                     End If
                 Next
                 Return retval

@@ -25,7 +25,7 @@ Public Class IO
                 "Source directory does not exist: " & src.FullName)
         End If
 
-        Dim mbool As Boolean
+        Dim passesFilter As Boolean
 
         For Each i As FileSystemInfo In src.GetFileSystemInfos
 
@@ -33,15 +33,15 @@ Public Class IO
 
                 Dim finf As FileInfo = i
                 ' An empty exts list lets every file through.
-                mbool = exts.Length = 0
+                passesFilter = exts.Length = 0
                 For Each ext As String In exts
                     If finf.Extension.ToLower = ext.ToLower Then
-                        mbool = True
+                        passesFilter = True
                         Exit For
                     End If
                 Next
 
-                If mbool Then
+                If passesFilter Then
                     'copy it:
                     Dim newFinf As FileInfo = NewFileInfo(dest, i.Name)
                     ' Raised for every file that passes the filter and before the length test, so
