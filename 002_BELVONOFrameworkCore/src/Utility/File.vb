@@ -160,20 +160,20 @@ Namespace Utility
 
 		Private Sub Compress()
 			Using objStream As New MemoryStream
-				Using CryStream As New GZipStream(objStream, System.IO.Compression.CompressionMode.Compress)
-					CryStream.Write(BinaryContents, 0, BinaryContents.Length)
+				Using zipStream As New GZipStream(objStream, System.IO.Compression.CompressionMode.Compress)
+					zipStream.Write(BinaryContents, 0, BinaryContents.Length)
 				End Using
 				BinaryContents = objStream.ToArray
 				IsCompressed = True
 			End Using
 		End Sub
 		Public Sub Decompress()
-			Dim beffer(4095) As Byte, lread As Integer = 0
+			Dim buffer(4095) As Byte, lread As Integer = 0
 			Using oStream As New GZipStream(New MemoryStream(BinaryContents), CompressionMode.Decompress)
 				Using mstream As New MemoryStream
 					Do
-						lread = oStream.Read(beffer, 0, 4096)
-						If lread > 0 Then mstream.Write(beffer, 0, lread)
+						lread = oStream.Read(buffer, 0, 4096)
+						If lread > 0 Then mstream.Write(buffer, 0, lread)
 					Loop While lread > 0
 					BinaryContents = mstream.ToArray
 				End Using
@@ -311,9 +311,9 @@ Namespace Utility
 #Region "Extension"
 		Property Extension() As String
 			Get
-				Dim str1 As String = System.IO.Path.GetExtension(FullName)
-				If str1 <> "" Then
-					Return str1.Substring(1)
+				Dim ext As String = System.IO.Path.GetExtension(FullName)
+				If ext <> "" Then
+					Return ext.Substring(1)
 				Else
 					Return ""
 				End If

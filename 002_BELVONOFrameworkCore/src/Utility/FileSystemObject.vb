@@ -81,10 +81,10 @@ Namespace Utility
             fsos.Add(Me)
             ' Me is added first, then ancestors upward. The Reverse gives top-down order:
             ' C:\a\b.txt yields C:\, C:\a\, C:\a\b.txt.
-            Dim tmp As Folder = Me.Parent
-            Do While Not tmp Is Nothing
-                fsos.Add(tmp)
-                tmp = tmp.Parent
+            Dim ancestor As Folder = Me.Parent
+            Do While Not ancestor Is Nothing
+                fsos.Add(ancestor)
+                ancestor = ancestor.Parent
             Loop
             fsos.Reverse()
             Return fsos
