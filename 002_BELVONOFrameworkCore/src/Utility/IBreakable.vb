@@ -1,5 +1,5 @@
 Namespace Utility
-#Region " Interface IValidate "
+#Region " Interface IBreakable "
     ''' <summary>
     ''' The members use an untyped ArrayList, so callers must cast each broken rule themselves.
     ''' </summary>
