@@ -160,7 +160,7 @@ Namespace Utility
 
         Public Sub Run()
             ' The byte counter starts at zero on every Run.
-            Clear_()
+            ClearBytesCopied()
             For Each job As CopyJob In Me
                 ' Removing the handler first keeps a repeated Run from subscribing twice, which
                 ' would count each copy twice.
@@ -180,15 +180,15 @@ Namespace Utility
             End Get
         End Property
 
-        Private Sub Clear_()
+        Private Sub ClearBytesCopied()
             mbytesCopied = 0
         End Sub
 
         Private mbytesCopied As Long
         Private Sub CopyJob_AfterCopy(ByVal src As ICopyable, ByVal dst As FileSystemObject)
-            ' The source must implement ISizable, or the cast throws. The counter is updated
-            ' before AfterCopy is raised, so handlers see the new BytesCopied.
-            mbytesCopied += CType(src, ISizable).Length(False)
+            ' The counter is updated before AfterCopy is raised, so handlers see the new
+            ' BytesCopied.
+            mbytesCopied += src.Length(False)
             RaiseEvent AfterCopy(src, dst)
         End Sub
 
@@ -245,18 +245,18 @@ Namespace Utility
                 For Each cj As CopyJob In Me
                     retval.AddRange(cj.BrokenRules)
                 Next
-                Dim t As New FileSystemObjects
+                Dim destinations As New FileSystemObjects
                 For Each cj As CopyJob In Me
                     ' Only file destinations are checked for clashes. Folder and missing
                     ' destinations may repeat.
                     If cj.Destination Is Nothing Then Continue For
                     If Not cj.Destination.IsFile Then Continue For
-                    If t.Contains(cj.Destination) Then
+                    If destinations.Contains(cj.Destination) Then
                         ' One message per repeat: three jobs writing the same file give two
                         ' messages.
                         retval.Add("The same destination file belongs to multiple CopyJobs: " & cj.Destination.FullName)
                     Else
-                        t.Add(cj.Destination)
+                        destinations.Add(cj.Destination)
                     End If
                 Next
                 Return retval

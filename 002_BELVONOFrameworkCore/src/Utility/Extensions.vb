@@ -166,7 +166,7 @@ Public Module StringExtensions
 	End Function
 
 	<System.Runtime.CompilerServices.Extension()> _
-	Function CiEq(ByVal s As String, ByVal ParamArray ss() As String) As String
+	Function CiEq(ByVal s As String, ByVal ParamArray ss() As String) As Boolean
 		For Each s2 As String In ss
 			If s.Equals(s2, StringComparison.CurrentCultureIgnoreCase) Then Return True
 		Next s2
@@ -190,7 +190,7 @@ Public Module ByteArrayExtensions
 	<System.Runtime.CompilerServices.Extension()> _
 	Function StartsWith(ByVal bs() As Byte, ByVal ParamArray bytes() As Int32) As Boolean
 		For ix As Int32 = 0 To bytes.Length - 1
-			If Int(bs(ix)) <> bytes(ix) Then Return False
+			If bs(ix) <> bytes(ix) Then Return False
 		Next ix
 		Return True
 	End Function

@@ -81,10 +81,10 @@ Namespace Utility
             fsos.Add(Me)
             ' Me is added first, then ancestors upward. The Reverse gives top-down order:
             ' C:\a\b.txt yields C:\, C:\a\, C:\a\b.txt.
-            Dim tmp As Folder = Me.Parent
-            Do While Not tmp Is Nothing
-                fsos.Add(tmp)
-                tmp = tmp.Parent
+            Dim ancestor As Folder = Me.Parent
+            Do While Not ancestor Is Nothing
+                fsos.Add(ancestor)
+                ancestor = ancestor.Parent
             Loop
             fsos.Reverse()
             Return fsos
@@ -97,7 +97,7 @@ Namespace Utility
         Public ReadOnly Property DriveLetter() As String
             Get
                 ' "C:\x\y" gives "C". A path with no colon comes back whole.
-                Return FullName.Split(CChar(":"))(0)
+                Return FullName.Split(":"c)(0)
             End Get
         End Property
 

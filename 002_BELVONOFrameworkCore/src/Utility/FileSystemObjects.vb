@@ -142,13 +142,11 @@ Namespace Utility
         End Function
 
         Public Function Add(ByVal file As System.IO.FileInfo) As FileSystemObject
-            Dim fso As New File(file)
-            Return Me.Add(fso)
+            Return Me.Add(New File(file))
         End Function
 
         Public Function Add(ByVal dir As System.IO.DirectoryInfo) As FileSystemObject
-            Dim fso As New Folder(dir)
-            Return Me.Add(fso)
+            Return Me.Add(New Folder(dir))
         End Function
 
         Public Function Add(ByVal dir As Folder) As FileSystemObject
@@ -259,12 +257,10 @@ Namespace Utility
             ' it.
             If refresh = True OrElse mbytes = -1 Then
                 mbytes = 0
-                Dim sz As ISizable
                 For Each fso As FileSystemObject In Me
-                    sz = CType(fso, ISizable)
                     ' The refresh flag is passed to every item, so a refresh also recounts nested
                     ' folders.
-                    mbytes += sz.Length(refresh)
+                    mbytes += fso.Length(refresh)
                 Next
             End If
             Return mbytes
