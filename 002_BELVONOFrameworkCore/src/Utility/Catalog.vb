@@ -909,13 +909,13 @@ Namespace Utility
 				' must be attached and reachable when blnMove is set.
 				Dim dr As SqlClient.SqlDataReader = Me.ExecuteReader("restore filelistonly from disk = '" & Util.esc(bkFile.FullName) & "'", UserType.sa)
 				dr.Read()
-				ldflogicalname = dr("LogicalName")
-				dr.Read()
 				mdflogicalname = dr("LogicalName")
+				dr.Read()
+				ldflogicalname = dr("LogicalName")
 				dr.Close()
 				Me.CloseConnection()
-				Sql &= ", move '" & Util.esc(ldflogicalname) & "' to '" & Util.esc(Me.MDF.FullName) & "'"
-				Sql &= ", move '" & Util.esc(mdflogicalname) & "' to '" & Util.esc(Me.LDF.FullName) & "'; "
+				Sql &= ", move '" & Util.esc(mdflogicalname) & "' to '" & Util.esc(Me.MDF.FullName) & "'"
+				Sql &= ", move '" & Util.esc(ldflogicalname) & "' to '" & Util.esc(Me.LDF.FullName) & "'; "
 			Else
 				Sql &= "; "
 			End If
