@@ -527,9 +527,9 @@ Namespace Utility
 				' A retry is allowed only when RetryFailedConnections is on and the error number
 				' is not one of the configured login-failure codes. Bad credentials therefore fail
 				' at once instead of sleeping through every retry.
-				Dim fail_on_login_retries As Boolean = Me.mRetryFailedConnections And Not Singleton.GetInstance.LoginFailedErrorCodes.Contains(ex.Number)
+				Dim canRetry As Boolean = Me.mRetryFailedConnections And Not Singleton.GetInstance.LoginFailedErrorCodes.Contains(ex.Number)
 
-				If fail_on_login_retries Then 'try to reconnect 
+				If canRetry Then 'try to reconnect 
 					' The counter is raised before each retry, so up to six retries follow the
 					' first attempt, seven in all. It goes back to 0 on success and on giving up,
 					' so the next call starts fresh.
