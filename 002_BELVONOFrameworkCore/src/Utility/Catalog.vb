@@ -71,9 +71,9 @@ Namespace Utility
 			Return New Catalog(Me.Name, Me.Instance.Clone)
 		End Function
 
-		Public Sub New(ByVal cat As String, ByVal inst As Instance)
+		Public Sub New(ByVal catName As String, ByVal inst As Instance)
 			Me.minstance = inst
-			Me.mname = cat
+			Me.mname = catName
 
 			' Only master and SOS catalogs load config. Others keep mConf Nothing, so members that
 			' read it, such as LatestDBVersion, cannot be used on them.
@@ -90,7 +90,7 @@ Namespace Utility
 				strPath = ""
 				For Each confInstance As Config In configRoot.QuerySubConfs("/Instances/")
 					For Each confCat As Config In confInstance.QuerySubConfs("/SOSCatalogs/")
-						If cat.ToLower = confCat.Name.ToLower Then
+						If catName.ToLower = confCat.Name.ToLower Then
 							If confCat.Query("default") = "1" Then
 								strPath = "/Instances/" & confInstance.Name & "/SOSCatalogs/" & Me.Name
 								If inst.Config Is Nothing Then inst.Config = confInstance
