@@ -127,7 +127,7 @@ Namespace Utility
 							mTables.Add(dr("name").ToString())
 						End While
 					Finally
-						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						If dr IsNot Nothing Then dr.Dispose()
 						CloseConnection()
 					End Try
 
@@ -150,7 +150,7 @@ Namespace Utility
 							mviews.Add(dr("name").ToString)
 						End While
 					Finally
-						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						If dr IsNot Nothing Then dr.Dispose()
 						CloseConnection()
 					End Try
 				End If
@@ -276,7 +276,7 @@ Namespace Utility
 							' Example: "SCHOOL" becomes "School", giving "SOS School 2009".
 							strRet &= StrConv(Me.Program, vbProperCase) & " "
 						End If
-						If Me.Year().ToString <> -1 Then strRet &= Me.Year().ToString
+						If Me.Year() <> -1 Then strRet &= Me.Year().ToString
 					Else
 						If Me.IsMaster Then
 							strRet = Me.Instance.Name & "." & Me.Name
@@ -1081,7 +1081,7 @@ Namespace Utility
 				If dr(1).ToString.Length = 0 Then
 					sql &= "Update [user] set password = NULL where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
 				Else
-					sql &= "Update [user] set password = '" & Util.esc(CType(dr(1).ToString, String).Encrypt) & "' where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
+					sql &= "Update [user] set password = '" & Util.esc(dr(1).ToString.Encrypt) & "' where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
 				End If
 
 			Loop
