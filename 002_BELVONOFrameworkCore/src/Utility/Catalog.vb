@@ -507,7 +507,7 @@ Namespace Utility
 					Log.AddDebug("Connection not opened")
 					If ut = UserType.sa Then
 						mobjConn.ConnectionString = Me.SAConnectionString
-					ElseIf True Then
+					Else
 						mobjConn.ConnectionString = Me.SOSUserConnectionString
 					End If
 					' Only a copy with the password masked is logged. The real connection string
