@@ -301,15 +301,15 @@ Public Class Column
 
 	Public Overrides Function ToString() As String
 		Dim sql As String = Name.SqlIdentifier()
-		Dim pk As String
+		Dim dfcon As String
 		sql &= " " & Me.Type.SqlIdentifier()
 		If Not Size Is Nothing Then
 			sql = sql + "(" + CType(IIf(Size = 0, "max", Size), String) + ")"
 		End If
 		If NotNull Then sql &= " not null"
 		If Not NoDefault Then
-			pk = CType("DF_" + Me.Table.Name + "_" + Name, String).SqlIdentifier()
-			sql = sql + " constraint " + pk + " default (" + Default_ + ")"
+			dfcon = ("DF_" + Me.Table.Name + "_" + Name).SqlIdentifier()
+			sql = sql + " constraint " + dfcon + " default (" + Default_ + ")"
 		End If
 		Return sql
 	End Function
