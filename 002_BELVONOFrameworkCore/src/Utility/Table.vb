@@ -304,7 +304,7 @@ Public Class Column
 		Dim dfcon As String
 		sql &= " " & Me.Type.SqlIdentifier()
 		If Not Size Is Nothing Then
-			sql = sql + "(" + CType(IIf(Size = 0, "max", Size), String) + ")"
+			sql = sql + "(" + CType(IIf(Size = MAX, "max", Size), String) + ")"
 		End If
 		If NotNull Then sql &= " not null"
 		If Not NoDefault Then
