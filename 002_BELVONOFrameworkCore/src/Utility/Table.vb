@@ -14,8 +14,8 @@ Public Class Tables : Inherits UtilityCollectionBase
 
 	Public Function Add(ByVal tbl As Table, ByVal create As Boolean) As Table
 		If create Then Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, UserType.sa, True)
-		MyBase.List.Add([tbl])
-		Return [tbl]
+		MyBase.List.Add(tbl)
+		Return tbl
 	End Function
 
 	Public Function Add(ByVal name As String) As Table
@@ -96,7 +96,6 @@ Public Class Table
 				"create table " + Name.SqlIdentifier() + "(" + vbNewLine
 			' Generates table field declarations
 			Dim col As Column
-			Dim first As Boolean = False
 			Dim ix As Int32
 			For Each col In Columns
 				sql += vbTab + col.ToString + "," + vbNewLine
