@@ -167,9 +167,9 @@ Namespace Utility
             Dim stream As System.IO.Stream = Nothing
 
             'Get the calling assembly
-            Dim ci As System.Reflection.Assembly = System.Reflection.Assembly.GetCallingAssembly
+            Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetCallingAssembly
 
-            Dim names() As String = ci.GetManifestResourceNames
+            Dim names() As String = asm.GetManifestResourceNames
 
             'Get the name
             Dim name As String
@@ -179,7 +179,7 @@ Namespace Utility
 
                 If (nameEx(nameEx.Length - 2) & "." & nameEx(nameEx.Length - 1)).ToLower.Trim = strResourceName.ToLower.Trim Then
                     'Get the resource from the assembly
-                    stream = ci.GetManifestResourceStream(name)
+                    stream = asm.GetManifestResourceStream(name)
                     Exit For
                 End If
 
@@ -207,14 +207,14 @@ Namespace Utility
             Dim stream As System.IO.Stream = Nothing
 
             'Load the assembly
-            Dim ci As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(strDLLPath)
-            Dim names() As String = ci.GetManifestResourceNames
+            Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(strDLLPath)
+            Dim names() As String = asm.GetManifestResourceNames
             'Get the name
             For Each name As String In names
                 Dim nameEx() As String = name.Split("."c)
                 If (nameEx(nameEx.Length - 2) & "." & nameEx(nameEx.Length - 1)).ToLower.Trim = strResourceName.ToLower.Trim Then
                     'Get the resource from the assembly
-                    stream = ci.GetManifestResourceStream(name)
+                    stream = asm.GetManifestResourceStream(name)
                     Exit For
                 End If
             Next
@@ -222,7 +222,7 @@ Namespace Utility
             If stream Is Nothing Then
                 Try
                     ' Load the resource from the ResX of the assembly
-                    Dim resourceManager As New System.Resources.ResourceManager(strBaseName, ci)
+                    Dim resourceManager As New System.Resources.ResourceManager(strBaseName, asm)
                     resourceManager.IgnoreCase = True
 
                     Dim buffer As Byte() = DirectCast(resourceManager.GetObject(strResourceName), Byte())
@@ -231,7 +231,7 @@ Namespace Utility
                     stream = Nothing
                 End Try
             End If
-            ci = Nothing
+            asm = Nothing
 
             If stream Is Nothing Then
                 Return Nothing
