@@ -295,7 +295,7 @@ Namespace Utility
             Dim strAssemblyName As String
 
             assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            strAssemblyName = assembly.GetName().Name.ToString
+            strAssemblyName = assembly.GetName().Name
 
             strDecompress = strDecompress.ToLower.Trim
             If strDecompress.Length > 0 Then
