@@ -73,7 +73,7 @@ Namespace Utility
                     str = sr.ReadLine()
                     If str Is Nothing Then Exit While
                     For i = 0 To str.Length - 1 Step 1
-                        s = CStr(str.Chars(i))
+                        s = str.Chars(i)
                         If s <> "#" Then
                             strNew += s
                         Else
@@ -311,7 +311,7 @@ Namespace Utility
             chrArr = strLine.ToCharArray()
             For i = 0 To chrArr.Length - 1
                 chr = chrArr(i)
-                If CStr(chr) = vbTab Then iLev = iLev + 1 _
+                If chr = vbTab Then iLev = iLev + 1 _
                 Else Exit For
             Next
             Return iLev
