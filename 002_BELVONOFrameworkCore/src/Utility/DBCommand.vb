@@ -86,8 +86,7 @@ Namespace Utility
 
         Public Overridable ReadOnly Property BrokenRules() As System.Collections.ArrayList Implements IBreakable.BrokenRules
             Get
-                Dim al As New ArrayList()
-                Return al
+                Return New ArrayList()
             End Get
         End Property
 
