@@ -22,9 +22,9 @@ Namespace Utility
         ''' connectTo must be a different database from runAgainst, which is taken out of multi-user
         ''' mode while the check runs.
         ''' </summary>
-        Public Overloads Shared Sub Exec(connectTo As Catalog, runAgainst As Catalog, Optional repairAllowDataLose As Boolean = False, Optional repairBuild As Boolean = False)
+        Public Overloads Shared Sub Exec(connectTo As Catalog, runAgainst As Catalog, Optional repairAllowDataLoss As Boolean = False, Optional repairBuild As Boolean = False)
             Dim c As New DBCC()
-            c.RepairAllowDataLoss = repairAllowDataLose
+            c.RepairAllowDataLoss = repairAllowDataLoss
             c.RepairBuild = repairBuild
             c.Catalog = runAgainst
             c.Execute(connectTo)
