@@ -223,9 +223,9 @@ Namespace Utility
 			Set(ByVal value As RecoveryModel)
 				' The enum member name is sent as the SQL keyword, so member names must match the
 				' recovery model keywords. The getter is read here only to get the enum type.
-				Dim text = [Enum].GetName(Me.RecoveryModel.GetType, value)
+				Dim modelName = [Enum].GetName(Me.RecoveryModel.GetType, value)
 
-				Master.ExecuteNonQuery("alter database " + Me.Name + " set recovery " + text, UserType.sa)
+				Master.ExecuteNonQuery("alter database " + Me.Name + " set recovery " + modelName, UserType.sa)
 				Me.SysDatabase.RecoveryModel = value
 
 			End Set
