@@ -71,9 +71,9 @@ Namespace Utility
 			Return New Catalog(Me.Name, Me.Instance.Clone)
 		End Function
 
-		Public Sub New(ByVal cat As String, ByVal inst As Instance)
+		Public Sub New(ByVal catName As String, ByVal inst As Instance)
 			Me.minstance = inst
-			Me.mname = cat
+			Me.mname = catName
 
 			' Only master and SOS catalogs load config. Others keep mConf Nothing, so members that
 			' read it, such as LatestDBVersion, cannot be used on them.
@@ -90,7 +90,7 @@ Namespace Utility
 				strPath = ""
 				For Each confInstance As Config In configRoot.QuerySubConfs("/Instances/")
 					For Each confCat As Config In confInstance.QuerySubConfs("/SOSCatalogs/")
-						If cat.ToLower = confCat.Name.ToLower Then
+						If catName.ToLower = confCat.Name.ToLower Then
 							If confCat.Query("default") = "1" Then
 								strPath = "/Instances/" & confInstance.Name & "/SOSCatalogs/" & Me.Name
 								If inst.Config Is Nothing Then inst.Config = confInstance
@@ -127,7 +127,7 @@ Namespace Utility
 							mTables.Add(dr("name").ToString())
 						End While
 					Finally
-						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						If dr IsNot Nothing Then dr.Dispose()
 						CloseConnection()
 					End Try
 
@@ -150,7 +150,7 @@ Namespace Utility
 							mviews.Add(dr("name").ToString)
 						End While
 					Finally
-						If dr IsNot Nothing Then CType(dr, IDisposable).Dispose()
+						If dr IsNot Nothing Then dr.Dispose()
 						CloseConnection()
 					End Try
 				End If
@@ -223,9 +223,9 @@ Namespace Utility
 			Set(ByVal value As RecoveryModel)
 				' The enum member name is sent as the SQL keyword, so member names must match the
 				' recovery model keywords. The getter is read here only to get the enum type.
-				Dim text = [Enum].GetName(Me.RecoveryModel.GetType, value)
+				Dim modelName = [Enum].GetName(Me.RecoveryModel.GetType, value)
 
-				Master.ExecuteNonQuery("alter database " + Me.Name + " set recovery " + text, UserType.sa)
+				Master.ExecuteNonQuery("alter database " + Me.Name + " set recovery " + modelName, UserType.sa)
 				Me.SysDatabase.RecoveryModel = value
 
 			End Set
@@ -276,7 +276,7 @@ Namespace Utility
 							' Example: "SCHOOL" becomes "School", giving "SOS School 2009".
 							strRet &= StrConv(Me.Program, vbProperCase) & " "
 						End If
-						If Me.Year().ToString <> -1 Then strRet &= Me.Year().ToString
+						If Me.Year() <> -1 Then strRet &= Me.Year().ToString
 					Else
 						If Me.IsMaster Then
 							strRet = Me.Instance.Name & "." & Me.Name
@@ -507,7 +507,7 @@ Namespace Utility
 					Log.AddDebug("Connection not opened")
 					If ut = UserType.sa Then
 						mobjConn.ConnectionString = Me.SAConnectionString
-					ElseIf True Then
+					Else
 						mobjConn.ConnectionString = Me.SOSUserConnectionString
 					End If
 					' Only a copy with the password masked is logged. The real connection string
@@ -527,9 +527,9 @@ Namespace Utility
 				' A retry is allowed only when RetryFailedConnections is on and the error number
 				' is not one of the configured login-failure codes. Bad credentials therefore fail
 				' at once instead of sleeping through every retry.
-				Dim fail_on_login_retries As Boolean = Me.mRetryFailedConnections And Not Singleton.GetInstance.LoginFailedErrorCodes.Contains(ex.Number)
+				Dim canRetry As Boolean = Me.mRetryFailedConnections And Not Singleton.GetInstance.LoginFailedErrorCodes.Contains(ex.Number)
 
-				If fail_on_login_retries Then 'try to reconnect 
+				If canRetry Then 'try to reconnect 
 					' The counter is raised before each retry, so up to six retries follow the
 					' first attempt, seven in all. It goes back to 0 on success and on giving up,
 					' so the next call starts fresh.
@@ -909,13 +909,13 @@ Namespace Utility
 				' must be attached and reachable when blnMove is set.
 				Dim dr As SqlClient.SqlDataReader = Me.ExecuteReader("restore filelistonly from disk = '" & Util.esc(bkFile.FullName) & "'", UserType.sa)
 				dr.Read()
-				ldflogicalname = dr("LogicalName")
-				dr.Read()
 				mdflogicalname = dr("LogicalName")
+				dr.Read()
+				ldflogicalname = dr("LogicalName")
 				dr.Close()
 				Me.CloseConnection()
-				Sql &= ", move '" & Util.esc(ldflogicalname) & "' to '" & Util.esc(Me.MDF.FullName) & "'"
-				Sql &= ", move '" & Util.esc(mdflogicalname) & "' to '" & Util.esc(Me.LDF.FullName) & "'; "
+				Sql &= ", move '" & Util.esc(mdflogicalname) & "' to '" & Util.esc(Me.MDF.FullName) & "'"
+				Sql &= ", move '" & Util.esc(ldflogicalname) & "' to '" & Util.esc(Me.LDF.FullName) & "'; "
 			Else
 				Sql &= "; "
 			End If
@@ -1081,7 +1081,7 @@ Namespace Utility
 				If dr(1).ToString.Length = 0 Then
 					sql &= "Update [user] set password = NULL where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
 				Else
-					sql &= "Update [user] set password = '" & Util.esc(CType(dr(1).ToString, String).Encrypt) & "' where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
+					sql &= "Update [user] set password = '" & Util.esc(dr(1).ToString.Encrypt) & "' where user_id = '" & Util.esc(dr(0).ToString) & "'" & vbCrLf
 				End If
 
 			Loop

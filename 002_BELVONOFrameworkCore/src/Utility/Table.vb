@@ -14,8 +14,8 @@ Public Class Tables : Inherits UtilityCollectionBase
 
 	Public Function Add(ByVal tbl As Table, ByVal create As Boolean) As Table
 		If create Then Catalog.ExecuteNonQuery(tbl.CREATE_TABLE, UserType.sa, True)
-		MyBase.List.Add([tbl])
-		Return [tbl]
+		MyBase.List.Add(tbl)
+		Return tbl
 	End Function
 
 	Public Function Add(ByVal name As String) As Table
@@ -96,7 +96,6 @@ Public Class Table
 				"create table " + Name.SqlIdentifier() + "(" + vbNewLine
 			' Generates table field declarations
 			Dim col As Column
-			Dim first As Boolean = False
 			Dim ix As Int32
 			For Each col In Columns
 				sql += vbTab + col.ToString + "," + vbNewLine
@@ -301,15 +300,15 @@ Public Class Column
 
 	Public Overrides Function ToString() As String
 		Dim sql As String = Name.SqlIdentifier()
-		Dim pk As String
+		Dim dfcon As String
 		sql &= " " & Me.Type.SqlIdentifier()
 		If Not Size Is Nothing Then
-			sql = sql + "(" + CType(IIf(Size = 0, "max", Size), String) + ")"
+			sql = sql + "(" + CType(IIf(Size = MAX, "max", Size), String) + ")"
 		End If
 		If NotNull Then sql &= " not null"
 		If Not NoDefault Then
-			pk = CType("DF_" + Me.Table.Name + "_" + Name, String).SqlIdentifier()
-			sql = sql + " constraint " + pk + " default (" + Default_ + ")"
+			dfcon = ("DF_" + Me.Table.Name + "_" + Name).SqlIdentifier()
+			sql = sql + " constraint " + dfcon + " default (" + Default_ + ")"
 		End If
 		Return sql
 	End Function
