@@ -238,9 +238,8 @@ Namespace Utility
 
 				decStream = New CryptoStream(stream, encrypt.CreateDecryptor(), CryptoStreamMode.Read)
 
-				Using stream2 As New StreamWriter(outFile.FullName)
-					decStream.CopyTo(stream2.BaseStream)
-					stream2.Flush()
+				Using output As New FileStream(outFile.FullName, FileMode.Create)
+					decStream.CopyTo(output)
 				End Using
 			End Using
 		End Sub

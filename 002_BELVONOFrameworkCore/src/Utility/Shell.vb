@@ -144,7 +144,8 @@ Public Class Shell
                 ' Exited can come before all output is in. Now that the asynchronous reads have
                 ' begun, WaitForExit with no timeout waits for the redirected streams to end.
                 mProc.WaitForExit()
-                ' ExitHandler made the exception with the output it had then; make it again with all of it.
+                ' ExitHandler made the exception with the output it had then; it is made again
+                ' with all of it.
                 If mEx IsNot Nothing Then mEx = New ShellException(Me, mProc)
             End If
 
